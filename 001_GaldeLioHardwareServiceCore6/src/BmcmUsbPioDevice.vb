@@ -277,7 +277,7 @@ Public Class BmcmUsbPioDevice
                     If line.ActiveLow Then lineStateBool = Not lineStateBool
                     Dim state As HardwareLineStateEnum = CType(If(lineStateBool, 1, 0), HardwareLineStateEnum)
 
-                    If ChangeLineState(line, lineStateBool, state, HWStateChange.LineStateChangeSourceEnum.Device) Then
+                    If ChangeLineState(line, lineStateBool, state, HWStateChange.LineStateChangeSourceEnum.Device, Nothing, Nothing, True) Then
                         newevents.Value.Add(New HardwareEvent(Me, line, ServerInfo))
                     End If
 
@@ -319,7 +319,7 @@ Public Class BmcmUsbPioDevice
                     If line.ActiveLow Then lineStateBool = Not lineStateBool
                     Dim state As HardwareLineStateEnum = CType(If(lineStateBool, 1, 0), HardwareLineStateEnum)
 
-                    ChangeLineState(line, lineStateBool, state, HWStateChange.LineStateChangeSourceEnum.Device)
+                    ChangeLineState(line, lineStateBool, state, HWStateChange.LineStateChangeSourceEnum.Device, Nothing, Nothing, True)
                 End If
             Next
         Next

@@ -77,13 +77,11 @@ Public NotInheritable Class Connection
         Try
 
             ___BRDebug.Append("Creating Channel", DebugMode.Verbose, DebugIndent.None)
-            Dim relSession = New System.ServiceModel.Channels.ReliableSessionBindingElement()
-            relSession.MaxPendingChannels = 16384
-            Dim RelSession2 = New OptionalReliableSession(relSession)
-            RelSession2.Enabled = True
-            RelSession2.InactivityTimeout = TimeSpan.MaxValue
-
-            EndPointBind.ReliableSession = RelSession2
+            ' The binding's own reliable session is configured in place; Mono has none.
+            If EndPointBind.ReliableSession IsNot Nothing Then
+                EndPointBind.ReliableSession.Enabled = True
+                EndPointBind.ReliableSession.InactivityTimeout = TimeSpan.MaxValue
+            End If
             EndPointBind.CloseTimeout = TimeSpan.FromSeconds(10)
             EndPointBind.OpenTimeout = TimeSpan.FromSeconds(10)
             EndPointBind.SendTimeout = TimeSpan.FromSeconds(10)

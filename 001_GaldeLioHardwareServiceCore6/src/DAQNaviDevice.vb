@@ -99,7 +99,7 @@ Public Class DAQNaviDevice
 
                     state = CType(If(statebool, 1, 0), HardwareLineStateEnum)
 
-                    If ChangeLineState(line, statebool, state, HWStateChange.LineStateChangeSourceEnum.Device) Then
+                    If ChangeLineState(line, statebool, state, HWStateChange.LineStateChangeSourceEnum.Device, Nothing, Nothing, True) Then
                         newevents.Value.Add(New HardwareEvent(Me, line, ServerInfo))
                     End If
                 End If

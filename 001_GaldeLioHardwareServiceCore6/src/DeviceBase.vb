@@ -447,7 +447,6 @@ Public MustInherit Class DeviceBase
                         .IsOn = nowIsOn,
                         .WasOn = theLine.WasOn,
                         .LineType = theLine.LineType,
-                        .TimestampUtc = theLine.ChangeInfo.TimestampUtc,
                         .Line = theLine
                     }
                 If addToEventSink Then HardwareEventSink.Instance.Add(lineChange)
@@ -594,7 +593,7 @@ Public Class JoystickDevice
         ' Only the return code of the caps query is used, and it decides both readiness and the
         ' result of Open.
         retVal = modJoystick.NativeMethods.joyGetDevCapsW(CInt(Me.DeviceHandle), joyCaps, CUInt(Marshal.SizeOf(joyCaps)))
-        If retVal = JOYERR_NOERROR Then
+        If retVal = modJoystick.NativeConstants.JOYERR_NOERROR Then
             HardwareServer.Instance.AddServerLogEntry(Nothing, $"{Description}: Device opened", HardwareServerLogEntry.StatusEnum.OK)
             Logger?.Information("Device Opened")
             SetIsReady(True)
@@ -616,7 +615,7 @@ Public Class JoystickDevice
         End If
 
         ' On failure IsReady is left as it was and the caller gets False.
-        Return retVal = JOYERR_NOERROR
+        Return retVal = modJoystick.NativeConstants.JOYERR_NOERROR
     End Function
 
     ''' <summary>
@@ -648,7 +647,7 @@ Public Class JoystickDevice
 
             ' When the read fails no line is touched, so every line keeps its last state until a
             ' read succeeds.
-            If modJoystick.NativeMethods.joyGetPosEx(CUInt(.DeviceHandle), _joyInfo) = JOYERR_NOERROR Then
+            If modJoystick.NativeMethods.joyGetPosEx(CUInt(.DeviceHandle), _joyInfo) = modJoystick.NativeConstants.JOYERR_NOERROR Then
 
                 ' Set the buttons first
                 Dim buttons = New BitArray(New Integer() {CInt(_joyInfo.dwButtons)})

@@ -42,7 +42,7 @@ Public Module EnumFunctions
         Dim fi As System.Reflection.FieldInfo = enumConstant.GetType().GetField(enumConstant.ToString())
         ' Undefined values give an empty caption, not their ToString.
         If fi Is Nothing Then Return ""
-        Dim attributes() As ComponentModel.DescriptionAttribute = CType(fi.GetCustomAttributes(GetType(ComponentModel.DescriptionAttribute), False), ComponentModel.DescriptionAttribute())
+        Dim attributes() As System.ComponentModel.DescriptionAttribute = CType(fi.GetCustomAttributes(GetType(System.ComponentModel.DescriptionAttribute), False), System.ComponentModel.DescriptionAttribute())
 
         If attributes.Length > 0 Then
             Return attributes(0).Description

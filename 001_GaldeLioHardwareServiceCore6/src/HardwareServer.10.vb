@@ -28,6 +28,8 @@ Partial Public NotInheritable Class HardwareServer
     Implements IHardwareServer, IDisposable
 
     Public Const HARDCORE_SR_PORT As Integer = 9180
+    Public Const ServiceBasePathv5 As String = "Hardware"
+    Public Const ServiceBasePathv6 As String = "HardwareV6"
 
     Private _WebAppHostv5 As IDisposable
     Private _WebAppHostv6 As IDisposable
@@ -42,7 +44,7 @@ Partial Public NotInheritable Class HardwareServer
             For Each theDevice As DeviceBase In devices
                 Dim activeLines As IEnumerable(Of Line) = theDevice.Lines.Where(Function(theLine) theLine.State <> 0)
                 If activeLines IsNot Nothing AndAlso activeLines.Count <> 0 Then
-                    lineStates.AddRange(activeLines.Select(Function(theLine) New CurrentLineState(theDevice, theLine)))
+                    lineStates.AddRange(activeLines.Select(Function(theLine) New CurrentLineState With {.DeviceIndex = theDevice.DeviceReference, .LineIndex = theLine.LineIndex, .LineState = theLine.State, .IsOn = If(theLine.IsOn, 1, 0)}))
                 End If
             Next
         End If

@@ -33,7 +33,7 @@ Partial Public NotInheritable Class HardwareServer
             Dim msg As String = $"Connection from {[property].Address}"
             Append(msg)
 
-            RaiseEvent ClientQueryHardware(Me, New HardwareRequestEventArgs(New IPEndPoint(IPAddress.Parse([property].Address), [property].Port)))
+            RaiseEvent ClientQueryHardware(Me, New HardwareRequestEventArgs(New IPEndPoint(IPAddress.Parse([property].Address), [property].Port), 0))
 
             returnData.Status = _Config.Status
             returnData.Devices = (From d As DeviceBase In _Config.Devices Where TypeOf d IsNot DeviceBase3).ToList
@@ -54,7 +54,7 @@ Partial Public NotInheritable Class HardwareServer
             Dim [property] As RemoteEndpointMessageProperty = OperationContext.Current.IncomingMessageProperties(RemoteEndpointMessageProperty.Name)
             Dim msg As String = $"Connection from {[property].Address}"
             Append(msg)
-            RaiseEvent ClientQueryHardware(Me, New HardwareRequestEventArgs(New IPEndPoint(IPAddress.Parse([property].Address), [property].Port)))
+            RaiseEvent ClientQueryHardware(Me, New HardwareRequestEventArgs(New IPEndPoint(IPAddress.Parse([property].Address), [property].Port), 0))
         Catch ex As Exception
             Dim msg As String = $"Error querying hardware: {ex.Message}"
             Append(msg)
@@ -114,7 +114,7 @@ Partial Public NotInheritable Class HardwareServer
             End If
 
             If returnCode = HardwareReturnCodeEnum.OK Then
-                Dim dev = _Config.Devices.Where(Function(d) d.DeviceNumber = ServiceDeviceNumber).FirstOrDefault
+                Dim dev = _Config.Devices.Where(Function(d) d.DeviceReference = ServiceDeviceNumber).FirstOrDefault
                 If dev IsNot Nothing Then
                     Dim outLine = dev.Lines.Where(Function(l) l.LineIndex = LineNumber).FirstOrDefault
                     If outLine IsNot Nothing Then
@@ -137,7 +137,7 @@ Partial Public NotInheritable Class HardwareServer
 
         EnterMethod2(DebugMode.Remote, $"Request to set Device:{ServiceDeviceNumber} Line:{LineNumber} to: {newState}")
 
-        Dim device As DeviceBase = (From d As DeviceBase In _Config.Devices Where d.DeviceNumber = ServiceDeviceNumber).FirstOrDefault
+        Dim device As DeviceBase = (From d As DeviceBase In _Config.Devices Where d.DeviceReference = ServiceDeviceNumber).FirstOrDefault
         If device Is Nothing Then
             ExitMethod2(DebugMode.Remote, "Device does not exist or is not configured")
             Return HardwareReturnCodeEnum.DeviceNotAvailable
@@ -266,7 +266,7 @@ Partial Public NotInheritable Class HardwareServer
         EnterMethod()
         Dim returnCode As HardwareReturnCodeEnum
         Try
-            Dim dev = (From d In _Config.Devices Where d.DeviceNumber = ServiceDeviceNumber).FirstOrDefault()
+            Dim dev = (From d In _Config.Devices Where d.DeviceReference = ServiceDeviceNumber).FirstOrDefault()
 
             If dev Is Nothing Then
                 ExitMethod(HardwareReturnCodeEnum.DeviceNotAvailable.ToString)
@@ -320,7 +320,7 @@ Partial Public NotInheritable Class HardwareServer
             End If
 
             'UPDATE - Add log entry for subscription
-            Dim dvc As DeviceBase = (From d As DeviceBase In _Config.Devices Where d.DeviceNumber = ServiceDeviceNumber).FirstOrDefault
+            Dim dvc As DeviceBase = (From d As DeviceBase In _Config.Devices Where d.DeviceReference = ServiceDeviceNumber).FirstOrDefault
 
             If dvc IsNot Nothing Then
                 Dim outLine = dvc.Lines.Where(Function(l) l.LineIndex = LineNumber).FirstOrDefault
@@ -377,7 +377,7 @@ Partial Public NotInheritable Class HardwareServer
             End If
 
             'Find the device
-            Dim dev = (From d In _Config.Devices Where d.DeviceNumber = ServiceDeviceNumber).FirstOrDefault
+            Dim dev = (From d In _Config.Devices Where d.DeviceReference = ServiceDeviceNumber).FirstOrDefault
 
             If dev Is Nothing Then
                 ExitMethod(HardwareReturnCodeEnum.DeviceNotAvailable.ToString)

@@ -520,6 +520,28 @@ Partial Public NotInheritable Class HardwareServer
         ___BRDebug.ExitMethod(DebugMode.Scripts, $"{scriptId}")
     End Sub
 
+    ''' <summary>Runs the startup script in an engine of its own.</summary>
+    Private Sub DoRunStartupScript(script As String)
+        DoRunScript(script, Nothing, Guid.NewGuid())
+    End Sub
+
+    ''' <summary>
+    ''' Runs a script in a new V8 engine that holds the host objects and, for a line change,
+    ''' Context. A failing script is logged and stops nothing else.
+    ''' </summary>
+    Private Sub DoRunScript(script As String, change As HWStateChange, scriptId As Guid)
+        Try
+            Using engine As New Microsoft.ClearScript.V8.V8ScriptEngine()
+                HWScriptingHelper2.AddScriptObjectsToEngine(engine)
+                If change IsNot Nothing Then engine.AddHostObject("Context", change)
+                engine.Execute(script)
+            End Using
+        Catch ex As Exception
+            ___BRDebug.Append(DebugMode.Scripts, $"{scriptId}: script failed: {ex.Message}")
+            AddServerLogEntry(Nothing, $"Script error: {ex.Message}", HardwareServerLogEntry.StatusEnum.Error)
+        End Try
+    End Sub
+
 #End Region
 
 #Region "HardwareServer Locking via Mutex"

@@ -155,7 +155,7 @@ Partial Public NotInheritable Class HardwareServer
                         ' once. First throws if no configured device has this index. Control then
                         ' jumps to the Catch, and all remaining changes and output writes for this
                         ' pass are skipped.
-                        _changedDevices(newEvent.ServiceDeviceIndex) = _Config.Devices.Where(Function(dev) dev.Index = newEvent.ServiceDeviceIndex).First
+                        _changedDevices(newEvent.ServiceDeviceIndex) = _Config.Devices.Where(Function(dev) dev.DeviceReference = newEvent.ServiceDeviceIndex).First
                     End With
                 Next
 
@@ -179,7 +179,7 @@ Partial Public NotInheritable Class HardwareServer
             End If
             'now _newEvents has all the events in chronological order that we must send to the client
             For Each aDevice In _changedDevices.Values
-                Dim eventsForThisDevice = _newEvents.Where(Function(nev) nev.ServiceDeviceIndex = aDevice.Index).ToList
+                Dim eventsForThisDevice = _newEvents.Where(Function(nev) nev.ServiceDeviceIndex = aDevice.DeviceReference).ToList
                 'but the _newEvents includes OutputEvents for all the Devices.
                 'so we must filter it down to just the ones that are flagged with ServiceDeviceIndex = a changed Device
                 If eventsForThisDevice.Any Then

@@ -120,13 +120,13 @@ Partial Public NotInheritable Class HardwareServer
                 ' (traditional behaviour)
                 If link.ActivationType = PatchBayLink.ActivationTypeEnum.Constrained Then
                     Dim cDev = _Config.Devices _
-                        .Where(Function(d) d.DeviceReference = link.DeviceConstraintLine.DeviceReference) _
+                        .Where(Function(d) d.DeviceReference = link.ActivationDeviceIndex) _
                         .FirstOrDefault
                     ' A missing constraint device or line counts as not Set, so the link is
                     ' skipped.
                     If cDev Is Nothing Then Continue For
 
-                    Dim cLine = cDev.Lines.Where(Function(ln) ln.LineIndex = link.DeviceConstraintLine.LineIndex).FirstOrDefault
+                    Dim cLine = cDev.Lines.Where(Function(ln) ln.LineIndex = link.ActivationLineNumber).FirstOrDefault
                     If cLine Is Nothing OrElse cLine.State <> HardwareLineStateEnum.Set Then
                         Continue For
                     End If
@@ -383,7 +383,7 @@ Partial Public NotInheritable Class HardwareServer
                     clientEvents = evCopy
                 Else
                     ' ToList runs the filter now, while idx still names this client.
-                    clientEvents = evCopy.Where(Function(e) _Clients(idx).DeviceList.Contains(e.ServiceDeviceIndex)).ToList
+                    clientEvents = evCopy.Where(Function(e) _Clients(idx).SubscribesToLine(e.ServiceDeviceIndex, e.DeviceLineIndex)).ToList
                 End If
 
                 ' Clients subscribed to none of the changed devices get nothing.

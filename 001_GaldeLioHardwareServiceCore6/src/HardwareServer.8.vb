@@ -255,6 +255,19 @@ Partial Public NotInheritable Class HardwareServer
         InitialiseDAQDevices()
 
         AddServerLogEntry(Nothing, "Configuration updated", HardwareServerLogEntry.StatusEnum.OK)
+        OpenDevices()
+
+        BRDebug.ExitMethod()
+        ReleaseMutex()
+
+        Return HardwareReturnCodeEnum.OK
+
+    End Function
+
+    ''' <summary>
+    ''' Opens the enabled devices of _Config and resets the patch bay state that depends on them.
+    ''' </summary>
+    Private Sub OpenDevices()
         Console.WriteLine("Opening devices...")
 
         _ActiveDevices = (From dev In _Config.Devices
@@ -282,13 +295,7 @@ Partial Public NotInheritable Class HardwareServer
         ' Replacing the dictionary throws away any pending changes that were recorded against the
         ' old devices.
         _changedDevices = New Dictionary(Of Integer, DeviceBase)(_ActiveDevices.Count)
-
-        BRDebug.ExitMethod()
-        ReleaseMutex()
-
-        Return HardwareReturnCodeEnum.OK
-
-    End Function
+    End Sub
 
 #Region "Available Hardware"
 

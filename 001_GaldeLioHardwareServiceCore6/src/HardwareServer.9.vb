@@ -55,7 +55,7 @@ Partial Public NotInheritable Class HardwareServer
                 Return HardwareReturnCodeEnum.NotRegistered
             End If
 
-            Dim vDevice = (From d In _Config.Devices Where (d.DeviceIndex = DeviceIndex)).FirstOrDefault
+            Dim vDevice = (From d In _Config.Devices Where (d.DeviceReference = DeviceIndex)).FirstOrDefault
 
             If vDevice Is Nothing Then
                 Dim s As String = "Device " & DeviceIndex & " is not available"
@@ -69,7 +69,7 @@ Partial Public NotInheritable Class HardwareServer
                 Return HardwareReturnCodeEnum.DeviceNotAvailable
             End If
 
-            Dim vLine = (From l In vDevice.Lines Where (l.OffsetIndex = LineIndex)).FirstOrDefault
+            Dim vLine = (From l In vDevice.Lines Where (l.LineIndex = LineIndex)).FirstOrDefault
 
             If vLine Is Nothing Then
                 Dim s As String = "Line " & LineIndex & " is not available"
@@ -115,7 +115,7 @@ Partial Public NotInheritable Class HardwareServer
         Dim ret As HardwareReturnCodeEnum
 
         Try
-            Dim vDevice = (From d In _Config.Devices Where (d.DeviceIndex = DeviceIndex)).FirstOrDefault
+            Dim vDevice = (From d In _Config.Devices Where (d.DeviceReference = DeviceIndex)).FirstOrDefault
             If vDevice Is Nothing Then
                 Dim s As String = "Device " & DeviceIndex & " is not available"
                 Debug.ExitMethod(s)
@@ -155,7 +155,7 @@ Partial Public NotInheritable Class HardwareServer
             ret = UnsetHeartbeatLine(ClientHandle, DeviceIndex, LineIndex)
 
             If ret = HardwareReturnCodeEnum.OK Then
-                Dim vLine = (From l In vDevice.Lines Where (l.OffsetIndex = LineIndex)).FirstOrDefault
+                Dim vLine = (From l In vDevice.Lines Where (l.LineIndex = LineIndex)).FirstOrDefault
                 If vLine IsNot Nothing Then
                     AddClientLogEntry(clientInfo, String.Format("Unregistered Heartbeat Line {0} on device {1}", vLine.Description, vDevice.Description), HardwareServerLogEntry.StatusEnum.OK)
                 End If
@@ -176,9 +176,9 @@ Partial Public NotInheritable Class HardwareServer
         Try
             Dim ci = (From c In _Clients Where (c.ClientHandle = ClientHandle)).FirstOrDefault
             If ci Is Nothing Then
-                Dim vDevice As DeviceBase = (From d In _Config.Devices Where (d.DeviceIndex = ServiceDeviceIndex)).FirstOrDefault
+                Dim vDevice As DeviceBase = (From d In _Config.Devices Where (d.DeviceReference = ServiceDeviceIndex)).FirstOrDefault
                 If vDevice IsNot Nothing Then
-                    Dim vLine As Line = (From l In vDevice.Lines Where (l.OffsetIndex = LineIndex)).FirstOrDefault
+                    Dim vLine As Line = (From l In vDevice.Lines Where (l.LineIndex = LineIndex)).FirstOrDefault
                     If vLine IsNot Nothing Then
                         vLine.State = HardwareLineStateEnum.Clear
                     End If
@@ -199,14 +199,14 @@ Partial Public NotInheritable Class HardwareServer
 
     Friend Function InternalGetLineState(deviceReference As Integer, lineNumber As Integer) As HardwareLineStateEnum
         Try
-            Dim vDevice As DeviceBase = (From d In _Config.Devices Where (d.DeviceIndex = deviceReference)).FirstOrDefault
+            Dim vDevice As DeviceBase = (From d In _Config.Devices Where (d.DeviceReference = deviceReference)).FirstOrDefault
             If vDevice Is Nothing Then
                 Dim s1 As String = "Device " & deviceReference & " is not available"
                 Debug.ExitMethod(s1)
                 Return HardwareLineStateEnum.Invalid
             End If
 
-            Dim vLine As Line = (From l In vDevice.Lines Where (l.OffsetIndex = lineNumber)).FirstOrDefault
+            Dim vLine As Line = (From l In vDevice.Lines Where (l.LineIndex = lineNumber)).FirstOrDefault
             If vLine Is Nothing Then
                 Dim s1 As String = "Line " & lineNumber & " is not available"
                 Debug.ExitMethod(s1)
@@ -240,14 +240,14 @@ Partial Public NotInheritable Class HardwareServer
 
             Dim events As New List(Of HardwareEvent)
 
-            Dim vDevice As DeviceBase = (From d In _Config.Devices Where (d.DeviceIndex = ServiceDeviceIndex)).FirstOrDefault
+            Dim vDevice As DeviceBase = (From d In _Config.Devices Where (d.DeviceReference = ServiceDeviceIndex)).FirstOrDefault
             If vDevice Is Nothing Then
                 Dim s As String = "Device " & ServiceDeviceIndex & " is not available"
                 Debug.ExitMethod(s)
                 Return HardwareLineStateEnum.Clear
             End If
 
-            Dim vLine As Line = (From n In vDevice.Lines Where (n.OffsetIndex = LineIndex)).FirstOrDefault
+            Dim vLine As Line = (From n In vDevice.Lines Where (n.LineIndex = LineIndex)).FirstOrDefault
             If vLine Is Nothing Then
                 Dim s As String = "Line " & LineIndex & " is not available"
                 Debug.ExitMethod(s)
@@ -264,7 +264,7 @@ Partial Public NotInheritable Class HardwareServer
         Return l
     End Function
 
-    Public Function GetLineIsOn(ClientHandle As UInteger, ServiceDeviceIndex As Integer, LineIndex As Integer) As Boolean Implements Common6.IHardwareServer.GetLineIsOn
+    Public Function GetLineIsOn(ClientHandle As UInteger, ServiceDeviceIndex As Integer, LineIndex As Integer) As Boolean Implements IHardwareServer.GetLineIsOn
         Debug.EnterMethod()
 
         Dim isOn As Boolean
@@ -285,14 +285,14 @@ Partial Public NotInheritable Class HardwareServer
 
             Dim events As New List(Of HardwareEvent)
 
-            Dim vDevice As DeviceBase = (From d In _Config.Devices Where (d.DeviceIndex = ServiceDeviceIndex)).FirstOrDefault
+            Dim vDevice As DeviceBase = (From d In _Config.Devices Where (d.DeviceReference = ServiceDeviceIndex)).FirstOrDefault
             If vDevice Is Nothing Then
                 Dim s As String = "Device " & ServiceDeviceIndex & " is not available"
                 Debug.ExitMethod(s)
                 Return False
             End If
 
-            Dim vLine As Line = (From n In vDevice.Lines Where (n.OffsetIndex = LineIndex)).FirstOrDefault
+            Dim vLine As Line = (From n In vDevice.Lines Where (n.LineIndex = LineIndex)).FirstOrDefault
             If vLine Is Nothing Then
                 Dim s As String = "Line " & LineIndex & " is not available"
                 Debug.ExitMethod(s)

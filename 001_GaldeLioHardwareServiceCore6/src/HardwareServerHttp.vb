@@ -5,7 +5,6 @@
 Partial Public NotInheritable Class HardwareServer
     Implements IHardwareServer, System.IDisposable
 
-    Private Const AdminPassword As String = "<ADMIN_PASSWORD>"
     Public Const ClientExpiryTimeoutMins As Single = 2.5F
 
     Private _UpdateTimer As System.Timers.Timer
@@ -199,7 +198,7 @@ Partial Public NotInheritable Class HardwareServer
         End If
 
         Dim device = (From d In _Config.Devices
-                      Where d.ServerDeviceIndex = deviceReference).FirstOrDefault
+                      Where d.DeviceReference = deviceReference).FirstOrDefault
         If device Is Nothing Then
             ___BRDebug.ExitMethod2(DebugMode.Trace, String.Format("Device {0} not present", deviceReference))
             Return HardwareReturnCodeEnum.DeviceNotAvailable
@@ -210,7 +209,7 @@ Partial Public NotInheritable Class HardwareServer
         End If
 
         Dim line = (From l In device.Lines
-                    Where l.DeviceLineIndex = lineIndex).FirstOrDefault
+                    Where l.LineIndex = lineIndex).FirstOrDefault
         If line Is Nothing Then
             ___BRDebug.ExitMethod2(DebugMode.Trace, String.Format("Line {0} not available", lineIndex))
             Return HardwareReturnCodeEnum.LineNotAvailable
@@ -252,7 +251,7 @@ Partial Public NotInheritable Class HardwareServer
         Call ___BRDebug.EnterMethod2(DebugMode.Trace, String.Format("ClientReference: '{0}', deviceRef: {1}", clientReference, deviceReference))
 
         Dim device = (From d In _Config.Devices
-                      Where d.ServerDeviceIndex = deviceReference).FirstOrDefault
+                      Where d.DeviceReference = deviceReference).FirstOrDefault
         If device Is Nothing Then
             ___BRDebug.ExitMethod2(DebugMode.Trace, String.Format("Device {0} not present", deviceReference))
             Return HardwareReturnCodeEnum.DeviceNotAvailable
@@ -343,14 +342,14 @@ Partial Public NotInheritable Class HardwareServer
         End If
 
         Dim device = (From d In _Config.Devices
-                      Where d.ServerDeviceIndex = deviceReference).FirstOrDefault
+                      Where d.DeviceReference = deviceReference).FirstOrDefault
         If device Is Nothing Then
             ___BRDebug.ExitMethod2(DebugMode.Trace, String.Format("Device {0} not found", deviceReference))
             Return HardwareLineStateEnum.Invalid
         End If
 
         Dim line = (From l In device.Lines
-                    Where l.DeviceLineIndex = lineIndex).FirstOrDefault
+                    Where l.LineIndex = lineIndex).FirstOrDefault
         If line Is Nothing Then
             ___BRDebug.ExitMethod2(DebugMode.Trace, String.Format("Line {0} not found", lineIndex))
             Return HardwareLineStateEnum.Invalid

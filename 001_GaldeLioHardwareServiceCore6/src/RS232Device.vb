@@ -232,7 +232,7 @@ Public Class RS232Device
                             'get value of this bit, taking into account also 
                             'active low:
                             Dim NewCurrentValue As Long = (CInt(Line.ActiveLow) Xor Value) And CLng(2 ^ (Line.LineIndex - 1))
-                            ChangeLineState(Line, (NewCurrentValue <> 0), If(NewCurrentValue = 0, HardwareLineStateEnum.Reset, HardwareLineStateEnum.Set), HWStateChange.LineStateChangeSourceEnum.Device)
+                            ChangeLineState(Line, (NewCurrentValue <> 0), If(NewCurrentValue = 0, HardwareLineStateEnum.Clear, HardwareLineStateEnum.Set), HWStateChange.LineStateChangeSourceEnum.Device, Nothing, Nothing, True)
                         End If
                     Next
                 ElseIf s.StartsWith("!A") Then

@@ -222,7 +222,7 @@ Public Class ReceiveAEQVirtualGPO
 
             ' Other messages with the prefix but a different length are ignored.
             If buffer Is Nothing OrElse buffer.Count <> 10 Then
-                ___BRDebug.Append2(Debugging.DebugMode.Warning, $"Not processing '{msg}': not correct length")
+                ___BRDebug.Append2(DebugMode.Warning, $"Not processing '{msg}': not correct length")
                 Exit Sub
             End If
 
@@ -241,7 +241,7 @@ Public Class ReceiveAEQVirtualGPO
             If l IsNot Nothing Then
 
                 ' On maps to Active and off to Inactive, reported as a device-sourced change.
-                ChangeLineState(l, [on], If([on], HardwareLineStateEnum.Active, HardwareLineStateEnum.Inactive), HWStateChange.LineStateChangeSourceEnum.Device, Nothing, Nothing, True)
+                ChangeLineState(l, [on], If([on], HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear), HWStateChange.LineStateChangeSourceEnum.Device, Nothing, Nothing, True)
 
             Else
 

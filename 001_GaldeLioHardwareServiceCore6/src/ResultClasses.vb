@@ -120,7 +120,7 @@ Public Class PatchBay
             success = True
 
         Catch ex As Exception
-            ___BRDebug.AppendException(___BRDebug.DebugMode, ex)
+            ___BRDebug.AppendException(ex)
         Finally
             ' ExitMethod runs in Finally so the early return for a null element still pairs
             ' with EnterMethod.

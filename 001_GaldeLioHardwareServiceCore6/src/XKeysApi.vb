@@ -64,7 +64,7 @@ Public Class XKeysApi
 
         For i As Integer = 0 To available_devices.Count - 1
             Dim dev_info As PIEDevice = available_devices(i)
-            DebugMode.Append("Found X-Keys Device " &
+            ___BRDebug.Append("Found X-Keys Device " &
                              "PID:" & dev_info.Pid & " " &
                              "HIDUsage:" & dev_info.HidUsage & " " &
                              "HIDUsagePage:" & dev_info.HidUsagePage & " " &
@@ -254,7 +254,7 @@ Public Class XKeysApi
                 ' changes.
                 newXKeyDevice.DeviceReference = 1000 + i
                 ' Every found device starts disabled, and nothing here enables it.
-                newXKeyDevice.Availability = GaldeLio.Common6.DeviceBase.AvailabilityEnum.Disabled
+                newXKeyDevice.Availability = DeviceBase.AvailabilityEnum.Disabled
                 newXKeyDevice.XKeysDeviceType = dev_type
                 _Devices.Add(newXKeyDevice)
             End If

@@ -154,7 +154,7 @@ Public Class XKeysDevice
                 val = ba.[Get](bitpair.Item2)
 
                 ' Update the line state
-                ChangeLineState(ln, val, If(val, HardwareLineStateEnum.Set, HardwareLineStateEnum.Reset), HWStateChange.LineStateChangeSourceEnum.Device, Nothing, Nothing, True)
+                ChangeLineState(ln, val, If(val, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear), HWStateChange.LineStateChangeSourceEnum.Device, Nothing, Nothing, True)
             End If
 
         Next

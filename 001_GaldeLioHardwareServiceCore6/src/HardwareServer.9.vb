@@ -28,7 +28,6 @@ Partial Public NotInheritable Class HardwareServer
     Private Const IMAGE_MINUS_BASE64 As String =
         "data:image/bmp;base64,Qk0yAQAAAAAAADYAAAAoAAAACQAAAAkAAAABABgAAAAAAAAAAADEDgAAxA4AAAAAAAAAAAAAvLu6kZGRkZGRkZGRkZGRkZGRkZGRkZGRvLu6/5GRkePj4+Pj4+Pj4+Pj4+Pj4+Pj4+Pj45GRkf+RkZHj4+Pj4+Pj4+Pj4+Pj4+Pj4+Pj4+ORkZH/kZGR7O3t7O3t7O3t7O3t7O3t7O3t7O3tkZGR/5GRkezt7adjS6djS6djS6djS6djS+zt7ZGRkf+RkZH7+/r7+/r7+/r7+/r7+/r7+/r7+/qRkZH/kZGR+/v6+/v6+/v6+/v6+/v6+/v6+/v6kZGR/5GRkfv7+vv7+vv7+vv7+vv7+vv7+vv7+pGRkf+8u7qRkZGRkZGRkZGRkZGRkZGRkZGRkZG8u7r/"
 
-    Private Const AdminPassword As String = "{ADMIN-PASSWORD-PLACEHOLDER}"
     Private _StartTimeUtc As DateTime
 
 #End Region
@@ -320,7 +319,7 @@ Partial Public NotInheritable Class HardwareServer
 
         Dim s As New HardwareServerState
 
-        If Password = AdminPassword Then
+        If Password = HardwareShared.AdminPassword Then
             SyncLock Me
                 Try
                     s.StartTime = _StartTimeUtc
@@ -341,7 +340,7 @@ Partial Public NotInheritable Class HardwareServer
     End Function
 
     Public Function AdminQueryState(Password As String) As String Implements IHardwareServer.AdminQueryState
-        If String.Compare(Password, AdminPassword, True) <> 0 Then Return String.Empty
+        If String.Compare(Password, HardwareShared.AdminPassword, True) <> 0 Then Return String.Empty
 
         Debug.EnterMethod()
 

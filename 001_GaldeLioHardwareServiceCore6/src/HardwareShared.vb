@@ -47,6 +47,8 @@ Public NotInheritable Class HardwareShared
     End Enum
 
     Public Const InvalidClientHandle As UInteger = 666666
+    ''' <summary>The key of the admin queries (AdminQueryState, AdminQueryStateObject, GetAllLineStates).</summary>
+    Public Const AdminPassword As String = "{8E78D5F0-B4F3-4744-9F2F-65007F36E7A6}"
     Public Const HTTPClientHandleStub As UInteger = 123456
 
     ''' <summary>

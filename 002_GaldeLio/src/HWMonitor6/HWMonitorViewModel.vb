@@ -545,7 +545,7 @@ Public Class HWMonitorViewModel
 
             Dim CurrentStates As List(Of CurrentLineState) = Nothing
             If _hardwareConfig IsNot Nothing Then
-                CurrentStates = _WCFClient.GetAllLineStates("{8E78D5F0-B4F3-4744-9F2F-65007F36E7A6}")
+                CurrentStates = _WCFClient.GetAllLineStates(HardwareShared.AdminPassword)
             End If
 
             ListDevicesEx(_hardwareConfig.Devices, CurrentStates)

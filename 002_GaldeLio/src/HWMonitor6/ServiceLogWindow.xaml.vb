@@ -260,7 +260,7 @@ Public Class ServiceLogWindow
     Private Sub RefreshConnectionInfo()
         If _Client Is Nothing Then Return
         ' If the query returns Nothing, the values already shown stay in place.
-        _state = _Client.AdminQueryStateObject("ADMIN_QUERY_KEY_PLACEHOLDER")
+        _state = _Client.AdminQueryStateObject(HardwareShared.AdminPassword)
         If _state IsNot Nothing Then
             Me.Connections = _state.Clients
             Dim si As New ServiceInfo()

@@ -36,7 +36,7 @@ Public Class frmConnections
 
         If Me.HardwareConnection IsNot Nothing Then
             'Request state information and save it
-            _state = Me.HardwareConnection.AdminQueryStateObject("{8E78D5F0-B4F3-4744-9F2F-65007F36E7A6}")
+            _state = Me.HardwareConnection.AdminQueryStateObject(HardwareShared.AdminPassword)
 
             'Verify we got something
             If _state IsNot Nothing Then

@@ -108,7 +108,8 @@ Public Class HWScriptingHelper2
 
     Private Shared Sub AddAssociatedType(ByVal name As String, ByVal type As Type)
         If type.IsEnum = True Then
-            AddEnum(name, type)
+            ' Scripts name an enum by its type, as in HardwareLineStateEnum.Set.
+            AddEnum(type.Name, type)
         Else
             If _associatedTypes.Where(Function(it) it.ObjectOrEnumType.Equals(type)).FirstOrDefault Is Nothing Then
                 ' Add

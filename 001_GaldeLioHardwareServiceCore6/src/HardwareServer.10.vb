@@ -341,6 +341,7 @@ Partial Public NotInheritable Class HardwareServer
 
     Public Function SetPatchBayConfiguration(config As PatchBay) As HardwareReturnCodeEnum Implements IHardwareServer.SetPatchBayConfiguration
         Me._PatchBay = config
+        _patchBayTwoWayLinks = (From p As PatchBayLink In _PatchBay.Links Where p.Direction = PatchBayLink.DirectionEnum.TwoWay).ToList
 
         Dim configPath As String = Path.Combine(___BRGeneral.GetLocalFilesDirectory(_ProfileName), "Hardware Service v6", "HardwareService6.xml")
         If WriteConfiguration(Me._Config, configPath) Then

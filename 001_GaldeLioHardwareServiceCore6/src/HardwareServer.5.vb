@@ -447,7 +447,7 @@ Partial Public NotInheritable Class HardwareServer
             ___BRDebug.Append(DebugMode.Scripts, msg)
             ' When both apply, the global script and the line's own script both run for the same
             ' event.
-            If Me._UseGlobalLineChangeScript Then
+            If Me._UseGlobalLineChangeScript AndAlso Me._Config.EnableGlobalLineChangeScript Then
                 'Run the global line change script
                 Dim dev = Me._Config.Devices.FirstOrDefault(Function(d) d.DeviceReference = evnt.ServiceDeviceIndex)
                 If dev IsNot Nothing Then
@@ -527,7 +527,8 @@ Partial Public NotInheritable Class HardwareServer
 
     ''' <summary>
     ''' Runs a script in a new V8 engine that holds the host objects and, for a line change,
-    ''' Context. A failing script is logged and stops nothing else.
+    ''' Context. A script that declares main (as PatchBayLink.ToScript writes them) then has main
+    ''' called. A failing script is logged and stops nothing else.
     ''' </summary>
     Private Sub DoRunScript(script As String, change As HWStateChange, scriptId As Guid)
         Try
@@ -535,6 +536,7 @@ Partial Public NotInheritable Class HardwareServer
                 HWScriptingHelper2.AddScriptObjectsToEngine(engine)
                 If change IsNot Nothing Then engine.AddHostObject("Context", change)
                 engine.Execute(script)
+                If engine.Evaluate("typeof main") = "function" Then engine.Invoke("main")
             End Using
         Catch ex As Exception
             ___BRDebug.Append(DebugMode.Scripts, $"{scriptId}: script failed: {ex.Message}")

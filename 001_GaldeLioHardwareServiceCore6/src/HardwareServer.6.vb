@@ -49,10 +49,7 @@ Partial Public NotInheritable Class HardwareServer
             End If
             If _IsActive Then
                 If eventsEx.Count <> 0 Then
-                    Dim canRunScripts As Boolean = (_Config.EnableGlobalLineChangeScript AndAlso Not String.IsNullOrWhiteSpace(_Config.GlobalLineChangeScript))
-                    If canRunScripts Then
-                        RunScripts(eventsEx)
-                    End If
+                    RunScripts(eventsEx)
                     For Each newEvent As HardwareEvent In eventsEx
                         Console.WriteLine($"Updating client with event Device {newEvent.ServiceDeviceIndex} Line {newEvent.DeviceLineIndex} state {newEvent.NewState}")
                     Next
@@ -215,13 +212,6 @@ Partial Public NotInheritable Class HardwareServer
         'this is a list of all the new events that will go to the client
         _newEvents = _newEvents.OrderBy(Function(ev) ev.Timestamp).ToList
 
-        ' Line scripts run after sorting, so they fire in timestamp order. They also run after the
-        ' sink has been unlocked.
-        For Each [event] In _newEvents
-            If Not String.IsNullOrWhiteSpace([event].Line.Script) Then
-                RunScript([event].Line.Script, [event].Line.ChangeInfo)
-            End If
-        Next
         Return _newEvents
     End Function
 

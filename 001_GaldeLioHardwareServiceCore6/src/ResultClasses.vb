@@ -291,7 +291,7 @@ vbCrLf &
 "        return;" & vbCrLf &
 "    }" & vbCrLf &
 vbCrLf &
-"    Hardware.WriteLine(DEVICE2REF, LINE2REF, HardwareLineStateEnum.Pulse, 1);" & vbCrLf
+"    Hardware.PulseLine(DEVICE2REF, LINE2REF, 1);" & vbCrLf
 
     Private Const TwoWayScriptBody As String =
 vbCrLf &

@@ -43,6 +43,10 @@ Public Class HardcoreManager
         Return HardwareServer.Instance.GetLineStateHttp(Context.ConnectionId, deviceReference, lineIndex)
     End Function
 
+    Public Function Ping(clientHandle As UInteger) As HardwareReturnCodeEnum
+        Return HardwareServer.Instance.Ping(clientHandle)
+    End Function
+
     Public Overrides Function OnDisconnected(stopCalled As Boolean) As Task
         HardwareServer.Instance.UnregisterHttp(Context.ConnectionId)
         Return MyBase.OnDisconnected(stopCalled)

@@ -31,6 +31,14 @@ Partial Public NotInheritable Class HardwareServer
     Public Const ServiceBasePathv5 As String = "Hardware"
     Public Const ServiceBasePathv6 As String = "HardwareV6"
 
+    ''' <summary>The port of the HTTP listeners: HARDCORE_SR_PORT, or the environment variable GALDELIO_HTTP_PORT when set.</summary>
+    Public Shared ReadOnly Property HttpPort As Integer
+        Get
+            Dim p As Integer
+            Return If(Integer.TryParse(Environment.GetEnvironmentVariable("GALDELIO_HTTP_PORT"), p), p, HARDCORE_SR_PORT)
+        End Get
+    End Property
+
     Private _WebAppHostv5 As IDisposable
     Private _WebAppHostv6 As IDisposable
 
@@ -366,7 +374,7 @@ Partial Public NotInheritable Class HardwareServer
         ___BRDebug.EnterMethod2(DebugMode.LongForm, "")
 
         ' Listening on all ports
-        Dim port As Integer = HARDCORE_SR_PORT
+        Dim port As Integer = HttpPort
         Dim bindingUrl As String = $"http://+:{port}/" + String.Format("{0}", ServiceBasePathv5) + "/"
 
         Try
@@ -374,9 +382,9 @@ Partial Public NotInheritable Class HardwareServer
             ' admin privileges. You will have to register it using a command utility "netsh http add urlacl url=http://+:9180/Hardware/ user=Everyone"
             _WebAppHostv5 = Microsoft.Owin.Hosting.WebApp.Start(Of StartupWebApp)(url:=bindingUrl)
 
-            AddServerLogEntry(Nothing, $"Started the HTTP listener on port {HARDCORE_SR_PORT}", HardwareServerLogEntry.StatusEnum.OK)
+            AddServerLogEntry(Nothing, $"Started the HTTP listener on port {port}", HardwareServerLogEntry.StatusEnum.OK)
         Catch ex As Exception
-            AddServerLogEntry(Nothing, $"Could not start the HTTP listener to listen for HTTP Get commands on port {HARDCORE_SR_PORT}: {ex.Message}", HardwareServerLogEntry.StatusEnum.Error)
+            AddServerLogEntry(Nothing, $"Could not start the HTTP listener to listen for HTTP Get commands on port {port}: {ex.Message}", HardwareServerLogEntry.StatusEnum.Error)
         Finally
             ___BRDebug.ExitMethod2(DebugMode.LongForm, "")
         End Try
@@ -403,7 +411,7 @@ Partial Public NotInheritable Class HardwareServer
         ___BRDebug.EnterMethod2(DebugMode.LongForm, "")
 
         ' Listening on all ports
-        Dim port As Integer = HARDCORE_SR_PORT
+        Dim port As Integer = HttpPort
         Dim bindingUrl As String = $"http://+:{port}/" + String.Format("{0}", ServiceBasePathv6) + "/"
 
         Try
@@ -411,9 +419,9 @@ Partial Public NotInheritable Class HardwareServer
             ' admin privileges. You will have to register it using a command utility "netsh http add urlacl url=http://+:9180/Hardware/ user=Everyone"
             _WebAppHostv6 = Microsoft.Owin.Hosting.WebApp.Start(Of StartupWebApp)(url:=bindingUrl)
 
-            AddServerLogEntry(Nothing, $"Started the v6 HTTP listener on port {HARDCORE_SR_PORT}", HardwareServerLogEntry.StatusEnum.OK)
+            AddServerLogEntry(Nothing, $"Started the v6 HTTP listener on port {port}", HardwareServerLogEntry.StatusEnum.OK)
         Catch ex As Exception
-            AddServerLogEntry(Nothing, $"Could not start the v6 HTTP listener to listen for HTTP Get commands on port {HARDCORE_SR_PORT}: {ex.Message}", HardwareServerLogEntry.StatusEnum.Error)
+            AddServerLogEntry(Nothing, $"Could not start the v6 HTTP listener to listen for HTTP Get commands on port {port}: {ex.Message}", HardwareServerLogEntry.StatusEnum.Error)
         Finally
             ___BRDebug.ExitMethod2(DebugMode.LongForm, "")
         End Try

@@ -12,6 +12,7 @@ Public NotInheritable Class TestServer
 
     Public ReadOnly Property Server As New HardwareServer()
     Public ReadOnly Property Port As Integer
+    Public ReadOnly Property HttpPort As Integer
     Public ReadOnly Property ProfileFolder As String
     Public ReadOnly Property ConfigFile As String
     Private ReadOnly _Connections As New List(Of Connection)
@@ -23,6 +24,8 @@ Public NotInheritable Class TestServer
         ProfileFolder = Path.Combine(root, "test")
         ConfigFile = Path.Combine(ProfileFolder, "Hardware Service v6", "HardwareService6.xml")
         Port = FreePort()
+        HttpPort = FreePort()
+        Environment.SetEnvironmentVariable("GALDELIO_HTTP_PORT", HttpPort.ToString())
         Directory.CreateDirectory(Path.GetDirectoryName(ConfigFile))
         File.WriteAllText(ConfigFile,
             $"<galdeLio.HardwareService6><tcpPort>{Port}</tcpPort>{extraXml}<devices>{If(devicesXml, "")}</devices></galdeLio.HardwareService6>")

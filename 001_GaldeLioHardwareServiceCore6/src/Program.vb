@@ -2,7 +2,7 @@ Imports System.Threading
 
 ''' <summary>
 ''' The server program: starts the hardware server for the profile named by /profile=NAME
-''' (default profile1) and stops it on Enter, Ctrl+C or when the process is ended.
+''' (default profile1) and stops it on Enter, Ctrl+C, SIGINT or SIGTERM.
 ''' </summary>
 Module Program
 
@@ -20,18 +20,35 @@ Module Program
                                                e.Cancel = True
                                                stopRequested.Set()
                                            End Sub
-        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() stopRequested.Set()
         Dim reader As New Thread(Sub()
                                      ' End of input (no console) leaves the other ways to stop.
                                      If Console.ReadLine() IsNot Nothing Then stopRequested.Set()
                                  End Sub) With {.IsBackground = True}
         reader.Start()
         Console.WriteLine("Press Enter to stop the server")
+        Dim signals = TerminationSignals()
+        For Each signal In signals
+            Dim watcher As New Thread(Sub() If signal.WaitOne() Then stopRequested.Set()) With {.IsBackground = True}
+            watcher.Start()
+        Next
         stopRequested.WaitOne()
 
         server.StopServer()
         server.Dispose()
+        For Each signal In signals
+            signal.Dispose()
+        Next
         Return 0
+    End Function
+
+    ''' <summary>
+    ''' SIGTERM and SIGINT as wait handles where Mono's Mono.Posix is at hand (none elsewhere).
+    ''' </summary>
+    Private Function TerminationSignals() As WaitHandle()
+        Dim signalType = Type.GetType("Mono.Unix.UnixSignal, Mono.Posix, Version=4.0.0.0, Culture=neutral, PublicKeyToken=0738eb9f132ed756")
+        If signalType Is Nothing Then Return {}
+        Dim signumType = signalType.Assembly.GetType("Mono.Unix.Native.Signum")
+        Return {"SIGTERM", "SIGINT"}.Select(Function(name) CType(Activator.CreateInstance(signalType, [Enum].Parse(signumType, name)), WaitHandle)).ToArray()
     End Function
 
 End Module

@@ -4,7 +4,6 @@ Imports System.ServiceModel
 Imports System.IO.Ports
 Imports GaldeLio.HardwareServiceCore6
 Imports GaldeLio.Common6
-Imports GaldeLio.HardCoreClient6
 
 Namespace Hardware6.HardwareConfig
 Partial Public Class frmConfiguration
@@ -257,10 +256,10 @@ Partial Public Class frmConfiguration
 
                 lfrmVNDLineCommand.AllowInsertEncoded = False
 
-                Dim lLineCommand As VNDLineCommand = (From lC In lVNDDevice.LineCommands Where lC.LineIndex = e.RowIndex + 1).FirstOrDefault
+                Dim lLineCommand As VNDLineCommand = (From lC In lVNDDevice.LineCommands Where lC.LineNumber = e.RowIndex + 1).FirstOrDefault
                 ' A line whose time type is NotInitialised has no editable command, so the dialog
                 ' is not shown.
-                If lLineCommand Is Nothing OrElse lLineCommand.TimeType = VNDLineCommand.LineTimeEnum.NotInitialised Then Exit Sub
+                If lLineCommand Is Nothing OrElse lLineCommand.TimeType = VNDLineCommand.LineTimeEnum.Never Then Exit Sub
 
                 lfrmVNDLineCommand.txtEdit.Text = lLineCommand.OnCommand
                 lfrmVNDLineCommand.txtEdit.SelectionStart = lfrmVNDLineCommand.txtEdit.Text.Length
@@ -287,8 +286,8 @@ Partial Public Class frmConfiguration
 
                 lfrmVNDLineCommand.AllowInsertEncoded = False
 
-                Dim lLineCommand As VNDLineCommand = (From lC In lVNDDevice.LineCommands Where lC.LineIndex = e.RowIndex + 1).FirstOrDefault
-                If lLineCommand Is Nothing OrElse lLineCommand.TimeType = VNDLineCommand.LineTimeEnum.NotInitialised Then Exit Sub
+                Dim lLineCommand As VNDLineCommand = (From lC In lVNDDevice.LineCommands Where lC.LineNumber = e.RowIndex + 1).FirstOrDefault
+                If lLineCommand Is Nothing OrElse lLineCommand.TimeType = VNDLineCommand.LineTimeEnum.Never Then Exit Sub
 
                 lfrmVNDLineCommand.txtEdit.Text = lLineCommand.OffCommand
                 lfrmVNDLineCommand.txtEdit.SelectionStart = lfrmVNDLineCommand.txtEdit.Text.Length
@@ -474,13 +473,11 @@ Partial Public Class frmConfiguration
         'change from input to output on line click
         If e.ColumnIndex = 1 Then
             With mCurrentDevice
-                ' Only DTE232, Callisto and XKeys JogIO devices allow line direction to be
-                ' changed. Double-clicking the Type column does nothing for other devices.
-                If Not (.Type = HardwareDeviceTypeEnum.DTE232 OrElse
-                    .Type = HardwareDeviceTypeEnum.Callisto OrElse
-                    (.Type = HardwareDeviceTypeEnum.XKeys AndAlso
+                ' Only XKeys GPIO devices allow line direction to be changed. Double-clicking
+                ' the Type column does nothing for other devices.
+                If Not ((.Type = HardwareDeviceTypeEnum.XKeys AndAlso
                     TypeOf mCurrentDevice Is XKeysDevice AndAlso
-                    DirectCast(mCurrentDevice, XKeysDevice).XKeysDeviceType = XKeysApi.XKeysDeviceTypeEnum.XKeysJogIO)) Then Exit Sub
+                    DirectCast(mCurrentDevice, XKeysDevice).XKeysDeviceType = XKeysApi.XKeysDeviceTypeEnum.GPIO)) Then Exit Sub
             End With
         End If
 
@@ -504,29 +501,6 @@ Partial Public Class frmConfiguration
                             loLine.LineType = HardwareLineTypeEnum.Input
                             leType = HardwareLineTypeEnum.Input
                         End If
-                        If mCurrentDevice.Type = HardwareDeviceTypeEnum.DTE232 Then
-                            Dim liStart, liEnd As Integer
-                            If liLineNo <= 8 Then
-                                liStart = 1
-                                liEnd = 8
-                            ElseIf liLineNo <= 16 Then
-                                liStart = 9
-                                liEnd = 16
-                            ElseIf liLineNo <= 24 Then
-                                liStart = 17
-                                liEnd = 24
-                            End If
-                            With mCurrentDevice
-                                For Each loSharedLine As Line In .Lines
-                                    If loSharedLine.LineIndex >= liStart AndAlso loSharedLine.LineIndex <= liEnd Then
-                                        ' This assumes grid row n-1 shows line n, which holds when
-                                        ' rows are filled in line order.
-                                        Me.grdMain.Rows(loSharedLine.LineIndex - 1).Cells(e.ColumnIndex).Value = If(leType = HardwareLineTypeEnum.Input, "Input", "Output")
-                                        loSharedLine.LineType = leType
-                                    End If
-                                Next loSharedLine
-                            End With
-                        End If
                         BeenEdited = True
                         ' Only the first line with a matching index is changed.
                         Exit For
@@ -547,7 +521,7 @@ Partial Public Class frmConfiguration
     End Sub
 
     ''' <summary>
-    ''' Any value other than the three listed returns an empty string.
+    ''' Any value other than the two listed returns an empty string.
     ''' </summary>
     Private Function GetLineTypeDescription(ByVal LineType As HardwareLineTypeEnum) As String
         Select Case LineType
@@ -555,8 +529,6 @@ Partial Public Class frmConfiguration
                 Return "Input"
             Case HardwareLineTypeEnum.Output
                 Return "Output"
-            Case HardwareLineTypeEnum.InputOutput
-                Return "InputOutput"
             Case Else
                 Return String.Empty
         End Select
@@ -576,7 +548,7 @@ Partial Public Class frmConfiguration
                     Me.SetAdvancedMatchLineColours()
                     Dim lLineIndex As Integer = i
                     ' If several commands share a line index, only the first one is shown.
-                    Dim lLineCommand As VNDLineCommand = (From lC In lVNDDevice.LineCommands Where lC.LineIndex = lLineIndex + 1).Take(1).FirstOrDefault
+                    Dim lLineCommand As VNDLineCommand = (From lC In lVNDDevice.LineCommands Where lC.LineNumber = lLineIndex + 1).Take(1).FirstOrDefault
                     If lLineCommand Is Nothing Then
                         .Cells(7).Value = ""
                         .Cells(8).Value = ""

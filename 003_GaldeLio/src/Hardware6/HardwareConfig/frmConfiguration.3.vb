@@ -92,8 +92,8 @@ Namespace Hardware6.HardwareConfig
 
                 End With
 
-                grdMain.Columns(3).Visible = (device.Type) <> HardwareDeviceTypeEnum.VirtualNetworkDevice
-                lblActiveLowDesc.Visible = (device.Type) <> HardwareDeviceTypeEnum.VirtualNetworkDevice
+                grdMain.Columns(3).Visible = (device.Type) <> HardwareDeviceTypeEnum.VirtualNetwork
+                lblActiveLowDesc.Visible = (device.Type) <> HardwareDeviceTypeEnum.VirtualNetwork
 
                 ' Each panel is placed 8 pixels below the description box, and the grid label 12
                 ' pixels below the panel. For example, a box with Top 40 and Height 20 gives a
@@ -106,7 +106,7 @@ Namespace Hardware6.HardwareConfig
 
                 Select Case device.Type
 
-                    Case HardwareDeviceTypeEnum.VirtualNetworkDevice
+                    Case HardwareDeviceTypeEnum.VirtualNetwork
                         Dim VND As VirtualNetworkDevice
 
                         ' Bring the frame onto screen and show it...
@@ -167,7 +167,7 @@ Namespace Hardware6.HardwareConfig
                         '-------------------------------------------------------------------------------------------------
 
 
-                    Case HardwareDeviceTypeEnum.RS232Device
+                    Case HardwareDeviceTypeEnum.RS232
                         Dim rs232 As RS232Device
 
                         ' Bring the frame onto screen and show it...
@@ -187,7 +187,7 @@ Namespace Hardware6.HardwareConfig
                         cboRS232SerialPort.SelectedItem = rs232.PortName
                         ShowTextMatchModeColumns(False)
 
-                    Case HardwareDeviceTypeEnum.BMCMUSBDevice
+                    Case HardwareDeviceTypeEnum.BmcmUsbPio
                         Dim bmcm As BmcmUsbPioDevice
 
                         ' Bring the frame onto screen and show it...
@@ -205,7 +205,7 @@ Namespace Hardware6.HardwareConfig
                         txtBMCMDeviceIdOrSerial.Text = bmcm.DeviceIdOrSerial
                         ShowTextMatchModeColumns(False)
 
-                    Case HardwareDeviceTypeEnum.USBDevice
+                    Case HardwareDeviceTypeEnum.KMTronic
                         Dim km As KMTronicDevice
 
                         ' Bring the frame onto screen and show it...
@@ -220,7 +220,7 @@ Namespace Hardware6.HardwareConfig
                         km = TryCast(device, KMTronicDevice)
                         ' Only LanUdp shows the UDP panel. Every other KMTronic type shows the USB
                         ' panel.
-                        If km.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.LanUdp Then
+                        If km.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.LAN Then
                             optKMUDP.Checked = True
                             pnlKMUDP.Visible = True
                             pnlKMUSB.Visible = False
@@ -238,7 +238,7 @@ Namespace Hardware6.HardwareConfig
 
                         ShowTextMatchModeColumns(False)
 
-                    Case HardwareDeviceTypeEnum.SendAEQVirtualGPIDevice
+                    Case HardwareDeviceTypeEnum.AeqSendGpi
                         Dim aeqGpo As SendAEQVirtualGPI
 
                         tabConfigHidden.Controls.Remove(pnlAeqGpo)
@@ -252,10 +252,6 @@ Namespace Hardware6.HardwareConfig
                         aeqGpo = TryCast(device, SendAEQVirtualGPI)
                         txtAeqGpoIpAddress.Text = aeqGpo.IPAddress
                         ShowTextMatchModeColumns(False)
-
-                    ' DigiDevice runs no statements, so no panel is moved and lblLineConfig stays
-                    ' where it was.
-                    Case HardwareDeviceTypeEnum.DigiDevice
 
                     ' The panels go back to the form itself and are hidden there. pnlBrSwitcher is
                     ' only hidden and keeps its parent.
@@ -311,8 +307,8 @@ Namespace Hardware6.HardwareConfig
                 End If
 
 
-                ' Status monitoring is requested only for a device marked Available.
-                If device.Availability = AvailabilityEnum.Available Then
+                ' Status monitoring is requested only for a device marked Enabled.
+                If device.Availability = DeviceBase.AvailabilityEnum.Enabled Then
                     ' Subscribe to device status
                     mClient.SubscribeToMonitoring()
                 End If
@@ -573,7 +569,7 @@ Namespace Hardware6.HardwareConfig
                 ' tree. Both AEQ types use image 9.
                 Select Case dev.Type
 
-                    Case HardwareDeviceTypeEnum.DAQNaviAnalogIn
+                    Case HardwareDeviceTypeEnum.AdvantechDAQNavi
                         deviceIconKey = 0
                         devTree = iconDaqNavi
 
@@ -581,31 +577,31 @@ Namespace Hardware6.HardwareConfig
                         deviceIconKey = 1
                         devTree = iconSerial
 
-                    Case HardwareDeviceTypeEnum.VirtualNetworkDevice
+                    Case HardwareDeviceTypeEnum.VirtualNetwork
                         deviceIconKey = 4
                         devTree = iconNetwork
 
-                    Case HardwareDeviceTypeEnum.RS232Device
+                    Case HardwareDeviceTypeEnum.RS232
                         deviceIconKey = 5
                         devTree = iconTextClipboard
 
-                    Case HardwareDeviceTypeEnum.BMCMUSBDevice
+                    Case HardwareDeviceTypeEnum.BmcmUsbPio
                         deviceIconKey = 6
                         devTree = iconBMCM
 
-                    Case HardwareDeviceTypeEnum.USBDevice
+                    Case HardwareDeviceTypeEnum.KMTronic
                         deviceIconKey = 7
                         devTree = iconKMTronic
 
-                    Case HardwareDeviceTypeEnum.SendAEQVirtualGPIDevice
+                    Case HardwareDeviceTypeEnum.AeqSendGpi
                         deviceIconKey = 9
                         devTree = iconAeqGpi
 
-                    Case HardwareDeviceTypeEnum.ReceiveFromAEQVirtualGPIODevice
+                    Case HardwareDeviceTypeEnum.AeqReceiveGpo
                         deviceIconKey = 9
                         devTree = iconAeqGpo
 
-                    Case HardwareDeviceTypeEnum.XKeysDevice
+                    Case HardwareDeviceTypeEnum.XKeys
                         deviceIconKey = Icon_XKeys
                         devTree = iconXKeys
 
@@ -726,12 +722,12 @@ Namespace Hardware6.HardwareConfig
 
                 mCurrentDevice = currentDevice
 
-                ' Only Available shows as checked, so Disabled and Unavailable both show
-                ' unchecked. The box cannot be changed for an Unavailable device. Setting Checked
+                ' Only Enabled shows as checked, so Disabled and Missing both show
+                ' unchecked. The box cannot be changed for a Missing device. Setting Checked
                 ' raises chkEnabled_CheckedChanged whenever the value changes.
-                enableState = mCurrentDevice.Availability = AvailabilityEnum.Available
+                enableState = mCurrentDevice.Availability = DeviceBase.AvailabilityEnum.Enabled
                 chkEnabled.Visible = True
-                chkEnabled.Enabled = (mCurrentDevice.Availability <> AvailabilityEnum.Unavailable)
+                chkEnabled.Enabled = (mCurrentDevice.Availability <> DeviceBase.AvailabilityEnum.Missing)
                 chkEnabled.Checked = enableState
 
             Else
@@ -795,22 +791,22 @@ Namespace Hardware6.HardwareConfig
 
                 End With
 
-                lblActiveLowDesc.Visible = .Equals(True) AndAlso .Equals((mCurrentDevice.Type) <> HardwareDeviceTypeEnum.VirtualNetworkDevice)
+                lblActiveLowDesc.Visible = .Equals(True) AndAlso .Equals((mCurrentDevice.Type) <> HardwareDeviceTypeEnum.VirtualNetwork)
                 lblNoDeviceSelected.Visible = False
 
                 ' With bEnabled True, .Equals(condition) is just the condition, so a panel shows
                 ' only when the frame is enabled and the device type matches.
-                pnlNetworkDevice.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.VirtualNetworkDevice)
+                pnlNetworkDevice.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.VirtualNetwork)
 
-                pnlBMCMUSBPIODevice.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.BMCMUSBDevice)
+                pnlBMCMUSBPIODevice.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.BmcmUsbPio)
 
-                pnlKMTronicDevice.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.USBDevice)
+                pnlKMTronicDevice.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.KMTronic)
 
-                pnlRS232.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.RS232Device)
+                pnlRS232.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.RS232)
 
-                pnlAeqGpo.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.SendAEQVirtualGPIDevice)
+                pnlAeqGpo.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.AeqSendGpi)
 
-                cmdDAQInfo.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.DAQNaviAnalogIn)
+                cmdDAQInfo.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.AdvantechDAQNavi)
                 cmdLoadPreset.Enabled = .Equals(True)
                 cmdSavePreset.Enabled = .Equals(True)
 
@@ -819,7 +815,7 @@ Namespace Hardware6.HardwareConfig
         End Sub
 
         ''' <summary>
-        ''' Availability moves only between Available and Disabled, and an Unavailable device keeps
+        ''' Availability moves only between Enabled and Disabled, and a Missing device keeps
         ''' its state. The tree text is rebuilt so it shows the new state.
         ''' </summary>
         Private Sub chkEnabled_CheckedChanged(sender As Object, e As EventArgs) Handles chkEnabled.CheckedChanged
@@ -828,9 +824,9 @@ Namespace Hardware6.HardwareConfig
 
             If currentDevice IsNot Nothing Then
 
-                ' Unavailable device cannot be enabled / disabled...
-                If Not currentDevice.Availability = AvailabilityEnum.Unavailable Then
-                    currentDevice.Availability = If(chkEnabled.Checked, AvailabilityEnum.Available, AvailabilityEnum.Disabled)
+                ' Missing device cannot be enabled / disabled...
+                If Not currentDevice.Availability = DeviceBase.AvailabilityEnum.Missing Then
+                    currentDevice.Availability = If(chkEnabled.Checked, DeviceBase.AvailabilityEnum.Enabled, DeviceBase.AvailabilityEnum.Disabled)
                 End If
 
                 SetTreeNodeText(tvwHardware.SelectedNode)
@@ -839,7 +835,7 @@ Namespace Hardware6.HardwareConfig
 
             ShowDeviceDetails(currentDevice)
 
-            Dim enableState As Boolean = currentDevice.Availability = AvailabilityEnum.Available
+            Dim enableState As Boolean = currentDevice.Availability = DeviceBase.AvailabilityEnum.Enabled
             ShowDeviceFrame(enableState)
 
             Me.BeenEdited = True

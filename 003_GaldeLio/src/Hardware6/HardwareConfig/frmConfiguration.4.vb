@@ -3,7 +3,6 @@ Imports System.Net
 Imports System.ServiceModel
 Imports GaldeLio.HardwareServiceCore6
 Imports GaldeLio.Common6.PathFinder
-Imports GaldeLio.HardCoreClient6
 Imports GaldeLio.Common6
 
 Namespace Hardware6.HardwareConfig
@@ -22,18 +21,18 @@ Partial Public Class frmConfiguration
                 Case HardwareDeviceTypeEnum.RS232
                     Text &= " (" & CType(OnAirDevice, RS232Device).PortName & ")"
 
-                Case HardwareDeviceTypeEnum.KMTronicSwitches
+                Case HardwareDeviceTypeEnum.KMTronic
                     Dim KMDevice = DirectCast(OnAirDevice, KMTronicDevice)
-                    If KMDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.UDP Then
+                    If KMDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.LAN Then
                         Text &= " (UDP: " & KMDevice.LanIPAddress & ")"
                     Else
                         Text &= " (USB: " & KMDevice.PortName & ")"
                     End If
 
-                Case HardwareDeviceTypeEnum.BMCM_USBPIO
+                Case HardwareDeviceTypeEnum.BmcmUsbPio
                     Text &= " (ID: " & OnAirDevice.DeviceHandle & ")"
 
-                Case HardwareDeviceTypeEnum.AEQVirtualGPI
+                Case HardwareDeviceTypeEnum.AeqSendGpi
                     Text &= " (" & CType(OnAirDevice, SendAEQVirtualGPI).IPAddress & ")"
 
             End Select
@@ -42,13 +41,13 @@ Partial Public Class frmConfiguration
             ' Text is set before the availability suffix, so a Broken device reads as its
             ' description, the port or address, then " (Missing)".
             Select Case OnAirDevice.Availability
-                Case AvailabilityEnum.Disabled
+                Case DeviceBase.AvailabilityEnum.Disabled
                     Node.ForeColor = Color.Gray
 
-                Case AvailabilityEnum.Enabled
+                Case DeviceBase.AvailabilityEnum.Enabled
                     Node.ForeColor = Color.Black
 
-                Case AvailabilityEnum.Broken
+                Case DeviceBase.AvailabilityEnum.Missing
                     Node.ForeColor = Color.Red
                     Node.Text &= " (Missing)"
 
@@ -251,10 +250,10 @@ Partial Public Class frmConfiguration
             Next
 
             '--- Check that we have actually made changes ---
-            If mCurrentDevice.Availability <> AvailabilityEnum.Enabled Then Return True
+            If mCurrentDevice.Availability <> DeviceBase.AvailabilityEnum.Enabled Then Return True
 
             '--- Save virtual network device changes ---
-            If mCurrentDevice.Type = HardwareDeviceTypeEnum.VirtualNetworkDevice Then
+            If mCurrentDevice.Type = HardwareDeviceTypeEnum.VirtualNetwork Then
                 Dim dev As VirtualNetworkDevice = DirectCast(mCurrentDevice, VirtualNetworkDevice)
 
                 Dim tcpIPAddress As IPAddress = Nothing
@@ -318,7 +317,7 @@ Partial Public Class frmConfiguration
                 ' Only other virtual network devices are compared. This device is excluded by
                 ' DeviceReference.
                 Dim usingPort = From f In mCurrentConfig.Devices
-                                Where f.DeviceReference <> dev.DeviceReference AndAlso f.Type = HardwareDeviceTypeEnum.VirtualNetworkDevice
+                                Where f.DeviceReference <> dev.DeviceReference AndAlso f.Type = HardwareDeviceTypeEnum.VirtualNetwork
                 If usingPort.Count <> 0 Then
                     ' Each match is cast to VirtualNetworkDevice, so the Type value must agree
                     ' with the object's class.
@@ -347,9 +346,9 @@ Partial Public Class frmConfiguration
                     txtVNDComPortSettings.Text = "9600,8,0,1"
                 End If
 
-                ' Only SimpleMatch requires the {0} line-number placeholder. Other match modes are
+                ' Only Single requires the {0} line-number placeholder. Other match modes are
                 ' not checked.
-                If dev.StringMatchMode = VirtualNetworkDevice.StringMatchEnum.SimpleMatch Then
+                If dev.StringMatchMode = VirtualNetworkDevice.StringMatchEnum.Single Then
                     If Not txtLineOnExpression.Text.Contains("{0}") Then
                         ShowError("The Line on expression must contain the text {0} as the placeholder for the line number.", txtLineOnExpression)
                         Return False
@@ -359,11 +358,6 @@ Partial Public Class frmConfiguration
                         ShowError("The Line off expression must contain the text {0} as the placeholder for the line number.", txtLineOffExpression)
                         Return False
                     End If
-                Else
-                    Select Case dev.StringMatchMode
-                        Case VirtualNetworkDevice.StringMatchEnum.RegularExpression
-                        Case VirtualNetworkDevice.StringMatchEnum.NotUsed
-                    End Select
                 End If
 
                 ' These fields are copied only after every check above has passed, so a rejected
@@ -409,12 +403,12 @@ Partial Public Class frmConfiguration
                 End Try
 
                 '*** Save BMCM Device Changes ***
-            ElseIf mCurrentDevice.Type = HardwareDeviceTypeEnum.BmcmUsbPioDevice Then
+            ElseIf mCurrentDevice.Type = HardwareDeviceTypeEnum.BmcmUsbPio Then
                 Dim ThisDevice As BmcmUsbPioDevice = TryCast(mCurrentDevice, BmcmUsbPioDevice)
                 ThisDevice.DeviceIdOrSerial = txtBMCMDeviceIdOrSerial.Text
 
                 '*** Save AEQ GPIO
-            ElseIf mCurrentDevice.Type = HardwareDeviceTypeEnum.AEQVirtualGPI Then
+            ElseIf mCurrentDevice.Type = HardwareDeviceTypeEnum.AeqSendGpi Then
                 Dim ThisDevice As SendAEQVirtualGPI = TryCast(mCurrentDevice, SendAEQVirtualGPI)
                 Dim PropertyIPAddress As IPAddress = Nothing
                 If Not IPAddress.TryParse(txtAeqGpoIpAddress.Text, PropertyIPAddress) Then
@@ -424,11 +418,11 @@ Partial Public Class frmConfiguration
                 ThisDevice.IPAddress = txtAeqGpoIpAddress.Text
 
                 '*** Save KMTronic Device ***
-            ElseIf mCurrentDevice.Type = HardwareDeviceTypeEnum.KMTronicSwitches Then
+            ElseIf mCurrentDevice.Type = HardwareDeviceTypeEnum.KMTronic Then
                 Dim ThisDevice As KMTronicDevice = CType(mCurrentDevice, KMTronicDevice)
                 ' Validation follows the type already stored on the device. The type chosen with
                 ' optKMUDP is stored only at the end of this block.
-                If ThisDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.USBSerial Then
+                If ThisDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.USB Then
                     '---Validate Properties if USB---
                     If String.IsNullOrWhiteSpace(CStr(cboKMTronicSerialPort.SelectedItem)) Then
                         ShowError("The COM Port is not valid.", cboKMTronicSerialPort)
@@ -468,7 +462,7 @@ Partial Public Class frmConfiguration
                 ThisDevice.LanIPAddress = txtKMUDPaddress.Text
                 ThisDevice.LanUdpDestinationPort = CInt(txtKMUDPDestinationPort.Text)
                 ThisDevice.LanUdpSourcePort = CInt(txtKMUDPSourcePort.Text)
-                ThisDevice.KMTronicDeviceType = If(optKMUDP.Checked, KMTronicDevice.DeviceTypeEnum.UDP, KMTronicDevice.DeviceTypeEnum.USBSerial)
+                ThisDevice.KMTronicDeviceType = If(optKMUDP.Checked, KMTronicDevice.DeviceTypeEnum.LAN, KMTronicDevice.DeviceTypeEnum.USB)
             End If
 
             ' Refreshes the node so a new description, port or address shows in the tree.
@@ -580,16 +574,12 @@ Partial Public Class frmConfiguration
             If oEvent.ServiceDeviceIndex = mLocalDevice.DeviceReference Then
                 '--- Our device changed, show this ---
                 Dim newCellColor As Color = Color.Empty
-                ' Only Selected and Available change the colour. Activity, Warning and Fault leave
-                ' the cell as it was.
+                ' Only Set and Clear change the colour. Other states leave the cell as it was.
                 Select Case CType(oEvent.NewState, HardwareLineStateEnum)
-                    Case HardwareLineStateEnum.Selected
+                    Case HardwareLineStateEnum.Set
                         newCellColor = Color.Green
-                    Case HardwareLineStateEnum.Available
+                    Case HardwareLineStateEnum.Clear
                         newCellColor = Color.LightGray
-                    Case HardwareLineStateEnum.Activity
-                    Case HardwareLineStateEnum.Warning
-                    Case HardwareLineStateEnum.Fault
                 End Select
                 If Not newCellColor.Equals(Color.Empty) Then
                     grdMain.Rows(oEvent.DeviceLineIndex).Cells(0).Style.BackColor = newCellColor

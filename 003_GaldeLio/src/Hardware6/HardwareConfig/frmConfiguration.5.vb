@@ -26,7 +26,7 @@ Partial Public Class frmConfiguration
                 ' A type not listed here, such as ReceiveAEQVirtualGPIDevice, never sets
                 ' configDevice, so the function returns Nothing for it.
                 Select Case realDevice.Type
-                    Case HardwareDeviceTypeEnum.JoystickDevice
+                    Case HardwareDeviceTypeEnum.Joystick
                         Dim ajDev As JoystickDevice = CType(aResult, JoystickDevice)
                         If ajDev.DeviceHandle = realDevice.DeviceHandle Then
                             configDevice = ajDev
@@ -34,19 +34,19 @@ Partial Public Class frmConfiguration
                             ' first match in Devices order wins.
                             Exit For
                         End If
-                    Case HardwareDeviceTypeEnum.DAQNaviDevice
+                    Case HardwareDeviceTypeEnum.AdvantechDAQNavi
                         Dim adnDev As DAQNaviDevice = CType(aResult, DAQNaviDevice)
                         If adnDev.DeviceHandle = realDevice.DeviceHandle Then
                             configDevice = adnDev
                             Exit For
                         End If
-                    Case HardwareDeviceTypeEnum.BMCMUsbPio
+                    Case HardwareDeviceTypeEnum.BmcmUsbPio
                         Dim abcmDev As BmcmUsbPioDevice = CType(aResult, BmcmUsbPioDevice)
                         If abcmDev.DeviceHandle = realDevice.DeviceHandle Then
                             configDevice = abcmDev
                             Exit For
                         End If
-                    Case HardwareDeviceTypeEnum.SerialPortDevice
+                    Case HardwareDeviceTypeEnum.RS232
                         Dim wantedPortName As String
                         wantedPortName = CType(realDevice, RS232Device).PortName
                         Dim aserialDev As RS232Device = CType(aResult, RS232Device)
@@ -54,19 +54,19 @@ Partial Public Class frmConfiguration
                             configDevice = aserialDev
                             Exit For
                         End If
-                    Case HardwareDeviceTypeEnum.VirtualNetworkDevice
+                    Case HardwareDeviceTypeEnum.VirtualNetwork
                         Dim anetDev As VirtualNetworkDevice = CType(aResult, VirtualNetworkDevice)
                         If anetDev.DeviceHandle = realDevice.DeviceHandle Then
                             configDevice = anetDev
                             Exit For
                         End If
-                    Case HardwareDeviceTypeEnum.KMTronicDevice
+                    Case HardwareDeviceTypeEnum.KMTronic
                         Dim amcsDev As KMTronicDevice = CType(aResult, KMTronicDevice)
                         If amcsDev.DeviceHandle = realDevice.DeviceHandle Then
                             configDevice = amcsDev
                             Exit For
                         End If
-                    Case HardwareDeviceTypeEnum.SendAEQVirtualGPIDevice
+                    Case HardwareDeviceTypeEnum.AeqSendGpi
                         Dim aOSCDev As SendAEQVirtualGPI = CType(aResult, SendAEQVirtualGPI)
                         Dim realSendVirtualGPIDevice As SendAEQVirtualGPI = CType(realDevice, SendAEQVirtualGPI)
                         If aOSCDev.IPAddress = realSendVirtualGPIDevice.IPAddress Then
@@ -251,12 +251,12 @@ Partial Public Class frmConfiguration
                 cmsDevice.Show(tvwHardware.PointToScreen(e.Location))
             Else
                 ' Nodes outside the category roots offer only the delete menu, and only for
-                ' devices whose Availability is NoDevice.
+                ' devices whose Availability is Missing.
                 Dim oldDevice As DeviceBase = TryCast(hitInfo.Node.Tag, DeviceBase)
                 If oldDevice IsNot Nothing Then
-                    ' AndAlso means ApplyChangesToCurrent runs only for NoDevice entries, and the
+                    ' AndAlso means ApplyChangesToCurrent runs only for Missing entries, and the
                     ' menu appears only if it returns True.
-                    If oldDevice.Availability = AvailabilityEnum.NoDevice AndAlso ApplyChangesToCurrent() Then
+                    If oldDevice.Availability = DeviceBase.AvailabilityEnum.Missing AndAlso ApplyChangesToCurrent() Then
                         ' The node travels on the menu's Tag so the delete handler knows which
                         ' device to remove.
                         cmsDeleteDevice.Tag = hitInfo.Node
@@ -274,10 +274,10 @@ Partial Public Class frmConfiguration
         Dim anodeDev As TreeNode
         'Find an AEQ GPO root restart config at 900.
         newDevice = New ReceiveAEQVirtualGPO
-        newDevice.Availability = AvailabilityEnum.UserDefined
+        newDevice.Availability = DeviceBase.AvailabilityEnum.Enabled
         ' At most one such device may exist. The check runs before anything is added, so the new
         ' object is simply discarded on refusal.
-        Dim currDevices = From dev As DeviceBase In mCurrentConfig.Devices Where (dev IsNot Nothing) AndAlso dev.Type = HardwareDeviceTypeEnum.ReceiveAEQVirtualGPIDevice
+        Dim currDevices = From dev As DeviceBase In mCurrentConfig.Devices Where (dev IsNot Nothing) AndAlso dev.Type = HardwareDeviceTypeEnum.AeqReceiveGpo
         If currDevices IsNot Nothing AndAlso currDevices.Count > 0 Then
             MsgBox("You can only have one Receive From AEQ Virtual GPI Device.", MsgBoxStyle.Exclamation, My.Application.Info.Title)
             Exit Sub
@@ -306,8 +306,8 @@ Partial Public Class frmConfiguration
 
         'Find an AEQ GPI root restart config at 800
         newDevice = New SendAEQVirtualGPI
-        newDevice.Availability = AvailabilityEnum.UserDefined
-        Dim currDevices = From dev As DeviceBase In mCurrentConfig.Devices Where (dev IsNot Nothing) AndAlso dev.Type = HardwareDeviceTypeEnum.SendAEQVirtualGPIDevice
+        newDevice.Availability = DeviceBase.AvailabilityEnum.Enabled
+        Dim currDevices = From dev As DeviceBase In mCurrentConfig.Devices Where (dev IsNot Nothing) AndAlso dev.Type = HardwareDeviceTypeEnum.AeqSendGpi
         ' References start at 800 and follow the count of existing send devices, e.g. two existing
         ' give 802.
         Dim reference As Integer = 800 + currDevices.Count
@@ -332,12 +332,12 @@ Partial Public Class frmConfiguration
         Dim anodeDev As TreeNode
 
         newDevice = New VirtualNetworkDevice
-        newDevice.Availability = AvailabilityEnum.UserDefined
-        Dim currDevices = From dev As DeviceBase In mCurrentConfig.Devices Where (dev IsNot Nothing) AndAlso dev.Type = HardwareDeviceTypeEnum.VirtualNetworkDevice
+        newDevice.Availability = DeviceBase.AvailabilityEnum.Enabled
+        Dim currDevices = From dev As DeviceBase In mCurrentConfig.Devices Where (dev IsNot Nothing) AndAlso dev.Type = HardwareDeviceTypeEnum.VirtualNetwork
         Dim lastDeviceHandle As Int64 = 0
         ' Find a unique device handle
 
-        For Each aVNDev In (From adev As DeviceBase In mCurrentConfig.Devices Where adev.Type = HardwareDeviceTypeEnum.VirtualNetworkDevice)
+        For Each aVNDev In (From adev As DeviceBase In mCurrentConfig.Devices Where adev.Type = HardwareDeviceTypeEnum.VirtualNetwork)
             ' New handle is one above the highest network handle, so the first device gets 1.
             If aVNDev.DeviceHandle > lastDeviceHandle Then
                 lastDeviceHandle = aVNDev.DeviceHandle
@@ -350,7 +350,7 @@ Partial Public Class frmConfiguration
         Dim lastUdpPort As Integer = 19999
         Dim lastDeviceReference As Integer = 299
         For Each aDevBase As DeviceBase In mCurrentConfig.Devices
-            If aDevBase.Type = HardwareDeviceTypeEnum.VirtualNetworkDevice Then
+            If aDevBase.Type = HardwareDeviceTypeEnum.VirtualNetwork Then
                 If aDevBase.DeviceReference > lastDeviceReference Then
                     lastDeviceReference = aDevBase.DeviceReference
                 End If
@@ -401,12 +401,12 @@ Partial Public Class frmConfiguration
         Dim anodeDev As TreeNode
 
         newDevice = New RS232Device
-        newDevice.Availability = AvailabilityEnum.UserDefined
-        Dim currDevices = From dev As DeviceBase In mCurrentConfig.Devices Where (dev IsNot Nothing) AndAlso dev.Type = HardwareDeviceTypeEnum.SerialPortDevice
+        newDevice.Availability = DeviceBase.AvailabilityEnum.Enabled
+        Dim currDevices = From dev As DeviceBase In mCurrentConfig.Devices Where (dev IsNot Nothing) AndAlso dev.Type = HardwareDeviceTypeEnum.RS232
         Dim lastDeviceHandle As Int64 = 0
         ' Find a unique device handle
 
-        For Each aRS232Dev In (From adev As DeviceBase In mCurrentConfig.Devices Where adev.Type = HardwareDeviceTypeEnum.SerialPortDevice)
+        For Each aRS232Dev In (From adev As DeviceBase In mCurrentConfig.Devices Where adev.Type = HardwareDeviceTypeEnum.RS232)
             ' Handles are unique only among serial devices. The first serial device gets handle 1.
             If aRS232Dev.DeviceHandle > lastDeviceHandle Then
                 lastDeviceHandle = aRS232Dev.DeviceHandle
@@ -416,7 +416,7 @@ Partial Public Class frmConfiguration
 
         ' Serial references start at 400, one above this floor.
         Dim lastDeviceReference As Integer = 399
-        For Each aDevBase As DeviceBase In (From device As DeviceBase In mCurrentConfig.Devices Where (device IsNot Nothing) AndAlso device.Type = HardwareDeviceTypeEnum.SerialPortDevice)
+        For Each aDevBase As DeviceBase In (From device As DeviceBase In mCurrentConfig.Devices Where (device IsNot Nothing) AndAlso device.Type = HardwareDeviceTypeEnum.RS232)
             If aDevBase.DeviceReference > lastDeviceReference Then
                 lastDeviceReference = aDevBase.DeviceReference
             End If
@@ -446,12 +446,12 @@ Partial Public Class frmConfiguration
         Dim anodeDev As TreeNode
 
         newDevice = New KMTronicDevice
-        newDevice.Availability = AvailabilityEnum.UserDefined
-        Dim currDevices = From dev As DeviceBase In mCurrentConfig.Devices Where (dev IsNot Nothing) AndAlso dev.Type = HardwareDeviceTypeEnum.KMTronicDevice
+        newDevice.Availability = DeviceBase.AvailabilityEnum.Enabled
+        Dim currDevices = From dev As DeviceBase In mCurrentConfig.Devices Where (dev IsNot Nothing) AndAlso dev.Type = HardwareDeviceTypeEnum.KMTronic
         Dim lastDeviceHandle As Int64 = 0
         ' Find a unique device handle
 
-        For Each aKmtronicDev In (From adev As DeviceBase In mCurrentConfig.Devices Where adev.Type = HardwareDeviceTypeEnum.KMTronicDevice)
+        For Each aKmtronicDev In (From adev As DeviceBase In mCurrentConfig.Devices Where adev.Type = HardwareDeviceTypeEnum.KMTronic)
             ' Handles are unique only among KMTronic devices. The first one gets handle 1.
             If aKmtronicDev.DeviceHandle > lastDeviceHandle Then
                 lastDeviceHandle = aKmtronicDev.DeviceHandle
@@ -461,7 +461,7 @@ Partial Public Class frmConfiguration
 
         ' KMTronic references start at 500, one above this floor.
         Dim lastDeviceReference As Integer = 499
-        For Each aDevBase As DeviceBase In (From device As DeviceBase In mCurrentConfig.Devices Where (device IsNot Nothing) AndAlso device.Type = HardwareDeviceTypeEnum.KMTronicDevice)
+        For Each aDevBase As DeviceBase In (From device As DeviceBase In mCurrentConfig.Devices Where (device IsNot Nothing) AndAlso device.Type = HardwareDeviceTypeEnum.KMTronic)
             If aDevBase.DeviceReference > lastDeviceReference Then
                 lastDeviceReference = aDevBase.DeviceReference
             End If

@@ -7,7 +7,6 @@ Imports GaldeLio.Hardware6.Common
 Imports GaldeLio.HardwareServiceCore6
 Imports GaldeLio.HardwareServiceCore6.HardwareConstants
 Imports GaldeLio.HardwareServiceCore6.Enums
-Imports GaldeLio.HardCoreClient6
 Imports GaldeLio.CoreInheritance
 
 Namespace Hardware6.HardwareConfig
@@ -15,11 +14,6 @@ Partial Public Class frmConfiguration
     Inherits System.Windows.Forms.Form
     Implements IHardwareCallback
     Implements IMessageFilter
-
-    ''' <summary>
-    ''' Every edit handler sets this to True, and nothing here sets it back to False.
-    ''' </summary>
-    Public property BeenEdited as boolean ' Signify that the config has been changed.
 
     ''' <summary>
     ''' Does nothing, so a configuration pushed by the service does not replace the one being edited
@@ -205,9 +199,9 @@ Partial Public Class frmConfiguration
         If lVirtualDevice Is Nothing Then Exit Sub
 
         'Only delete orphaned devices.
-        If lVirtualDevice.Availability <> AvailabilityEnum.NetworkOrphan Then Exit Sub
+        If lVirtualDevice.Availability <> DeviceBase.AvailabilityEnum.Missing Then Exit Sub
 
-        ' Only reached for devices whose Availability is NetworkOrphan. The default button is No.
+        ' Only reached for devices whose Availability is Missing. The default button is No.
         If MsgBox("Are you sure you want to permanently delete this device configuration ?",
                   MsgBoxStyle.Question Or MsgBoxStyle.YesNo Or MsgBoxStyle.DefaultButton2, My.Application.Info.Title) <> MsgBoxResult.Yes Then
             Exit Sub
@@ -258,11 +252,11 @@ Partial Public Class frmConfiguration
         Dim laKMTronicDevice As KMTronicDevice = CType(mCurrentDevice, KMTronicDevice)
         If laKMTronicDevice IsNot Nothing Then
             If optKMUDP.Checked Then
-                laKMTronicDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.KMUDP
+                laKMTronicDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.LAN
                 pnlKMUDP.Visible = True
                 pnlKMUSB.Visible = False
             Else
-                laKMTronicDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.KMUSB
+                laKMTronicDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.USB
                 pnlKMUDP.Visible = False
                 pnlKMUSB.Visible = True
             End If
@@ -285,7 +279,7 @@ Partial Public Class frmConfiguration
         End If
 
         '3) Make sure the config TCP port is not already assigned to another device.
-        For Each lVirtualDevice As VirtualNetworkDevice In mCurrentConfig.Devices.Where(Function(pDevice) pDevice.ReferenceNo <> deviceReference)
+        For Each lVirtualDevice As VirtualNetworkDevice In mCurrentConfig.Devices.Where(Function(pDevice) pDevice.DeviceReference <> deviceReference)
             If lVirtualDevice.TcpListenEnabled Then
                 If lVirtualDevice.TcpListenPort = port Then
                     Throw New Exception($"TCP Port {port} is already in use by device '{lVirtualDevice.Description}'.")
@@ -300,7 +294,7 @@ Partial Public Class frmConfiguration
     ''' </summary>
     Private Sub CheckUdpPortIsAvailable(deviceReference As Integer, port As Integer)
         '3) Make sure the config UDP port is not already assigned to another device.
-        For Each lVirtualDevice As VirtualNetworkDevice In mCurrentConfig.Devices.Where(Function(pDevice) pDevice.ReferenceNo <> deviceReference)
+        For Each lVirtualDevice As VirtualNetworkDevice In mCurrentConfig.Devices.Where(Function(pDevice) pDevice.DeviceReference <> deviceReference)
             If lVirtualDevice.UdpListenEnabled Then
                 If lVirtualDevice.UdpListenPort = port Then
                     Throw New Exception($"UDP Port {port} is already in use by device '{lVirtualDevice.Description}'.")
@@ -549,7 +543,7 @@ if (Context.State == HardwareLineStateEnum.Set)
         For row = 0 To mCurrentDevice.Lines.Count - 1
             Dim lineId As Integer = row + 1
             Dim vndCmd As VNDLineCommand = vnd.LineCommands.Where(Function(cmd) cmd.LineNumber = lineId).FirstOrDefault()
-            If vndCmd Is Nothing OrElse vndCmd.TimeType = VNDLineCommand.LineTimeEnum.None Then
+            If vndCmd Is Nothing OrElse vndCmd.TimeType = VNDLineCommand.LineTimeEnum.Never Then
                 grdMain.Rows(row).Cells(1).Style.BackColor = Color.FromArgb(255, Color.FromArgb(255, 224, 224, 224))
                 grdMain.Rows(row).Cells(7).Style.BackColor = Color.FromArgb(255, Color.FromArgb(255, 224, 224, 224))
                 grdMain.Rows(row).Cells(8).Style.BackColor = Color.FromArgb(255, Color.FromArgb(255, 224, 224, 224))

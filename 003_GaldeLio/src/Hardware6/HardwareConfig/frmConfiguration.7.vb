@@ -14,7 +14,6 @@ Partial Public Class frmConfiguration
     Implements GaldeLio.HardwareServiceCore6.IHardwareCallback, IMessageFilter
 
     Private Const WM_MOUSEWHEEL As Integer = &H20A
-    Private Const Icon_XKeys As Integer = &HA
 
     Private Sub cmdLoadPreset_Click(sender As Object, e As EventArgs) Handles cmdLoadPreset.Click
         Dim strFilePath As String = ""
@@ -97,23 +96,23 @@ Partial Public Class frmConfiguration
             Try
                 'Restore the current device
                 Select Case mCurrentDevice.Type
-                    Case HardwareDeviceTypeEnum.DaqNaviDevice
+                    Case HardwareDeviceTypeEnum.AdvantechDAQNavi
                         mCurrentDevice = JsonConvert.DeserializeObject(Of DAQNaviDevice)(strCurrentDevice)
-                    Case HardwareDeviceTypeEnum.ReceiveAeqVirtualGPO
+                    Case HardwareDeviceTypeEnum.AeqReceiveGpo
                         mCurrentDevice = JsonConvert.DeserializeObject(Of ReceiveAEQVirtualGPO)(strCurrentDevice)
-                    Case HardwareDeviceTypeEnum.SendAeqVirtualGPI
+                    Case HardwareDeviceTypeEnum.AeqSendGpi
                         mCurrentDevice = JsonConvert.DeserializeObject(Of SendAEQVirtualGPI)(strCurrentDevice)
-                    Case HardwareDeviceTypeEnum.BmcmUsbPioDevice
+                    Case HardwareDeviceTypeEnum.BmcmUsbPio
                         mCurrentDevice = JsonConvert.DeserializeObject(Of BmcmUsbPioDevice)(strCurrentDevice)
-                    Case HardwareDeviceTypeEnum.JoystickDevice
+                    Case HardwareDeviceTypeEnum.Joystick
                         mCurrentDevice = JsonConvert.DeserializeObject(Of JoystickDevice)(strCurrentDevice)
-                    Case HardwareDeviceTypeEnum.KMTronicDevice
+                    Case HardwareDeviceTypeEnum.KMTronic
                         mCurrentDevice = JsonConvert.DeserializeObject(Of KMTronicDevice)(strCurrentDevice)
-                    Case HardwareDeviceTypeEnum.Rs232Device
+                    Case HardwareDeviceTypeEnum.RS232
                         mCurrentDevice = JsonConvert.DeserializeObject(Of RS232Device)(strCurrentDevice)
-                    Case HardwareDeviceTypeEnum.VirtualNetworkDevice
+                    Case HardwareDeviceTypeEnum.VirtualNetwork
                         mCurrentDevice = JsonConvert.DeserializeObject(Of VirtualNetworkDevice)(strCurrentDevice)
-                    Case HardwareDeviceTypeEnum.XKeysDevice
+                    Case HardwareDeviceTypeEnum.XKeys
                         mCurrentDevice = JsonConvert.DeserializeObject(Of XKeysDevice)(strCurrentDevice)
                 End Select
             Catch ex2 As Exception
@@ -140,7 +139,7 @@ Partial Public Class frmConfiguration
             With saveDialog
                 .Filter = "Hardware Device Preset Files (*.hwp)|*.hwp|All Files (*.*)|*.*"
                 .FilterIndex = 1
-                .FileName = SanitiseString(mCurrentDevice.Description) & ".hwp"
+                .FileName = SanitiseFilename(mCurrentDevice.Description, "_") & ".hwp"
                 .Title = "Save Preset File"
                 .CheckPathExists = True
                 .AddExtension = True
@@ -283,11 +282,11 @@ Partial Public Class frmConfiguration
         Dim objOutput As DeviceBase = Nothing
         For Each objDevice As DeviceBase In mCurrentConfig.Devices
             Select Case objDevice.Type
-                Case HardwareDeviceTypeEnum.KMTronicDevice
+                Case HardwareDeviceTypeEnum.KMTronic
                     If Not Object.ReferenceEquals(objDevice, mCurrentDevice) Then
                         Dim objTemp As KMTronicDevice = TryCast(objDevice, KMTronicDevice)
                         If objTemp IsNot Nothing Then
-                            If objTemp.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.RS232 Then
+                            If objTemp.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.USB Then
                                 If objTemp.PortName = portName Then
                                     objOutput = objTemp
                                     Exit For
@@ -295,7 +294,7 @@ Partial Public Class frmConfiguration
                             End If
                         End If
                     End If
-                Case HardwareDeviceTypeEnum.Rs232Device
+                Case HardwareDeviceTypeEnum.RS232
                     If Not Object.ReferenceEquals(objDevice, mCurrentDevice) Then
                         Dim objTemp As RS232Device = TryCast(objDevice, RS232Device)
                         If objTemp IsNot Nothing Then
@@ -305,7 +304,7 @@ Partial Public Class frmConfiguration
                             End If
                         End If
                     End If
-                Case HardwareDeviceTypeEnum.VirtualNetworkDevice
+                Case HardwareDeviceTypeEnum.VirtualNetwork
                     If Not Object.ReferenceEquals(objDevice, mCurrentDevice) Then
                         Dim objTemp As VirtualNetworkDevice = TryCast(objDevice, VirtualNetworkDevice)
                         If objTemp IsNot Nothing Then

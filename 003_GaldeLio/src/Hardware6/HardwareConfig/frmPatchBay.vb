@@ -1,7 +1,6 @@
 Imports System.ServiceModel
 Imports GaldeLio.HardwareServiceCore6
-Imports GaldeLio.Common6.Win32.Debugging.BRDebug
-Imports GaldeLio.HardCoreClient6
+Imports GaldeLio.Common6.___BRDebug
 
 Namespace Hardware6.HardwareConfig
 ''' <summary>
@@ -179,7 +178,7 @@ Public Class frmPatchBay
             mConfig = mServer.QueryHardware3
             ' On a failed return code, no rows are added. Exit Sub still runs the Finally block,
             ' so the connection is closed.
-            If mServer.GetPatchBayConfiguration(mPatchBay) <> HardwareReturnCodeEnum.rcOK Then
+            If mServer.GetPatchBayConfiguration(mPatchBay) <> HardwareReturnCodeEnum.OK Then
                 BRDebug.ReportError(" querying the hardware server for the Patch Bay configuration", CType(Nothing, Exception), False)
                 Exit Sub
             End If
@@ -207,7 +206,7 @@ Public Class frmPatchBay
         ' The query is deferred, so Count runs it. Only enabled devices count toward allowing an
         ' add.
         Dim availableDevices = (From d As DeviceBase In mConfig.Devices _
-                                Where d IsNot Nothing AndAlso d.Availability = AvailabilityEnum.Enabled)
+                                Where d IsNot Nothing AndAlso d.Availability = DeviceBase.AvailabilityEnum.Enabled)
 
         If availableDevices Is Nothing OrElse availableDevices.Count = 0 Then
             MsgBox("You cannot add a Patch Bay link as there are no available Devices.", MsgBoxStyle.Exclamation, My.Application.Info.Title)
@@ -271,23 +270,23 @@ Public Class frmPatchBay
         If device1 IsNot Nothing Then
             device1Desc = device1.Description
             Select Case device1.Type
-                Case HardwareDeviceTypeEnum.BRIOGPIO8Channel
+                Case HardwareDeviceTypeEnum.BrSwitcher
                     ' The DirectCast assumes the Type value matches the concrete device class. A
                     ' mismatch throws InvalidCastException.
                     device1Desc &= String.Format(" {0}", DirectCast(device1, BRSwitcherDevice).SerialNumber)
                 Case HardwareDeviceTypeEnum.KMTronic
                     Dim kmTronicDevice = DirectCast(device1, KMTronicDevice)
-                    If kmTronicDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.USBLAN Then
+                    If kmTronicDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.LAN Then
                         device1Desc &= String.Format(" {0}", kmTronicDevice.LanIPAddress)
                     Else
                         device1Desc &= String.Format(" {0}", kmTronicDevice.PortName)
                     End If
             End Select
-            If device1.Availability = AvailabilityEnum.Enabled Then
-                link.Status = PatchBayLink.StatusEnum.Active
+            If device1.Availability = DeviceBase.AvailabilityEnum.Enabled Then
+                link.Status = PatchBayLink.StatusEnum.OK
             Else
                 device1Desc &= " (disabled)"
-                link.Status = PatchBayLink.StatusEnum.Inactive
+                link.Status = PatchBayLink.StatusEnum.Invalid
                 it.ImageIndex += 2
             End If
             line1 = (From l As Line In device1.Lines _
@@ -314,21 +313,21 @@ Public Class frmPatchBay
         If device2 IsNot Nothing Then
             device2Desc = device2.Description
             Select Case device2.Type
-                Case HardwareDeviceTypeEnum.BRIOGPIO8Channel
+                Case HardwareDeviceTypeEnum.BrSwitcher
                     device2Desc &= String.Format(" {0}", DirectCast(device2, BRSwitcherDevice).SerialNumber)
                 Case HardwareDeviceTypeEnum.KMTronic
                     Dim kmTronicDevice = DirectCast(device2, KMTronicDevice)
-                    If kmTronicDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.USBLAN Then
+                    If kmTronicDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.LAN Then
                         device2Desc &= String.Format(" {0}", kmTronicDevice.LanIPAddress)
                     Else
                         device2Desc &= String.Format(" {0}", kmTronicDevice.PortName)
                     End If
             End Select
-            If device2.Availability = AvailabilityEnum.Enabled Then
-                link.Status = PatchBayLink.StatusEnum.Active
+            If device2.Availability = DeviceBase.AvailabilityEnum.Enabled Then
+                link.Status = PatchBayLink.StatusEnum.OK
             Else
                 device2Desc &= " (disabled)"
-                link.Status = PatchBayLink.StatusEnum.Inactive
+                link.Status = PatchBayLink.StatusEnum.Invalid
                 ' The guard stops a second +2 when both devices are disabled. For example, one-way
                 ' gives 0, device 1 raises it to 2, and device 2 leaves it at 2 rather than 4.
                 If it.ImageIndex < 2 Then it.ImageIndex += 2
@@ -371,8 +370,8 @@ Public Class frmPatchBay
             ' The full link set is sent in one call. The form closes only when the call returns
             ' rcOK; on failure it stays open with its changes.
             Dim rc As HardwareReturnCodeEnum = mServer.SetPatchBayConfiguration(mPatchBay)
-            If rc <> HardwareReturnCodeEnum.rcOK Then
-                BRDebug.ReportError("updating the Patch Bay configuration", rc.ToString, False)
+            If rc <> HardwareReturnCodeEnum.OK Then
+                BRDebug.ReportError("updating the Patch Bay configuration", New Exception(rc.ToString), False)
             Else
                 Me.DialogResult = System.Windows.Forms.DialogResult.OK
             End If

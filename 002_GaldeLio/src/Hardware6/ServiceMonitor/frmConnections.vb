@@ -43,6 +43,8 @@ Public Class frmConnections
 
                 'Clear the tree
                 Me.tvwMain.Nodes.Clear()
+                ' Mono's TreeView keeps a cleared node as SelectedNode; the fallback below needs Nothing.
+                Me.tvwMain.SelectedNode = Nothing
 
                 'Add top node
                 With Me.tvwMain.Nodes.Add("", "Service Log", 2, 2)
@@ -55,10 +57,10 @@ Public Class frmConnections
                         For Each clientState In _state.Clients
                             'Add each connected client below connections folder
                             Dim client As TreeNode = .Nodes.Add("", clientState.TheirConnectionReference, 3, 3)
-                            client.Tag = clientState.TheirConnectionReference
+                            client.Tag = clientState.ClientHandle.ToString
                             ' Restores the previous selection across a refresh by matching the
-                            ' connection reference.
-                            If clientState.TheirConnectionReference = _selectedNodeKey Then
+                            ' client handle.
+                            If client.Tag = _selectedNodeKey Then
                                 Me.tvwMain.SelectedNode = client
                             End If
                         Next
@@ -121,7 +123,7 @@ Public Class frmConnections
                     pnlActive = Me.pnlServerInfo
                     pnlInactive = Me.pnlClientInfo
                 Else
-                    Dim theConnection = (From nn As ClientConnectionInfo In _state.Clients Where nn.TheirConnectionReference = e.Node.Tag).FirstOrDefault
+                    Dim theConnection = (From nn As ClientConnectionInfo In _state.Clients Where nn.ClientHandle.ToString = e.Node.Tag).FirstOrDefault
                     evList = theConnection.LogEvents
                     pnlActive = Me.pnlClientInfo
                     pnlInactive = Me.pnlServerInfo

@@ -87,17 +87,18 @@ Partial Public Class frmConfiguration
             End With
             .Columns.Add(vbColumn)
 
+            ' Link columns go into the grid before they are set up: Mono's need their grid for it.
             Dim lcolumn As New DataGridViewLinkColumn
+            .Columns.Add(lcolumn)
             lcolumn.Name = "Times"
             lcolumn.Width = 50
             lcolumn.ToolTipText = "Edit Active Times"
             lcolumn.Visible = False
-            lcolumn.Text = "Times"
             lcolumn.LinkColor = Drawing.Color.Blue
             lcolumn.ActiveLinkColor = Drawing.Color.Blue
             lcolumn.VisitedLinkColor = Drawing.Color.Blue
             lcolumn.LinkBehavior = LinkBehavior.HoverUnderline
-            .Columns.Add(lcolumn)
+            lcolumn.Text = "Times"
 
             vbColumn = New DataGridViewTextBoxColumn
             vbColumn.Name = "Time Type"
@@ -130,17 +131,17 @@ Partial Public Class frmConfiguration
             .Columns.Add(vbColumn)
 
             lcolumn = New DataGridViewLinkColumn
+            .Columns.Add(lcolumn)
             lcolumn.Name = "Script"
             lcolumn.Width = 50
             lcolumn.ToolTipText = "Edit Script"
             lcolumn.Visible = True
-            lcolumn.Text = "Script..."
             lcolumn.LinkColor = Drawing.Color.Blue
             lcolumn.ActiveLinkColor = Drawing.Color.Blue
             lcolumn.VisitedLinkColor = Drawing.Color.Blue
             lcolumn.LinkBehavior = LinkBehavior.HoverUnderline
             lcolumn.SortMode = DataGridViewColumnSortMode.NotSortable
-            .Columns.Add(lcolumn)
+            lcolumn.Text = "Script..."
 
             .SelectionMode = DataGridViewSelectionMode.CellSelect
         End With
@@ -207,10 +208,10 @@ Partial Public Class frmConfiguration
             Select Case e.ColumnIndex
                 Case 2 ' the colour column
                     col = GetColour(grdMain.Rows(e.RowIndex).Cells(e.ColumnIndex).Style.SelectionBackColor)
-                    ' The colour is written back only if it differs from the current one.
-                    ' Reopening the picker and keeping the same colour does not mark the form
-                    ' edited.
-                    If Not col.Equals(grdMain.Rows(e.RowIndex).Cells(e.ColumnIndex).Style.SelectionBackColor) Then
+                    ' The colour is written back only if one was picked and it differs from the
+                    ' current one. Reopening the picker and keeping the same colour does not mark
+                    ' the form edited.
+                    If Not col.IsEmpty AndAlso Not col.Equals(grdMain.Rows(e.RowIndex).Cells(e.ColumnIndex).Style.SelectionBackColor) Then
                         grdMain.Rows(e.RowIndex).Cells(e.ColumnIndex).Style.BackColor = col
                         grdMain.Rows(e.RowIndex).Cells(e.ColumnIndex).Style.SelectionBackColor = col
                         BeenEdited = True

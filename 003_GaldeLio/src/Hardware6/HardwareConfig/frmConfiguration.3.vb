@@ -52,14 +52,14 @@ Namespace Hardware6.HardwareConfig
                     Next i
 
                     ' OUTPUT lines...
-                    For i As Integer = device.InputLineCount + device.ExtraOutputLineCount To device.InputLineCount + device.ExtraOutputLineCount + device.OutputLineCount - 1
+                    For i As Integer = device.InputLineCount + device.ExtraInputLineCount To device.InputLineCount + device.ExtraInputLineCount + device.OutputLineCount - 1
                         .Rows(i).Cells(0).Value = (i + 1).ToString
                         .Rows(i).Cells(1).Value = GetLineTypeDescription(device.Lines(i).LineType)
                         .Rows(i).Cells(9).Value = "Edit..."
                         .Rows(i).Cells(9).Style.BackColor = If(String.IsNullOrWhiteSpace(device.Lines(i).Script), Color.LightGray, Color.White)
                     Next i
                     ' ...extra OUTPUT lines
-                    For i As Integer = device.OutputLineCount To device.OutputLineCount + device.ExtraOutputLineCount - 1
+                    For i As Integer = device.InputLineCount + device.ExtraInputLineCount + device.OutputLineCount To device.Lines.Count - 1
                         With .Rows(i)
                             .Cells(0).Value = (i + 1).ToString
                             .Cells(1).Value = GetLineTypeDescription(device.Lines(i).LineType)
@@ -337,8 +337,6 @@ Namespace Hardware6.HardwareConfig
             ___BRDebug.EnterMethod()
 
             Dim netOptions As NetTcpBinding
-            Dim sess As OptionalReliableSession
-            Dim session As Channels.ReliableSessionBindingElement
             Dim preAddress As Channels.AddressHeader()
             Dim addr As EndpointAddress
 
@@ -351,7 +349,8 @@ Namespace Hardware6.HardwareConfig
             ' Create TCP binding options...
             netOptions = New NetTcpBinding(SecurityMode.None, True)
             With netOptions
-                .SendTimeout = TimeSpan.MaxValue
+                ' The longest send timeout a socket takes (Mono refuses TimeSpan.MaxValue): 24 days.
+                .SendTimeout = TimeSpan.FromMilliseconds(Integer.MaxValue)
                 .ReceiveTimeout = TimeSpan.MaxValue
                 .CloseTimeout = TimeSpan.MaxValue
                 .OpenTimeout = TimeSpan.MaxValue
@@ -359,26 +358,26 @@ Namespace Hardware6.HardwareConfig
 
             End With
 
-            ' Create reliable session options...
-            session = New Channels.ReliableSessionBindingElement With {
-                .MaxPendingChannels = 16384
-            }
-
-            ' Create optional reliable session wrapper...
-            sess = New OptionalReliableSession(session)
-            With sess
-                .Enabled = True
-                .InactivityTimeout = TimeSpan.MaxValue
-            End With
-            netOptions.ReliableSession = sess
+            ' The binding's own reliable session is configured in place; Mono has none.
+            If netOptions.ReliableSession IsNot Nothing Then
+                netOptions.ReliableSession.Enabled = True
+                netOptions.ReliableSession.InactivityTimeout = TimeSpan.MaxValue
+            End If
 
             ' Create the end point address...
             preAddress = {}
-            addr = New EndpointAddress(New Uri("net.tcp://" & My.Computer.Name & ":" & mServicePort & "/GaldeLio.HardwareService5"), preAddress)
+            addr = New EndpointAddress(New Uri("net.tcp://localhost:" & mServicePort & "/GaldeLio.HardwareService5"), preAddress)
 
             ' Let's go for a nice duplexed connection...
-            mFactory = New DuplexChannelFactory(Of IHardwareServer)(Me, netOptions, addr)
-            mServer = mFactory.CreateChannel
+            ' Mono connects here, so with no server running this fails: the error is shown and
+            ' the query that follows finds no server.
+            Try
+                mFactory = New DuplexChannelFactory(Of IHardwareServer)(Me, netOptions, addr)
+                mServer = mFactory.CreateChannel
+            Catch ex As Exception
+                ReportError(" connecting to the hardware server ", ex, False)
+                MsgBox("The GaldeLio Hardware Service v6 could not be reached: " & ex.Message, vbExclamation, My.Application.Info.Title)
+            End Try
 
             ___BRDebug.ExitMethod()
 
@@ -416,7 +415,8 @@ Namespace Hardware6.HardwareConfig
             End Try
 
             ' Get the TCP port to connect on...
-            configFileTcpNode = configFileXml.SelectSingleNode("GaldeLio.HardwareService6/TCPPort")
+            configFileTcpNode = configFileXml.SelectSingleNode("galdeLio.HardwareService6/tcpPort")
+            If configFileTcpNode Is Nothing Then configFileTcpNode = configFileXml.SelectSingleNode("GaldeLio.HardwareService6/TCPPort")
             If Not configFileTcpNode Is Nothing Then
 
                 If IsNumeric(configFileTcpNode.InnerText) Then
@@ -531,6 +531,8 @@ Namespace Hardware6.HardwareConfig
 
             Catch ex As Exception
                 ReportError(" querying the hardware server ", ex, False)
+                cmdRefresh.Enabled = True
+                lblQuerying.Visible = False
                 Me.Cursor = Cursors.Default
                 Exit Sub
 
@@ -646,7 +648,7 @@ Namespace Hardware6.HardwareConfig
             ' Connect to the server for subscriptions...
             mClient = New Connection("HWConfig")
             mClient.Server.Address = "localhost"
-            mClient.Server.Port = 12542
+            mClient.Server.Port = mServicePort
             mClient.Connect()
 
             Me.Cursor = Cursors.Default

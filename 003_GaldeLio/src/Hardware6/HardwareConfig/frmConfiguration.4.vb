@@ -492,7 +492,8 @@ Partial Public Class frmConfiguration
 
         Try
             '*** Update Hardware Config ***
-            mServer.SetHardwareConfig(mCurrentConfig)
+            Dim rc As HardwareReturnCodeEnum = mServer.SetHardwareConfig(mCurrentConfig)
+            If rc <> HardwareReturnCodeEnum.OK Then Throw New Exception(rc.ToString)
             ' Clears the " *" edit marker from the title.
             Text = "Hardware Configuration"
             result = True
@@ -505,9 +506,8 @@ Partial Public Class frmConfiguration
         End Try
 
         '*** Reset Edit Flag ***
-        BeenEdited = False
-        ' cmdOK is not re-enabled here. Clearing the edit flag keeps it off until a further edit,
-        ' even when the save failed.
+        ' Only a save clears the edit flag (and so cmdOK); after a failure OK stays on to retry.
+        If result Then BeenEdited = False Else cmdOK.Enabled = True
         cmdRefresh.Enabled = True
         cmdClose.Enabled = True
         Me.Cursor = Cursors.Default

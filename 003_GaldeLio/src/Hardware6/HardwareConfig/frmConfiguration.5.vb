@@ -154,6 +154,10 @@ Partial Public Class frmConfiguration
             If hitInfo.Node Is Nothing Then
                 Exit Sub
             End If
+            ' The menus act on the selected node, so the clicked one is selected first; a refused
+            ' selection (invalid edits on the current device) shows no menu.
+            tvwHardware.SelectedNode = hitInfo.Node
+            If tvwHardware.SelectedNode IsNot hitInfo.Node Then Exit Sub
             ' A category root shows only its own Add item with Remove disabled. A device under a
             ' root hides all Add items and enables Remove.
             If hitInfo.Node Is netNode Then
@@ -272,7 +276,7 @@ Partial Public Class frmConfiguration
         Dim newDevice As DeviceBase
         Dim addedNode As TreeNode
         Dim anodeDev As TreeNode
-        'Find an AEQ GPO root restart config at 900.
+        'Find an AEQ GPO root restart config at 800.
         newDevice = New ReceiveAEQVirtualGPO
         newDevice.Availability = DeviceBase.AvailabilityEnum.Enabled
         ' At most one such device may exist. The check runs before anything is added, so the new
@@ -282,8 +286,8 @@ Partial Public Class frmConfiguration
             MsgBox("You can only have one Receive From AEQ Virtual GPI Device.", MsgBoxStyle.Exclamation, My.Application.Info.Title)
             Exit Sub
         End If
-        'Default gpo start at 900
-        newDevice.DeviceReference = 900
+        'Default gpo start at 800
+        newDevice.DeviceReference = DeviceBase.DeviceBaseIndexAeqGpo
         newDevice.Modified = True
         ' Added to the configuration before the node is selected, because GetConfigDevice searches
         ' mCurrentConfig.Devices.
@@ -304,13 +308,13 @@ Partial Public Class frmConfiguration
         Dim addedNode As TreeNode
         Dim anodeDev As TreeNode
 
-        'Find an AEQ GPI root restart config at 800
+        'Find an AEQ GPI root restart config at 900
         newDevice = New SendAEQVirtualGPI
         newDevice.Availability = DeviceBase.AvailabilityEnum.Enabled
         Dim currDevices = From dev As DeviceBase In mCurrentConfig.Devices Where (dev IsNot Nothing) AndAlso dev.Type = HardwareDeviceTypeEnum.AeqSendGpi
-        ' References start at 800 and follow the count of existing send devices, e.g. two existing
-        ' give 802.
-        Dim reference As Integer = 800 + currDevices.Count
+        ' References start at 900 and follow the count of existing send devices, e.g. two existing
+        ' give 902.
+        Dim reference As Integer = DeviceBase.DeviceBaseIndexAeqGpi + currDevices.Count
         newDevice.DeviceReference = reference
         newDevice.Modified = True
         mCurrentConfig.Devices.Add(newDevice)

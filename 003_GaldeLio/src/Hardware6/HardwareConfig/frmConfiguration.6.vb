@@ -45,7 +45,7 @@ Partial Public Class frmConfiguration
         ' The device leaves the configuration and the tree before the current device is cleared,
         ' so that no details handler writes back to it.
         mCurrentConfig.Devices.Remove(lCurrentDev)
-        tvwHardware.Nodes.Remove(lTreeNode)
+        lTreeNode.Remove()
         mCurrentDevice = Nothing
         BeenEdited = True
 
@@ -208,7 +208,7 @@ Partial Public Class frmConfiguration
         End If
 
         mCurrentConfig.Devices.Remove(lVirtualDevice)
-        tvwHardware.Nodes.Remove(lTreeNode)
+        lTreeNode.Remove()
         ' After deletion the first top-level node is selected.
         tvwHardware.SelectedNode = tvwHardware.Nodes.Item(0)
 
@@ -279,7 +279,7 @@ Partial Public Class frmConfiguration
         End If
 
         '3) Make sure the config TCP port is not already assigned to another device.
-        For Each lVirtualDevice As VirtualNetworkDevice In mCurrentConfig.Devices.Where(Function(pDevice) pDevice.DeviceReference <> deviceReference)
+        For Each lVirtualDevice As VirtualNetworkDevice In mCurrentConfig.Devices.OfType(Of VirtualNetworkDevice).Where(Function(pDevice) pDevice.DeviceReference <> deviceReference)
             If lVirtualDevice.TcpListenEnabled Then
                 If lVirtualDevice.TcpListenPort = port Then
                     Throw New Exception($"TCP Port {port} is already in use by device '{lVirtualDevice.Description}'.")
@@ -294,7 +294,7 @@ Partial Public Class frmConfiguration
     ''' </summary>
     Private Sub CheckUdpPortIsAvailable(deviceReference As Integer, port As Integer)
         '3) Make sure the config UDP port is not already assigned to another device.
-        For Each lVirtualDevice As VirtualNetworkDevice In mCurrentConfig.Devices.Where(Function(pDevice) pDevice.DeviceReference <> deviceReference)
+        For Each lVirtualDevice As VirtualNetworkDevice In mCurrentConfig.Devices.OfType(Of VirtualNetworkDevice).Where(Function(pDevice) pDevice.DeviceReference <> deviceReference)
             If lVirtualDevice.UdpListenEnabled Then
                 If lVirtualDevice.UdpListenPort = port Then
                     Throw New Exception($"UDP Port {port} is already in use by device '{lVirtualDevice.Description}'.")

@@ -176,8 +176,8 @@ Partial Public Class frmConfiguration
                         .Add(New XElement("lineType", objLine.LineType))
                         .Add(New XElement("colour", objLine.Color))
                         .Add(New XElement("activeLow", Val(objLine.ActiveLow)))
-                        .Add(New XElement("description", "", New XCData(objLine.Description)))
-                        .Add(New XElement("script", "", New XCData(objLine.Script)))
+                        .Add(New XElement("description", "", New XCData(If(objLine.Description, ""))))
+                        .Add(New XElement("script", "", New XCData(If(objLine.Script, ""))))
                     End With
                     xLines.Add(xLine)
                 End If
@@ -333,6 +333,12 @@ Partial Public Class frmConfiguration
     End Sub
 
     Private Sub mClient_OnHardwareEvents(sender As Object, e As HardwareEventArgs) Handles mClient.OnHardwareEvents
+        ' Callbacks arrive on a WCF thread: the grid is painted on the UI thread.
+        If InvokeRequired Then
+            BeginInvoke(Sub() mClient_OnHardwareEvents(sender, e))
+            Exit Sub
+        End If
+        If mCurrentDevice Is Nothing Then Exit Sub
         For Each objEvent As HardwareEvent In e.Events
             ' The callback delivers events for all devices; only those for the device on screen
             ' colour the grid.

@@ -174,8 +174,8 @@ Partial Public Class frmConfiguration
                     e.Cancel = True
             End Select
         Else
-            ' Nothing was edited, so the form closes without asking.
-            Me.DialogResult = Windows.Forms.DialogResult.Cancel
+            ' Nothing was edited, so the form closes without asking, keeping the OK of a save.
+            If Me.DialogResult <> Windows.Forms.DialogResult.OK Then Me.DialogResult = Windows.Forms.DialogResult.Cancel
             bClose = True
         End If
 

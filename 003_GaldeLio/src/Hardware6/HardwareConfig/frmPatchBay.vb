@@ -102,7 +102,8 @@ Public Class frmPatchBay
 
         ' Timeouts are unlimited so that long service operations and idle sessions never time out
         ' on the client side.
-        bindAs.SendTimeout = TimeSpan.MaxValue
+        ' The longest send timeout a socket takes (Mono refuses TimeSpan.MaxValue): 24 days.
+        bindAs.SendTimeout = TimeSpan.FromMilliseconds(Integer.MaxValue)
         bindAs.ReceiveTimeout = TimeSpan.MaxValue
         bindAs.CloseTimeout = TimeSpan.MaxValue
         bindAs.OpenTimeout = TimeSpan.MaxValue
@@ -111,19 +112,15 @@ Public Class frmPatchBay
         ' QueryHardware3.
         bindAs.MaxReceivedMessageSize = 512000
 
-        Dim rrsBindEle As New System.ServiceModel.Channels.ReliableSessionBindingElement()
-        rrsBindEle.MaxPendingChannels = 16384
-
-        Dim optreliablesession As New OptionalReliableSession(rrsBindEle)
-        optreliablesession.Enabled = True
         ' With no inactivity limit, the reliable session stays up however long the dialog waits
-        ' between calls.
-        optreliablesession.InactivityTimeout = TimeSpan.MaxValue
-
-        bindAs.ReliableSession = optreliablesession
+        ' between calls. It is configured in place; Mono has none.
+        If bindAs.ReliableSession IsNot Nothing Then
+            bindAs.ReliableSession.Enabled = True
+            bindAs.ReliableSession.InactivityTimeout = TimeSpan.MaxValue
+        End If
 
         Dim address As New EndpointAddress( _
-          New Uri("net.tcp://" & My.Computer.Name & ":" & mServicePort & "/GaldeLio.HardwareService5") _
+          New Uri("net.tcp://localhost:" & mServicePort & "/GaldeLio.HardwareService5") _
          )
 
         ' Me is passed as the callback instance, so IHardwareCallback calls from the service
@@ -256,7 +253,7 @@ Public Class frmPatchBay
         Dim device1Desc As String = "<Unknown Device>"
         Dim line1Desc As String = "<Unknown Line>"
         Select Case link.Direction
-            Case PatchBayLink.DirectionEnum.OneWay, PatchBayLink.DirectionEnum.OneWayPulse, PatchBayLink.DirectionEnum.OneWayToggle
+            Case PatchBayLink.DirectionEnum.OneWay, PatchBayLink.DirectionEnum.OneWayPulse, PatchBayLink.DirectionEnum.OneWayToggle, PatchBayLink.DirectionEnum.OneWayInverted
                 ' Image indexes follow imgDirections: 0 is one-way, 1 is two-way, and adding 2
                 ' gives the disabled variant of each. Any other Direction leaves ImageIndex
                 ' unchanged.
@@ -297,10 +294,10 @@ Public Class frmPatchBay
         End If
         it.SubItems(ColumnDevice1).Text = device1Desc
         it.SubItems(ColumnLine1).Text = line1Desc
-        ' Choose is 1-based and returns Nothing outside 1..4. This mapping therefore relies on the
-        ' Direction values being 1 to 4 in this order.
+        ' Choose is 1-based and returns Nothing outside 1..5. This mapping therefore relies on the
+        ' Direction values being 1 to 5 in this order.
         it.SubItems(ColumnDirection).Text = _
-          Choose(link.Direction, "One Way", "Two Way", "One Way Pulse", "One Way Toggle")
+          Choose(link.Direction, "One Way", "Two Way", "One Way Pulse", "One Way Toggle", "One Way With Inversion")
         it.SubItems(ColumnActivation).Text = If(link.ActivationType = PatchBayLink.ActivationTypeEnum.Always, "Always", "Constrained")
 
         Dim device2 As DeviceBase = Nothing
@@ -442,6 +439,8 @@ Public Class frmPatchBay
                 dir = "one-way toggle"
             Case PatchBayLink.DirectionEnum.TwoWay
                 dir = "two-way"
+            Case PatchBayLink.DirectionEnum.OneWayInverted
+                dir = "one-way inverted"
         End Select
         If MsgBox(String.Format("Delete {0} link between{1}{2}""{3}::{4}""{5}{6}and{7}{8}""{9}::{10}"" ?", _
                                 dir, _
@@ -490,7 +489,8 @@ Public Class frmPatchBay
                   MsgBoxStyle.YesNo Or MsgBoxStyle.Question, _
                   My.Application.Info.Title) = MsgBoxResult.Yes Then
             lvwLinks.BeginUpdate()
-            For Each lvi In lvwLinks.Items
+            ' A copy of the list is walked, so removing items doesn't skip any.
+            For Each lvi In lvwLinks.Items.Cast(Of ListViewItem).ToList()
                 Dim pbl = TryCast(lvi.Tag, PatchBayLink)
                 If pbl Is Nothing Then Continue For
                 mPatchBay.Links.Remove(pbl)

@@ -1,0 +1,122 @@
+''' <summary>The configuration dialog frmConfiguration against the started server.</summary>
+Public Class ConfigurationDialogTests
+
+    Private Shared Function DeviceXml(type As Integer, reference As Integer, description As String) As String
+        Return $"<device><deviceType>{type}</deviceType><deviceHandle>{reference}</deviceHandle><deviceReference>{reference}</deviceReference><description>{description}</description><availability>1</availability><additionalParameters /></device>"
+    End Function
+
+    Private Shared ReadOnly Vnd As String = DeviceXml(4, 300, "VND")
+
+    Private Shared Function Open(ts As TestServer) As frmConfiguration
+        PointDialogsAt(ts)
+        Dim f As New frmConfiguration
+        f.Show()
+        Pump(Function() Tree(f).Nodes.Count > 0 AndAlso Find(Of Button)(f, "cmdRefresh").Enabled)
+        Return f
+    End Function
+
+    Private Shared Function Tree(f As Form) As TreeView
+        Return Find(Of TreeView)(f, "tvwHardware")
+    End Function
+
+    Private Shared Function Grid(f As Form) As DataGridView
+        Return Find(Of DataGridView)(f, "grdMain")
+    End Function
+
+    Private Shared Function DeviceNodes(f As Form) As List(Of TreeNode)
+        Return Tree(f).Nodes(0).Nodes.Cast(Of TreeNode).SelectMany(Function(g) g.Nodes.Cast(Of TreeNode)).ToList()
+    End Function
+
+    Private Shared Function SelectDevice(f As Form, description As String) As TreeNode
+        Dim node = DeviceNodes(f).First(Function(n) n.Text.StartsWith(description))
+        Tree(f).SelectedNode = node
+        Return node
+    End Function
+
+    ''' <summary>Types a line's description into the grid, as the in-place editor does.</summary>
+    Private Shared Sub RenameLine(f As frmConfiguration, row As Integer, text As String)
+        Grid(f).Rows(row).Cells(4).Value = text
+        f.BeenEdited = True
+    End Sub
+
+    Private Shared Sub RightClick(f As Form, node As TreeNode)
+        Dim b = node.Bounds
+        Run(f, "tvwHardware_MouseDown", Tree(f), New MouseEventArgs(MouseButtons.Right, 1, b.X + 2, b.Y + 2, 0))
+    End Sub
+
+    <Fact>
+    Public Sub SavesAnAddedDeviceARenamedLineAndALineScriptForTheNextStart()
+        Using ts As New TestServer(Vnd)
+            Using f = Open(ts)
+                SelectDevice(f, "VND")
+                RenameLine(f, 0, "Renamed")
+                Answering(Sub(editor)
+                              All(Of TextBox)(editor).Single().Text = "Hardware.WriteLine(300, 17, HardwareLineStateEnum.Set);"
+                              Press(editor, "OK")
+                          End Sub, Sub() Run(f, "grdMain_CellContentClick", Grid(f), New DataGridViewCellEventArgs(9, 0)))
+
+                Member(Of ToolStripMenuItem)(f, "mnuAddNetworkDevice").PerformClick()
+                Assert.Equal("Virtual Network Device 2", Tree(f).SelectedNode.Text)
+                Find(Of TextBox)(f, "txtListenTCPPort").Text = TestServer.FreePort().ToString()
+                Answering(Sub(d) Press(d, "Yes"), Sub() Find(Of Button)(f, "cmdOK").PerformClick())
+                Assert.Equal(DialogResult.OK, f.DialogResult)
+            End Using
+
+            Console.WriteLine("DBG " & IO.File.ReadAllText(ts.ConfigFile))
+            ts.Server.StopServer()
+            Using restarted As New HardwareServer()
+                Assert.True(restarted.StartServer("test"))
+                Dim config = ts.Connect().QueryHardware3()
+                Dim added = config.Devices.Single(Function(d) d.DeviceReference = 301)
+                Assert.Equal(("Virtual Network Device 2", DeviceBase.AvailabilityEnum.Enabled), (added.Description, added.Availability))
+                Dim line1 = config.Devices.Single(Function(d) d.DeviceReference = 300).Lines(0)
+                Assert.Equal(("Renamed", "Hardware.WriteLine(300, 17, HardwareLineStateEnum.Set);"), (line1.Description, line1.Script))
+                restarted.StopServer()
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>Types the file name into the file dialog and presses its button.</summary>
+    Private Shared Sub ChooseFile(d As Form, file As String, button As String)
+        All(Of ComboBox)(d)(1).Text = file
+        Press(d, button)
+    End Sub
+
+    <Fact>
+    Public Sub PresetSavedFromADeviceLoadsBackIntoIt()
+        Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".hwp")
+        Using ts As New TestServer(Vnd), f = Open(ts)
+            SelectDevice(f, "VND")
+            RenameLine(f, 0, "Preset name")
+            Answering(Sub(d) ChooseFile(d, file, "Save"), Sub() Find(Of Button)(f, "cmdSavePreset").PerformClick())
+            Assert.True(IO.File.Exists(file))
+            RenameLine(f, 0, "Other name")
+            Answering(Sub(d) ChooseFile(d, file, "Open"), Sub() Find(Of Button)(f, "cmdLoadPreset").PerformClick())
+            Assert.Equal({"Preset name", "Input Line 2"}, {Grid(f).Rows(0).Cells(4).Value, Grid(f).Rows(1).Cells(4).Value})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ShowsLiveLineStates()
+        Using ts As New TestServer(Vnd), f = Open(ts)
+            SelectDevice(f, "VND")
+            Assert.Equal(HardwareReturnCodeEnum.OK, ts.Connect().SetHardwareLine(300, 17, HardwareLineStateEnum.Set, TimeSpan.Zero))
+            Pump(Function() Grid(f).Rows(16).Cells(0).Style.BackColor = Drawing.Color.LimeGreen)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RemovesTheRightClickedDeviceAndAMissingDevicesConfiguration()
+        Using ts As New TestServer(Vnd & DeviceXml(4, 301, "VND B") & DeviceXml(1, 100, "Stick")), f = Open(ts)
+            Assert.Contains(DeviceNodes(f), Function(n) n.Text = "Stick (Missing)")
+            SelectDevice(f, "VND")
+            RightClick(f, DeviceNodes(f).First(Function(n) n.Text = "VND B"))
+            Answering(Sub(d) Press(d, "Yes"), Sub() Member(Of ToolStripMenuItem)(f, "mnuRemoveDevice").PerformClick())
+            RightClick(f, DeviceNodes(f).First(Function(n) n.Text = "Stick (Missing)"))
+            Answering(Sub(d) Press(d, "Yes"), Sub() Member(Of ToolStripMenuItem)(f, "mnuDeleteDevice").PerformClick())
+            ' The X-keys stand-in unit is listed too, without a description.
+            Assert.Equal({"VND", ""}, DeviceNodes(f).Select(Function(n) n.Text))
+        End Using
+    End Sub
+
+End Class

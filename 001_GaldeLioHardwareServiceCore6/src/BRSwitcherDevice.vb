@@ -4,8 +4,8 @@ Imports GaldeLio.Common6
 Imports System.Xml.Linq
 
 ''' <summary>
-''' Audio switcher stub: Open always succeeds, it reports no input events, writes nothing and
-''' exports no additional parameters.
+''' Audio switcher stub: Open always succeeds, it reports no input events and writes nothing; its
+''' serial number and type are its additional parameters.
 ''' </summary>
 <DataContract, DebuggerDisplay("BRSwitcherDevice {SerialNumber}")>
 Public Class BRSwitcherDevice
@@ -41,18 +41,26 @@ Public Class BRSwitcherDevice
     End Sub
 
     Public Overrides Function Open(logDir As String) As Boolean
+        MyBase.Open(logDir)
         Return True
     End Function
 
     Public Overrides Function GetAdditionalParametersXml() As XElement
-        Return Nothing
+        Return <additionalParameters>
+                   <serialNumber><%= SerialNumber %></serialNumber>
+                   <switcherType><%= CInt(SwitcherType) %></switcherType>
+               </additionalParameters>
     End Function
 
     ''' <summary>
-    ''' Always returns False, so loading settings for this device is reported as unsuccessful.
+    ''' Returns False when there is no node; a missing element leaves its property unchanged.
     ''' </summary>
     Public Overrides Function SetAdditionalParametersXml(node As XElement) As Boolean
-        Dim ret As Boolean = False
+        Dim ret As Boolean = node IsNot Nothing
+        If ret Then
+            If node.<serialNumber>.Any Then SerialNumber = node.<serialNumber>.Value
+            If node.<switcherType>.Any Then SwitcherType = CType(Val(node.<switcherType>.Value), SwitcherApi.SwitcherType)
+        End If
         Return ret
 
     End Function

@@ -115,7 +115,7 @@ Public Class BmcmUsbPioDevice
     Public Overrides Function Open(logDir As String) As Boolean
         MyBase.Open(logDir)
 
-        InitLog(System.IO.Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Description, ""), ".log"))
+        InitLog(System.IO.Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Description, "") & ".log"))
 
         Dim ret As Boolean = False
         Me.CanFlash = True
@@ -326,8 +326,9 @@ Public Class BmcmUsbPioDevice
     End Sub
 
     ''' <summary>
-    ''' Builds one byte per group from each line's current State and writes it only when it differs
-    ''' from the last byte recorded for that group.
+    ''' Builds one byte per output group (set as outputs in Open by its line at index 1, 9 or 17)
+    ''' from each line's current State and writes it only when it differs from the last byte
+    ''' recorded for that group.
     ''' </summary>
     Friend Overrides Sub WriteOutputs(events As List(Of HardwareEvent))
 
@@ -338,6 +339,8 @@ Public Class BmcmUsbPioDevice
         For p = 1 To 3
 
             port = p
+            Dim groupLine = Lines.FirstOrDefault(Function(li) li.LineIndex = (port - 1) * 8 + 1)
+            If groupLine Is Nothing OrElse groupLine.LineType <> HardwareLineTypeEnum.Output Then Continue For
 
             Dim i As Integer = 0
             For l = 0 To 7
@@ -368,7 +371,7 @@ Public Class BmcmUsbPioDevice
             Next
 
             ' -1 never equals a byte value, so the first call after Open always writes every
-            ' group.
+            ' output group.
             If Not _LastPortValue.ContainsKey(port - 1) Then _LastPortValue.Add(port - 1, -1)
 
             If i <> _LastPortValue(port - 1) Then

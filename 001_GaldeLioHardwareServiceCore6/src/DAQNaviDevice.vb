@@ -23,7 +23,7 @@ Public Class DAQNaviDevice
     Public Overrides Function Open(logDir As String) As Boolean
         MyBase.Open(logDir)
 
-        InitLog(System.IO.Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Description, ""), ".log"))
+        InitLog(System.IO.Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Description, "") & ".log"))
 
         Me.CanFlash = True
         Me.CanPulse = True

@@ -61,12 +61,12 @@ Public Class DaqNaviDevices
     Friend Shared Function GetOutputDevicePresent(ByRef DeviceNumber As Integer) As Boolean
         Dim ret As Boolean = True
 
-        If DeviceNumber < 0 OrElse DeviceNumber > mInputDevices.GetUpperBound(0) Then
-            ret = True
-        ElseIf mInputDevices(DeviceNumber) Is Nothing Then 'May not be missing. But it's not initialized.
-            ret = True
-        ElseIf mInputDevices(DeviceNumber).Initialized = False Then
-            ret = True
+        If DeviceNumber < 0 OrElse DeviceNumber > mOutputDevices.GetUpperBound(0) Then
+            ret = False
+        ElseIf mOutputDevices(DeviceNumber) Is Nothing Then 'May not be missing. But it's not initialized.
+            ret = False
+        ElseIf mOutputDevices(DeviceNumber).Initialized = False Then
+            ret = False
         End If
 
         Return ret

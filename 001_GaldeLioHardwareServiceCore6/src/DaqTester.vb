@@ -14,6 +14,8 @@ Friend Class DaqTester
         }
         For Each path As String In pathptrn
             Dim daqDllPath = IO.Path.Combine(path, "Automation.BDaq.dll")
+            ' Where the library is absent, its stand-in (stubs/) is built into Stubs.dll.
+            If Not My.Computer.FileSystem.FileExists(daqDllPath) Then daqDllPath = IO.Path.Combine(path, "Stubs.dll")
             If My.Computer.FileSystem.FileExists(daqDllPath) Then
 
                 Try

@@ -570,7 +570,7 @@ Public Class JoystickDevice
         ' Base Open must run first because it creates each line's ChangeInfo, which ReadInputs
         ' reaches through ChangeLineState.
         MyBase.Open(logDir)
-        InitLog(IO.Path.Combine(logDir, GaldeLio.Common6.SanitiseFilename(Description, ""), ".log"))
+        InitLog(IO.Path.Combine(logDir, GaldeLio.Common6.SanitiseFilename(Description, "") & ".log"))
         ' The joystick has only inputs, so pulse and flash handling do not apply.
         Me.CanFlash = False
         Me.CanPulse = False
@@ -594,6 +594,12 @@ Public Class JoystickDevice
         ' result of Open.
         retVal = modJoystick.NativeMethods.joyGetDevCapsW(CInt(Me.DeviceHandle), joyCaps, CUInt(Marshal.SizeOf(joyCaps)))
         If retVal = modJoystick.NativeConstants.JOYERR_NOERROR Then
+            ' A loaded configuration counts every line in InputLineCount, but ReadInputs reads the
+            ' lines after the buttons as POV and axis lines.
+            If InputLineCount > joyCaps.wNumButtons Then
+                ExtraInputLineCount += InputLineCount - CInt(joyCaps.wNumButtons)
+                InputLineCount = CInt(joyCaps.wNumButtons)
+            End If
             HardwareServer.Instance.AddServerLogEntry(Nothing, $"{Description}: Device opened", HardwareServerLogEntry.StatusEnum.OK)
             Logger?.Information("Device Opened")
             SetIsReady(True)

@@ -127,6 +127,9 @@ Partial Public NotInheritable Class HardwareServer
 
                     Case HardwareDeviceTypeEnum.XKeys
                         device = New XKeysDevice()
+
+                    Case HardwareDeviceTypeEnum.BrSwitcher
+                        device = New BRSwitcherDevice()
                 End Select
 
                 ' Skipped devices are not counted toward the 1000 limit below.

@@ -193,6 +193,8 @@ Partial Public NotInheritable Class HardwareServer
                                             device = New ReceiveAEQVirtualGPO
                                         Case HardwareDeviceTypeEnum.XKeys
                                             device = New XKeysDevice
+                                        Case HardwareDeviceTypeEnum.BrSwitcher
+                                            device = New BRSwitcherDevice
                                     End Select
                                     If device IsNot Nothing Then
                                         device.Availability = availability

@@ -325,8 +325,7 @@ Partial Public NotInheritable Class HardwareServer
             Dim caps As New modJoystick.JOYCAPSW
             Dim sizeOfCaps = System.Runtime.InteropServices.Marshal.SizeOf(caps)
             For i As Integer = 0 To joystickCount - 1
-                modJoystick.NativeMethods.joyGetDevCapsW(i, caps, sizeOfCaps)
-                If caps.wCaps > 0 Then
+                If modJoystick.NativeMethods.joyGetDevCapsW(i, caps, sizeOfCaps) = 0 AndAlso caps.wCaps > 0 Then
                     Dim j As New JoystickDevice With {
                         .Description = caps.szPname,
                         .DeviceHandle = i,

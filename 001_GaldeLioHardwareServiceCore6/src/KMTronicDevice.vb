@@ -187,7 +187,7 @@ Imports System.Text
             Return True
         Else
             MyBase.Open(logDir)
-            Me.InitLog(System.IO.Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Me.Description, ""), ".log"))
+            Me.InitLog(System.IO.Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Me.Description, "") & ".log"))
             ___BRDebug.EnterMethod
 
             Me.CanFlash = True

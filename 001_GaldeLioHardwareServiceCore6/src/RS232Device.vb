@@ -16,6 +16,9 @@ Public Class RS232Device
     <IgnoreDataMember>
     Private mLastPortValue As Integer
 
+    ''' <summary>Mono raises no DataReceived (and has no ReceivedBytesThreshold): ReadInputs polls there.</summary>
+    Private Shared ReadOnly NoDataReceivedEvent As Boolean = System.Type.GetType("Mono.Runtime") IsNot Nothing
+
 
     Public Sub New()
         Me.Description = "Serial Device"
@@ -69,7 +72,7 @@ Public Class RS232Device
 
     Public Overrides Function Open(logDir As String) As Boolean
         MyBase.Open(logDir)
-        Me.InitLog(IO.Path.Combine(logDir, SanitiseFilename(Me.Description, ""), ".log"))
+        Me.InitLog(IO.Path.Combine(logDir, SanitiseFilename(Me.Description, "") & ".log"))
 
         Dim Value As Integer
 
@@ -80,7 +83,7 @@ Public Class RS232Device
         Try
             mSerialPort = New SerialPort
             With mSerialPort
-                .ReceivedBytesThreshold = 1
+                If Not NoDataReceivedEvent Then .ReceivedBytesThreshold = 1
                 .BaudRate = 1200
                 .Parity = Parity.None
                 .DataBits = 8
@@ -225,7 +228,7 @@ Public Class RS232Device
                 'process it as input or receive acknowledgement
                 If s.StartsWith("!I") Then
                     'Input message:
-                    Dim Value As Integer = CInt(Val(s.Substring(3)))
+                    Dim Value As Integer = CInt(Val(s.Substring(2)))
                     For Each Line As Line In Me.Lines
 
                         If Line.LineType = HardwareLineTypeEnum.Input Then
@@ -255,9 +258,10 @@ Public Class RS232Device
     End Sub
 
     Protected Overrides Function ReadInputs() As List(Of HardwareEvent)
+        'This is an event driven device, but Mono never raises DataReceived: there the update
+        'loop's poll hands waiting bytes to the same handler.
+        If NoDataReceivedEvent AndAlso mSerialPort IsNot Nothing AndAlso mSerialPort.IsOpen AndAlso mSerialPort.BytesToRead > 0 Then mSerialPort_DataReceived(mSerialPort, Nothing)
         Return Nothing
-        'no input yet
-        'This is an event driven device
     End Function
 
     ''' <summary>

@@ -271,7 +271,7 @@ Public Class ReceiveAEQVirtualGPO
     Public Overrides Function Open(logDir As String) As Boolean
 
         MyBase.Open(logDir)
-        InitLog(Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Description, ""), ".log"))
+        InitLog(Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Description, "") & ".log"))
         ___BRDebug.EnterMethod()
 
         Try

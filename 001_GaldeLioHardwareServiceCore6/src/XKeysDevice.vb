@@ -114,17 +114,19 @@ Public Class XKeysDevice
                 End Select
 
                 ' Byte 3 carries the on/off value for the output chosen in byte 2.
-                data(3) = If(l.IsOn, 1, 0)
+                data(3) = If(usePulse, 1, 0)
 
                 Dim retVal As Integer = 404
 
                 ' Loop while device is still busy. Note that the WriteData
-                ' call may block.
-                While retVal = 404
+                ' call may block, so this will attempt to retry for up to 1 second
+                Dim retryCounter As Integer = 0
+                While retVal = 404 AndAlso retryCounter < 10
                     retVal = _pieDevice.WriteData(data)
+                    retryCounter += 1
                 End While
 
-                _lastOutputs(l.LineIndex) = l.IsOn
+                _lastOutputs(l.LineIndex) = usePulse
             End If
 
 
@@ -232,15 +234,17 @@ Public Class XKeysDevice
         MyBase.Open(logDir)
 
         ' The log file name comes from the sanitised device Description.
-        InitLog(Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Description, ""), ".log"))
+        InitLog(Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Description, "") & ".log"))
 
         ' Flash is still handled in WriteOutputs by following each line's IsOn value.
         CanFlash = False
         CanPulse = False
 
-        ' Only the first device matching this product ID, usage page 12 and a 36-byte write
-        ' length is used.
-        Dim devices = PIEDevice.EnumeratePIE().Where(Function(d) d.Pid = Me.DeviceHandle AndAlso d.HidUsagePage = 12 AndAlso d.WriteLength = 36).ToList()
+        ' One device matching this product ID, usage page 12 and a 36-byte write length is used:
+        ' the one enumerated at this device's index (DeviceReference - 1000, as EnumerateDevices
+        ' numbers them) when it matches, so two units of one model each get their own, else the first.
+        Dim allDevices = PIEDevice.EnumeratePIE()
+        Dim devices = allDevices.Where(Function(d) d.Pid = Me.DeviceHandle AndAlso d.HidUsagePage = 12 AndAlso d.WriteLength = 36).OrderBy(Function(d) If(Array.IndexOf(allDevices, d) = DeviceReference - 1000, 0, 1)).ToList()
 
         If devices.Count <> 0 Then
             _pieDevice = devices(0)

@@ -216,8 +216,8 @@ Module modJoystick
             Dim numOfJoys As Integer = CInt(NativeMethods.joyGetNumDevs())
             ___BRDebug.Append("Found " & numOfJoys & " joysticks", DebugMode.Verbose, DebugIndent.None)
 
-            ' Both bounds are inclusive, so ids 0 through numOfJoys are all probed.
-            For i As Integer = 0 To numOfJoys
+            ' The ids are 0 to numOfJoys - 1.
+            For i As Integer = 0 To numOfJoys - 1
                 ___BRDebug.Append("Getting joy pos for joystick " & i, DebugMode.Verbose, DebugIndent.None)
                 Dim joyInfo As JOYINFO
                 ' 167 equals JOYERR_UNPLUGGED above; any other failure code still falls

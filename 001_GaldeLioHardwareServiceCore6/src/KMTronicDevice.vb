@@ -138,7 +138,7 @@ Imports System.Text
         ___BRDebug.ExitMethod
     End Sub
 
-    <DataMember()> Public Overrides ReadOnly Property Type As DeviceBase.HardwareDeviceTypeEnum
+    Public Overrides ReadOnly Property Type As DeviceBase.HardwareDeviceTypeEnum
         Get
             Return DeviceBase.HardwareDeviceTypeEnum.KMTronic
         End Get
@@ -204,8 +204,10 @@ Imports System.Text
 
             End Select
 
-            HardwareServer.Instance.AddServerLogEntry(Nothing, $"{Me.Description}: Device opened", HardwareServerLogEntry.StatusEnum.OK)
-            If _IsOpen Then Me.Logger?.Information("Device Opened")
+            If _IsOpen Then
+                HardwareServer.Instance.AddServerLogEntry(Nothing, $"{Me.Description}: Device opened", HardwareServerLogEntry.StatusEnum.OK)
+                Me.Logger?.Information("Device Opened")
+            End If
             Me.SetIsReady(_IsOpen)
             ___BRDebug.ExitMethod
             Return _IsOpen

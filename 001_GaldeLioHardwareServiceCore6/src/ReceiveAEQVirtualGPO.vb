@@ -98,12 +98,12 @@ Public Class ReceiveAEQVirtualGPO
         _IsRunning = False
 
         If _UdpClient IsNot Nothing Then
-            ' Closing unblocks Receive in ReceiveThread. WaitOne then waits at most
-            ' DeviceBaseIndexXKeys milliseconds for the thread to set the event.
+            ' Closing unblocks Receive in ReceiveThread. WaitOne then waits at most a second
+            ' for the thread to set the event.
             _UdpClient.Close()
 
             ' wait for the thread to exit
-            _ThreadEvent.WaitOne(DeviceBaseIndexXKeys)
+            _ThreadEvent.WaitOne(1000)
 
             ' Clean up
             Try
@@ -299,11 +299,11 @@ Public Class ReceiveAEQVirtualGPO
             ' Create thread event
             _ThreadEvent = New ManualResetEvent(False)
 
+            ' We started (set first, so the thread does not end at once)
+            _IsRunning = True
+
             ' Start the thread
             ThreadPool.QueueUserWorkItem(AddressOf ReceiveThread)
-
-            ' We started
-            _IsRunning = True
 
             HardwareServer.Instance.AddServerLogEntry(Nothing, $"{Description}: Device opened", HardwareServerLogEntry.StatusEnum.OK)
             Logger?.Information("Device Opened")

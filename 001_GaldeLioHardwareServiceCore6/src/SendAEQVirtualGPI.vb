@@ -150,10 +150,10 @@ Public Class SendAEQVirtualGPI
     ''' <remarks></remarks>
     Friend Overloads Overrides Sub WriteOutputs(events As List(Of HardwareEvent))
 
-        ' Create command
-        Dim outputCommands As New List(Of List(Of Byte))
-
         For Each ev In events
+
+            ' Made per event, so each event sends only its own command
+            Dim outputCommands As New List(Of List(Of Byte))
 
             ' Only the first OutputLineCount entries of Lines are scanned. An event whose index
             ' matches none sends nothing.
@@ -210,27 +210,15 @@ Public Class SendAEQVirtualGPI
         Try
 
             ' Create UDP socket
+            ' Sends from a port the system picks. Port 2001 belongs to the receive device: on Linux a
+            ' datagram reaches only one of two sockets bound to the same port.
             _udpClient = New UdpClient()
-            _udpClient.ExclusiveAddressUse = False
-            _udpClient.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)    ' Try to always send from the same port
-
-            Try
-                ' And bind to that port
-                Dim ep As New IPEndPoint(0, 2001)
-                _udpClient.Client.Bind(ep)
-
-            Catch ex As Exception
-
-                ' A bind failure is only logged. Sending then uses a port the system picks.
-                ___BRDebug.AppendException2(ex)
-
-            End Try
 
             ' Connect thread will connect the UdpClient to the endpoint
             ' (with flapping NICs in the APAC VM crashes have been observed 
             '  if server started before the NIC was up and running)
-            ThreadPool.QueueUserWorkItem(AddressOf ConnectThread)
             _IsRunning = True
+            ThreadPool.QueueUserWorkItem(AddressOf ConnectThread)
 
             HardwareServer.Instance.AddServerLogEntry(Nothing, $"{Description}: Device opened", HardwareServerLogEntry.StatusEnum.OK)
             Logger?.Information("Device Opened")
@@ -251,7 +239,7 @@ Public Class SendAEQVirtualGPI
     End Function
 
     ''' <summary>
-    ''' Retries every DeviceBaseIndexXKeys milliseconds while running. UDP Connect only sets the
+    ''' Retries every second while running. UDP Connect only sets the
     ''' default remote endpoint, so success does not prove the console is reachable.
     ''' </summary>
     Private Sub ConnectThread()
@@ -281,7 +269,7 @@ Public Class SendAEQVirtualGPI
             Finally
                 If (_IsRunning = True) Then
                     ' wait for next loop
-                    Thread.Sleep(DeviceBaseIndexXKeys)
+                    Thread.Sleep(1000)
                 End If
             End Try
 

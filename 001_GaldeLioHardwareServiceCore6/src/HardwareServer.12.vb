@@ -54,6 +54,9 @@ Partial Public NotInheritable Class HardwareServer
         _ServiceHost.Open()
         Console.WriteLine($"Listening on net.tcp port {_TcpPort}")
 
+        ' SignalR disposes the global resolver (its message bus with it) when a web app stops, so
+        ' each start takes a fresh one; else a server started again in the same process has a dead hub.
+        Microsoft.AspNet.SignalR.GlobalHost.DependencyResolver = New Microsoft.AspNet.SignalR.DefaultDependencyResolver()
         StartupHttpListenerv5()
         StartupHttpListenerv6()
 

@@ -32,8 +32,7 @@ Public Class KMTronicTests
             Dim params = $"<deviceType>1</deviceType><portName></portName><lanIpAddress>127.0.0.1</lanIpAddress><lanUdpSourcePort>{sourcePort}</lanUdpSourcePort><lanUdpDestinationPort>{Port(board)}</lanUdpDestinationPort>"
             Using ts As New TestServer(DeviceXml(6, 500, params))
                 Dim c = ts.Connect()
-                Dim watch As New LineWatch(c, 500, 1)
-                Assert.True(watch.Saw(500, 1, True))
+                Assert.True(TestServer.WaitFor(Function() c.GetLineIsOn(500, 1)))
                 Assert.Equal(HardwareReturnCodeEnum.OK, c.SetHardwareLine(500, 3, HardwareLineStateEnum.Set, TimeSpan.Zero))
                 Assert.True(TestServer.WaitFor(Function() writes.Contains("FFE005")))
             End Using

@@ -370,17 +370,16 @@ Public MustInherit Class DeviceBase
 
     Friend Sub UpdateFlashing(ByVal isFlashing As Boolean)
         '
-        ' Interpret all the flashing lines as "Pulse" lines and turn them on/off
+        ' Turn all the flashing lines on/off
         '
         If Not isFlashing = Me.IsFlashing Then
             Me.WasFlashing = Me.IsFlashing
             Me.IsFlashing = isFlashing
-            ' change all the flashing lines into "pulse" 
             For Each line In Lines
-                ' Flash lines switch to Pulse, on or off following the new phase, and are queued
-                ' to the event sink like any other change.
+                ' Flash lines stay Flash, on or off following the new phase, and are queued to
+                ' the event sink like any other change.
                 If line.State = HardwareLineStateEnum.Flash Then
-                    ChangeLineState(line, Me.IsFlashing, HardwareLineStateEnum.Pulse, HWStateChange.LineStateChangeSourceEnum.Device, Nothing, Nothing, True)
+                    ChangeLineState(line, Me.IsFlashing, HardwareLineStateEnum.Flash, HWStateChange.LineStateChangeSourceEnum.Device, Nothing, Nothing, True)
                 End If
             Next
         End If

@@ -110,7 +110,7 @@ Partial Public NotInheritable Class HardwareServer
                 Dim clientAddress As IPAddress = Nothing
                 If Not IPAddress.TryParse(endpointProperty.Address, clientAddress) Then
                     ___BRDebug.ExitMethod("Could not parse client address of '" & endpointProperty.Address & "'")
-                    Return Nothing
+                    Return HardwareReturnCodeEnum.InternalError
                 End If
                 Dim clientEndpoint As New IPEndPoint(clientAddress, endpointProperty.Port)
                 Dim hostEntry As IPHostEntry = Dns.GetHostEntry(My.Computer.Name)

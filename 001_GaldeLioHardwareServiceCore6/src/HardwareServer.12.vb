@@ -32,6 +32,7 @@ Partial Public NotInheritable Class HardwareServer
         If _ServerInfo Is Nothing Then _ServerInfo = New ServerInfo(-1, Dns.GetHostName(), My.Computer.Name, _TcpPort)
 
         GetScripts()
+        If _Config.UseStartupWait Then WaitForStartup()
         InitialiseDAQDevices()
         OpenDevices()
 

@@ -46,6 +46,9 @@ Partial Public NotInheritable Class HardwareServer
         xml.Add(New XElement("latency",
                     _Latency.ToString))
 
+        xml.Add(New XElement("udpBindAddress",
+                    If(_UdpBindAddress, "")))
+
         xml.Add(New XElement("enableStartupScript",
                     config.EnableStartupCompleteScript))
 

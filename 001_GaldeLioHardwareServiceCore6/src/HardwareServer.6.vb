@@ -29,7 +29,7 @@ Partial Public NotInheritable Class HardwareServer
         Dim value2 As Double
         ' The startup script runs once, after the first hardware pass and while the mutex is held.
         Dim startupScriptPending As Boolean = (_Config.EnableStartupCompleteScript AndAlso Not String.IsNullOrWhiteSpace(_Config.StartupCompleteScript))
-        Dim aCheckTime As Date = Now.AddSeconds(30)
+        Dim aCheckTime As Date = Date.UtcNow.AddSeconds(30)
         Do Until Not _IsActive
             ' The sleep comes before the activity check, so a stop request can take up to _Latency
             ' ms to be noticed.
@@ -293,13 +293,12 @@ Partial Public NotInheritable Class HardwareServer
 
             Select Case kvp.Value.NewState
                 ' Only the first entry whose state is Changing, Clear or Set that finds any
-                ' targets does the removal, because of the Exit For below. It removes every entry
-                ' that differs from it in both device and line. An entry on the same device or the
-                ' same line survives.
+                ' targets does the removal, because of the Exit For below. It removes the entries
+                ' on the lines joined to it by a two-way link; events of other lines survive.
                 Case HardwareLineStateEnum.Changing, HardwareLineStateEnum.Clear, HardwareLineStateEnum.Set
                     ' following created solely from individual kvp
-                    Dim targetKVPs As List(Of KeyValuePair(Of String, HardwareEvent)) = dvOriginalAndSurvivingPbEvents.Where(Function(kvp1) (kvp.Value.ServiceDeviceIndex <> kvp1.Value.ServiceDeviceIndex AndAlso
-                                                                                                                                 kvp.Value.DeviceLineIndex <> kvp1.Value.DeviceLineIndex)).
+                    Dim targetKVPs As List(Of KeyValuePair(Of String, HardwareEvent)) = dvOriginalAndSurvivingPbEvents.Where(Function(kvp1) patchBay2WayLinks.Any(Function(link) (link.Device1Reference = kvp.Value.ServiceDeviceIndex AndAlso link.Line1Reference = kvp.Value.DeviceLineIndex AndAlso link.Device2Reference = kvp1.Value.ServiceDeviceIndex AndAlso link.Line2Reference = kvp1.Value.DeviceLineIndex) OrElse
+                                                                                                                                 (link.Device2Reference = kvp.Value.ServiceDeviceIndex AndAlso link.Line2Reference = kvp.Value.DeviceLineIndex AndAlso link.Device1Reference = kvp1.Value.ServiceDeviceIndex AndAlso link.Line1Reference = kvp1.Value.DeviceLineIndex))).
                     ToList
 
                     If targetKVPs.Any Then

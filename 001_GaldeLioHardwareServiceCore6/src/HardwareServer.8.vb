@@ -167,13 +167,13 @@ Partial Public NotInheritable Class HardwareServer
             Dim address As IPAddress = Nothing
             If Not IPAddress.TryParse(remoteProp.Address, address) Then
                 BRDebug.ExitMethod("Could not parse client address of '" & remoteProp.Address & "'")
-                Return Nothing
+                Return HardwareReturnCodeEnum.InternalError
             End If
             Dim remoteIpEndpoint = New IPEndPoint(address, remoteProp.Port)
 
             ' Find IP endpoint of 'this' client
             Dim localHostInfo As IPHostEntry = Dns.GetHostEntry(My.Computer.Name)
-            Dim isLocalAddress As Boolean = False
+            Dim isLocalAddress As Boolean = IPAddress.IsLoopback(remoteIpEndpoint.Address)
             For Each localAddress In localHostInfo.AddressList
                 ' Both addresses are lower-cased before comparing, so hex digits in IPv6 text
                 ' match whatever their case.
@@ -185,7 +185,7 @@ Partial Public NotInheritable Class HardwareServer
 
             If Not isLocalAddress Then
                 BRDebug.ExitMethod("Client address is not local, exiting")
-                Return Nothing
+                Return HardwareReturnCodeEnum.PermissionDenied
             End If
         End If
 
@@ -198,6 +198,11 @@ Partial Public NotInheritable Class HardwareServer
         ' Tell our clients that the hardware config has changed
         For CIdx = _Clients.Count - 1 To 0 Step -1
             BRDebug.Append("Telling " & _Clients(CIdx).IPEndpoint.Address.ToString & " H/W has changed.")
+            Try
+                _Clients(CIdx).Callback.HardwareConfigurationChanged(newConfig)
+            Catch ex As Exception
+                BRDebug.Append("Error telling client of the new configuration: " & ex.Message)
+            End Try
         Next
 
         Dim hardcoreHubContext = GlobalHost.ConnectionManager.GetHubContext(Of HardcoreManager, IHardwareCallbackHttp)()

@@ -174,12 +174,12 @@ Partial Public NotInheritable Class HardwareServer
         Debug.EnterMethod()
         Try
             Dim ci = (From c In _Clients Where (c.ClientHandle = ClientHandle)).FirstOrDefault
-            If ci Is Nothing Then
+            If ci IsNot Nothing Then
                 Dim vDevice As DeviceBase = (From d In _Config.Devices Where (d.DeviceReference = ServiceDeviceIndex)).FirstOrDefault
                 If vDevice IsNot Nothing Then
                     Dim vLine As Line = (From l In vDevice.Lines Where (l.LineIndex = LineIndex)).FirstOrDefault
                     If vLine IsNot Nothing Then
-                        vLine.State = HardwareLineStateEnum.Clear
+                        vDevice.ChangeLineState(vLine, False, HardwareLineStateEnum.Clear, HWStateChange.LineStateChangeSourceEnum.ClientConnection, Nothing, Nothing, True)
                     End If
                 End If
             End If
@@ -231,7 +231,7 @@ Partial Public NotInheritable Class HardwareServer
                     Exit For
                 End If
             Next
-            If Not b Then
+            If Not b AndAlso ClientHandle <> HardwareShared.HTTPClientHandleStub Then
                 Dim s As String = "Client not registered"
                 Debug.ExitMethod(s)
                 Return HardwareLineStateEnum.Clear

@@ -163,8 +163,9 @@ Partial Public NotInheritable Class HardwareServer
                 ___BRDebug.Append(sMethodName, DebugMode.Verbose, DebugIndent.None)
 
                 Dim callback As IHardwareCallback = OperationContext.Current.GetCallbackChannel(Of IHardwareCallback)()
-                ' sClientIdKey is only read here and passed to the new client. It is never
-                ' assigned.
+                ' A client that brings no key of its own (Connection.ClientKey is "Auto assigned")
+                ' is given one here; its events carry it back.
+                If String.IsNullOrEmpty(sClientIdKey) Then sClientIdKey = Guid.NewGuid().ToString()
                 sMethodName = "Registering new client with handle " & nextClientHandle & " and ClientKey of " & sClientIdKey
                 ___BRDebug.Append(sMethodName, DebugMode.Verbose, DebugIndent.None)
                 aClient = New ClientConnectionInfo(nextClientHandle, callback, sClientIdKey) With _

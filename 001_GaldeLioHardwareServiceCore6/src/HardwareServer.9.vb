@@ -231,7 +231,7 @@ Partial Public NotInheritable Class HardwareServer
                     Exit For
                 End If
             Next
-            If Not b AndAlso ClientHandle <> HardwareShared.HTTPClientHandleStub Then
+            If Not b Then
                 Dim s As String = "Client not registered"
                 Debug.ExitMethod(s)
                 Return HardwareLineStateEnum.Clear

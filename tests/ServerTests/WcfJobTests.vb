@@ -179,8 +179,6 @@ Public Class WcfJobTests
             Assert.Contains(state.Clients.Single().LogEvents, Function(l) l.EventText.StartsWith("Changed Line 'L1'"))
             Assert.Empty(c.AdminQueryStateObject("wrong").Clients)
             Assert.Equal(GetType(HardwareServer).Assembly.GetName().Version, c.GetVersion())
-            ' The admin handle of the HTTP API reads lines without registering.
-            Assert.Equal(HardwareLineStateEnum.Set, ts.Server.GetLineState(HardwareShared.HTTPClientHandleStub, 301, 1))
 
             Dim terminating As New Threading.ManualResetEventSlim()
             AddHandler c.OnServiceTerminating, Sub(s, e) terminating.Set()

@@ -1,4 +1,3 @@
-Imports System.Collections.Concurrent
 Imports Automation.BDaq
 Imports PIEHidDotNet
 Imports HardwareDeviceTypeEnum = GaldeLio.HardwareServiceCore6.DeviceBase.HardwareDeviceTypeEnum
@@ -47,7 +46,7 @@ Public Class LocalDeviceTests
     Public Sub Rs232BoardReportsInputsTakesOutputsAndLogs()
         Using board As New SerialIoBoard(), server As New ServerProgram(DeviceXml(3, -1, 400, $"<portName>{board.DevicePortName}</portName>"))
             Dim c = server.Connect()
-            Dim events As New LineEvents(c, 400, 1)
+            Dim events As New LineWatch(c, 400, 1)
             Assert.True(TestServer.WaitFor(Function() board.Directions = 15))
             board.SetInputs(1)
             Assert.True(events.Saw(400, 1, True))
@@ -63,7 +62,7 @@ Public Class LocalDeviceTests
         Using ts As New TestServer(DeviceXml(5, -1, 600, "<deviceIdOrSerial>0</deviceIdOrSerial>"))
             Assert.True(Found(ts, HardwareDeviceTypeEnum.BmcmUsbPio, 600))
             Dim c = ts.Connect()
-            Dim events As New LineEvents(c, 600, 1)
+            Dim events As New LineWatch(c, 600, 1)
             usbpio_stub_set_inputs(1, 1)
             Assert.True(events.Saw(600, 1, True))
             Assert.Equal(HardwareReturnCodeEnum.OK, c.SetHardwareLine(600, 17, HardwareLineStateEnum.Set, TimeSpan.Zero))
@@ -79,7 +78,7 @@ Public Class LocalDeviceTests
         Using ts As New TestServer(DeviceXml(2, 0, 0, "", LinesXml(1, 8, 1) & LinesXml(9, 16, 2)))
             Assert.True(Found(ts, HardwareDeviceTypeEnum.AdvantechDAQNavi, 0))
             Dim c = ts.Connect()
-            Dim events As New LineEvents(c, 0, 2)
+            Dim events As New LineWatch(c, 0, 2)
             StubBoard.SetInputPort(0, 2)
             Assert.True(events.Saw(0, 2, True))
             Assert.Equal(HardwareReturnCodeEnum.OK, c.SetHardwareLine(0, 10, HardwareLineStateEnum.Set, TimeSpan.Zero))
@@ -95,7 +94,7 @@ Public Class LocalDeviceTests
         Using ts As New TestServer(XKeysXml(1000))
             Assert.True(Found(ts, HardwareDeviceTypeEnum.XKeys, 1000))
             Dim c = ts.Connect()
-            Dim events As New LineEvents(c, 1000, 1)
+            Dim events As New LineWatch(c, 1000, 1)
             Assert.Equal(HardwareReturnCodeEnum.OK, c.SetHardwareLine(1000, 5, HardwareLineStateEnum.Set, TimeSpan.Zero))
             Assert.True(TestServer.WaitFor(Function() XKeysOutput(unit, 1) = 1))
             unit.Busy = True
@@ -116,7 +115,7 @@ Public Class LocalDeviceTests
         PIEDevice.Attached.Add(second)
         Try
             Using ts As New TestServer(XKeysXml(1000) & XKeysXml(1001))
-                Dim events As New LineEvents(ts.Connect(), 1001, 1)
+                Dim events As New LineWatch(ts.Connect(), 1001, 1)
                 second.SetInputs(GpioInput1)
                 Assert.True(events.Saw(1001, 1, True))
             End Using
@@ -131,7 +130,7 @@ Public Class LocalDeviceTests
         Using ts As New TestServer(DeviceXml(1, 0, 100, "", LinesXml(1, 22, 1)))
             Assert.Single(ts.Server.GetAllHardware().Devices, Function(d) d.Type = HardwareDeviceTypeEnum.Joystick AndAlso d.Lines.Count = 22)
             Dim c = ts.Connect()
-            Dim events As New LineEvents(c, 100, 1, 14, 22)
+            Dim events As New LineWatch(c, 100, 1, 14, 22)
             joystick_stub_set(1, 9000, 65535, 32767, 32767, 32767)
             Assert.True(events.Saw(100, 1, True))
             Assert.True(events.Saw(100, 14, True))
@@ -152,22 +151,6 @@ Public Class LocalDeviceTests
         End Using
     End Sub
 
-End Class
-
-''' <summary>Subscribes a connection to lines of a device and keeps the events that reach it.</summary>
-Friend Class LineEvents
-    Private ReadOnly _Events As New ConcurrentQueue(Of HardwareEvent)
-
-    Public Sub New(c As Connection, device As Integer, ParamArray lines As Integer())
-        AddHandler c.OnHardwareEvents, Sub(s, e) Array.ForEach(e.Events.ToArray(), AddressOf _Events.Enqueue)
-        For Each l In lines
-            Assert.Equal(HardwareReturnCodeEnum.OK, c.Subscribe(device, l))
-        Next
-    End Sub
-
-    Public Function Saw(device As Integer, line As Integer, isOn As Boolean) As Boolean
-        Return TestServer.WaitFor(Function() _Events.Any(Function(e) e.ServiceDeviceIndex = device AndAlso e.DeviceLineIndex = line AndAlso e.IsOn = isOn))
-    End Function
 End Class
 
 ''' <summary>The server program (README: Start the server) in a process of its own, with libptymodem.so preloaded.</summary>

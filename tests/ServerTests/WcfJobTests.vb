@@ -58,7 +58,7 @@ Public Class WcfJobTests
             For Each config In {c.QueryHardware(), c.QueryHardware2(), c.QueryHardware3()}
                 Assert.Equal({301, 302}, config.Devices.Where(Function(d) d.Type = DeviceBase.HardwareDeviceTypeEnum.VirtualNetwork).Select(Function(d) d.DeviceReference))
             Next
-            Assert.Equal(2, c.QueryHardware().Devices.First(Function(d) d.DeviceReference = 301).Lines.Count)
+            Assert.Equal("L2", c.QueryHardware().Devices.First(Function(d) d.DeviceReference = 301).Lines.First(Function(l) l.LineIndex = 2).Description)
             ' Only enabled devices are available.
             Assert.Equal({301}, c.QueryHardwareSlim().Where(Function(d) d.Type = DeviceBase.HardwareDeviceTypeEnum.VirtualNetwork).Select(Function(d) d.Reference))
             Assert.Equal({301}, c.GetAvailableHardware().Devices.Where(Function(d) d.Type = DeviceBase.HardwareDeviceTypeEnum.VirtualNetwork).Select(Function(d) d.DeviceReference))

@@ -370,17 +370,16 @@ Public MustInherit Class DeviceBase
 
     Friend Sub UpdateFlashing(ByVal isFlashing As Boolean)
         '
-        ' Interpret all the flashing lines as "Pulse" lines and turn them on/off
+        ' Turn all the flashing lines on/off
         '
         If Not isFlashing = Me.IsFlashing Then
             Me.WasFlashing = Me.IsFlashing
             Me.IsFlashing = isFlashing
-            ' change all the flashing lines into "pulse" 
             For Each line In Lines
-                ' Flash lines switch to Pulse, on or off following the new phase, and are queued
-                ' to the event sink like any other change.
+                ' Flash lines stay Flash, on or off following the new phase, and are queued to
+                ' the event sink like any other change.
                 If line.State = HardwareLineStateEnum.Flash Then
-                    ChangeLineState(line, Me.IsFlashing, HardwareLineStateEnum.Pulse, HWStateChange.LineStateChangeSourceEnum.Device, Nothing, Nothing, True)
+                    ChangeLineState(line, Me.IsFlashing, HardwareLineStateEnum.Flash, HWStateChange.LineStateChangeSourceEnum.Device, Nothing, Nothing, True)
                 End If
             Next
         End If
@@ -570,7 +569,7 @@ Public Class JoystickDevice
         ' Base Open must run first because it creates each line's ChangeInfo, which ReadInputs
         ' reaches through ChangeLineState.
         MyBase.Open(logDir)
-        InitLog(IO.Path.Combine(logDir, GaldeLio.Common6.SanitiseFilename(Description, ""), ".log"))
+        InitLog(IO.Path.Combine(logDir, GaldeLio.Common6.SanitiseFilename(Description, "") & ".log"))
         ' The joystick has only inputs, so pulse and flash handling do not apply.
         Me.CanFlash = False
         Me.CanPulse = False
@@ -594,6 +593,12 @@ Public Class JoystickDevice
         ' result of Open.
         retVal = modJoystick.NativeMethods.joyGetDevCapsW(CInt(Me.DeviceHandle), joyCaps, CUInt(Marshal.SizeOf(joyCaps)))
         If retVal = modJoystick.NativeConstants.JOYERR_NOERROR Then
+            ' A loaded configuration counts every line in InputLineCount, but ReadInputs reads the
+            ' lines after the buttons as POV and axis lines.
+            If InputLineCount > joyCaps.wNumButtons Then
+                ExtraInputLineCount += InputLineCount - CInt(joyCaps.wNumButtons)
+                InputLineCount = CInt(joyCaps.wNumButtons)
+            End If
             HardwareServer.Instance.AddServerLogEntry(Nothing, $"{Description}: Device opened", HardwareServerLogEntry.StatusEnum.OK)
             Logger?.Information("Device Opened")
             SetIsReady(True)

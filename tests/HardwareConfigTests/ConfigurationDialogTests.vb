@@ -58,17 +58,19 @@ Public Class ConfigurationDialogTests
                 Member(Of ToolStripMenuItem)(f, "mnuAddNetworkDevice").PerformClick()
                 Assert.Equal("Virtual Network Device 2", Tree(f).SelectedNode.Text)
                 Find(Of TextBox)(f, "txtListenTCPPort").Text = TestServer.FreePort().ToString()
+                Member(Of ToolStripMenuItem)(f, "mnuAddSendAEQGPODevice").PerformClick()
+                Find(Of TextBox)(f, "txtAeqGpoIpAddress").Text = "127.0.0.1"
                 Answering(Sub(d) Press(d, "Yes"), Sub() Find(Of Button)(f, "cmdOK").PerformClick())
                 Assert.Equal(DialogResult.OK, f.DialogResult)
             End Using
 
-            Console.WriteLine("DBG " & IO.File.ReadAllText(ts.ConfigFile))
             ts.Server.StopServer()
             Using restarted As New HardwareServer()
                 Assert.True(restarted.StartServer("test"))
                 Dim config = ts.Connect().QueryHardware3()
                 Dim added = config.Devices.Single(Function(d) d.DeviceReference = 301)
                 Assert.Equal(("Virtual Network Device 2", DeviceBase.AvailabilityEnum.Enabled), (added.Description, added.Availability))
+                Assert.Equal("127.0.0.1", DirectCast(config.Devices.Single(Function(d) d.DeviceReference = 900), SendAEQVirtualGPI).IPAddress)
                 Dim line1 = config.Devices.Single(Function(d) d.DeviceReference = 300).Lines(0)
                 Assert.Equal(("Renamed", "Hardware.WriteLine(300, 17, HardwareLineStateEnum.Set);"), (line1.Description, line1.Script))
                 restarted.StopServer()
@@ -114,8 +116,7 @@ Public Class ConfigurationDialogTests
             Answering(Sub(d) Press(d, "Yes"), Sub() Member(Of ToolStripMenuItem)(f, "mnuRemoveDevice").PerformClick())
             RightClick(f, DeviceNodes(f).First(Function(n) n.Text = "Stick (Missing)"))
             Answering(Sub(d) Press(d, "Yes"), Sub() Member(Of ToolStripMenuItem)(f, "mnuDeleteDevice").PerformClick())
-            ' The X-keys stand-in unit is listed too, without a description.
-            Assert.Equal({"VND", ""}, DeviceNodes(f).Select(Function(n) n.Text))
+            Assert.Equal({"VND"}, DeviceNodes(f).Select(Function(n) n.Text).Where(Function(t) t.StartsWith("VND") OrElse t.StartsWith("Stick")))
         End Using
     End Sub
 

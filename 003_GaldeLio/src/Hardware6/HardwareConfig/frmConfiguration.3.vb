@@ -328,7 +328,7 @@ Namespace Hardware6.HardwareConfig
 
         ''' <summary>
         ''' Drops any open channel, then builds an unsecured net.tcp duplex channel to the service
-        ''' on this machine. The MaxValue timeouts mean neither idle periods nor long calls ever
+        ''' on this machine. The longest timeouts mean neither idle periods nor long calls ever
         ''' time out. A reply larger than 512000 bytes, such as a large hardware configuration,
         ''' fails to arrive.
         ''' </summary>

@@ -100,7 +100,7 @@ Public Class frmPatchBay
           SecurityMode.None, True)
 
 
-        ' Timeouts are unlimited so that long service operations and idle sessions never time out
+        ' Timeouts are as long as they go so that long service operations and idle sessions never time out
         ' on the client side.
         ' The longest send timeout a socket takes (Mono refuses TimeSpan.MaxValue): 24 days.
         bindAs.SendTimeout = TimeSpan.FromMilliseconds(Integer.MaxValue)

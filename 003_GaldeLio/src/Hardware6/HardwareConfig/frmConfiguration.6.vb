@@ -266,7 +266,7 @@ Partial Public Class frmConfiguration
 
     ''' <summary>
     ''' Throws, with a message fit for the user, if the port is taken. The device being edited is
-    ''' excluded by ReferenceNo, so keeping its own port is not a clash. Only devices with TCP
+    ''' excluded by DeviceReference, so keeping its own port is not a clash. Only devices with TCP
     ''' listening enabled count. For example, device 3 asks for 5000 and device 7 listens on TCP
     ''' 5000: this throws. If device 7 has TCP listening off, it does not.
     ''' </summary>

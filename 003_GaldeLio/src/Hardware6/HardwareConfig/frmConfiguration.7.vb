@@ -3,7 +3,7 @@ Imports System.ServiceModel
 Imports System.ServiceModel.Security
 Imports System.Xml
 Imports GaldeLio.HardwareServiceCore6
-Imports GaldeLio.Hardware6.HardwareConfig.ModGeneral
+Imports GaldeLio.Common6.ModGeneral
 Imports System.Xml.Linq
 Imports Newtonsoft.Json
 Imports WebView2.DevTools.Dom

@@ -32,6 +32,7 @@ Partial Public NotInheritable Class HardwareServer
         If _ServerInfo Is Nothing Then _ServerInfo = New ServerInfo(-1, Dns.GetHostName(), My.Computer.Name, _TcpPort)
 
         GetScripts()
+        If _Config.UseStartupWait Then WaitForStartup()
         InitialiseDAQDevices()
         OpenDevices()
 
@@ -54,6 +55,9 @@ Partial Public NotInheritable Class HardwareServer
         _ServiceHost.Open()
         Console.WriteLine($"Listening on net.tcp port {_TcpPort}")
 
+        ' SignalR disposes the global resolver (its message bus with it) when a web app stops, so
+        ' each start takes a fresh one; else a server started again in the same process has a dead hub.
+        Microsoft.AspNet.SignalR.GlobalHost.DependencyResolver = New Microsoft.AspNet.SignalR.DefaultDependencyResolver()
         StartupHttpListenerv5()
         StartupHttpListenerv6()
 

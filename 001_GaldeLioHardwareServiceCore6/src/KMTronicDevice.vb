@@ -138,7 +138,7 @@ Imports System.Text
         ___BRDebug.ExitMethod
     End Sub
 
-    <DataMember()> Public Overrides ReadOnly Property Type As DeviceBase.HardwareDeviceTypeEnum
+    Public Overrides ReadOnly Property Type As DeviceBase.HardwareDeviceTypeEnum
         Get
             Return DeviceBase.HardwareDeviceTypeEnum.KMTronic
         End Get
@@ -187,7 +187,7 @@ Imports System.Text
             Return True
         Else
             MyBase.Open(logDir)
-            Me.InitLog(System.IO.Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Me.Description, ""), ".log"))
+            Me.InitLog(System.IO.Path.Combine(logDir, ___BRGeneral.SanitiseFilename(Me.Description, "") & ".log"))
             ___BRDebug.EnterMethod
 
             Me.CanFlash = True
@@ -204,8 +204,10 @@ Imports System.Text
 
             End Select
 
-            HardwareServer.Instance.AddServerLogEntry(Nothing, $"{Me.Description}: Device opened", HardwareServerLogEntry.StatusEnum.OK)
-            If _IsOpen Then Me.Logger?.Information("Device Opened")
+            If _IsOpen Then
+                HardwareServer.Instance.AddServerLogEntry(Nothing, $"{Me.Description}: Device opened", HardwareServerLogEntry.StatusEnum.OK)
+                Me.Logger?.Information("Device Opened")
+            End If
             Me.SetIsReady(_IsOpen)
             ___BRDebug.ExitMethod
             Return _IsOpen

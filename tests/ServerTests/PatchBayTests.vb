@@ -15,7 +15,7 @@ Public Class PatchBayTests
         Using ts As New TestServer(DaqBoard.DeviceXml())
             profile = ts.ConfigFile
             Dim c = ts.Connect()
-            Dim config = DaqBoard.ConfigChannel(ts)
+            Dim config = WcfJobTests.Channel(ts, New Connection("config"))
             Assert.Equal(HardwareReturnCodeEnum.OK, config.SetPatchBayConfiguration(New PatchBay With {.Links = {Link(1, 9, PatchBayLink.DirectionEnum.OneWay)}.ToList()}))
             Dim got As PatchBay = Nothing
             config.GetPatchBayConfiguration(got)

@@ -3,6 +3,14 @@ Imports System.Net
 ''' <summary>Scripts run by the server: startup, global line-change and line scripts with their host objects.</summary>
 Public Class ScriptTests
 
+    ''' <summary>
+    ''' Each Helper HTTP call holds a pool thread while it waits; servers started earlier in this
+    ''' test process hold others, and Mono adds pool threads slowly.
+    ''' </summary>
+    Shared Sub New()
+        Threading.ThreadPool.SetMinThreads(32, 32)
+    End Sub
+
     ''' <summary>A local HTTP server that records each request as "METHOD /path".</summary>
     Private NotInheritable Class Recorder
         Implements IDisposable
@@ -45,11 +53,11 @@ Public Class ScriptTests
     Public Sub LineScriptSetThroughSetHardwareConfigWritesAnotherLine()
         Using ts As New TestServer(DaqBoard.DeviceXml())
             Dim c = ts.Connect()
-            Dim hw = DaqBoard.ConfigChannel(ts).QueryHardware3()
+            Dim config = WcfJobTests.Channel(ts, New Connection("config"))
+            Dim hw = config.QueryHardware3()
             hw.Devices.Single(Function(d) d.DeviceReference = DaqBoard.Ref).Lines.Single(Function(l) l.LineIndex = 1).Script =
                 "if (Context.State == HardwareLineStateEnum.Set) Hardware.WriteLine(Context.DeviceReference, 9, HardwareLineStateEnum.Set);"
-            ' In process: over net.tcp the server takes 127.0.0.1 for a remote caller (issue 3).
-            Assert.Equal(HardwareReturnCodeEnum.OK, ts.Server.SetHardwareConfig(hw))
+            Assert.Equal(HardwareReturnCodeEnum.OK, config.SetHardwareConfig(hw))
 
             DaqBoard.SetInputs(1)
             Assert.True(DaqBoard.WaitForLine(c, 9, HardwareLineStateEnum.Set))

@@ -11,7 +11,7 @@ Namespace Global.GaldeLio.Common6
     ''' file that InitDebug names. Errors are always written; other modes only when /debug is on
     ''' the command line.
     ''' </summary>
-    Public Module ___BRDebug
+    Partial Public Module ___BRDebug
 
         Public Enum DebugMode
             Verbose
@@ -108,10 +108,20 @@ Namespace Global.GaldeLio.Common6
             Write(DebugMode.Error, ex.ToString())
         End Sub
 
-        ''' <summary>Logs an error met while doing what context says.</summary>
-        Public Sub ReportError(context As String, ex As Exception, Optional silent As Boolean = False)
+        ''' <summary>
+        ''' Logs an error met while doing what context says and returns its message. Unless silent,
+        ''' the message also goes to ShowError when a program with a user interface has set it;
+        ''' showDetails adds the exception's details to what is shown.
+        ''' </summary>
+        Public Function ReportError(context As String, ex As Exception, Optional silent As Boolean = False, Optional showDetails As Boolean = False) As String
             Write(DebugMode.Error, $"Error {context}: {ex}")
-        End Sub
+            Dim message = $"Error {context}: {ex?.Message}"
+            If Not silent Then ShowError?.Invoke(If(showDetails, $"{message}{Environment.NewLine}{Environment.NewLine}{ex}", message))
+            Return message
+        End Function
+
+        ''' <summary>Shows an error to the user; Nothing in a program without a user interface.</summary>
+        Public Property ShowError As Action(Of String)
 
         Private Sub Write(mode As DebugMode, text As String)
             Dim isError = (mode = DebugMode.Error OrElse mode = DebugMode.Errr OrElse mode = DebugMode.ErrorText)
@@ -128,7 +138,7 @@ Namespace Global.GaldeLio.Common6
 
     End Module
 
-    Public Module ___BRGeneral
+    Partial Public Module ___BRGeneral
 
         ''' <summary>
         ''' The per-machine folder of a profile: the GALDELIO_PROFILES environment variable, or
@@ -181,7 +191,9 @@ Namespace Global.GaldeLio.Common6
 
 End Namespace
 
-Namespace Global.GaldeLio.Common6.Metrics
+Namespace Global.GaldeLio.Common6
+
+    Partial Public Class Metrics
 
     ''' <summary>
     ''' Usage metrics of one object. Events are written to the debug log; nothing is sent over the
@@ -215,6 +227,8 @@ Namespace Global.GaldeLio.Common6.Metrics
         Public Sub Dispose() Implements IDisposable.Dispose
             _Timer.Dispose()
         End Sub
+    End Class
+
     End Class
 
 End Namespace

@@ -19,14 +19,13 @@ Public NotInheritable Class HardwareShared
     Public Const HW_CONFIG_DIR_NAME_V6 As String = "Hardware Service v6" 'Directory name in the ApplicationIo full local path
 
     ''' <summary>
-    ''' Per-machine profile folder under CommonApplicationData; ProfileName "Studio" ends in
-    ''' \GaldeLio\Profiles\Studio. ProfileName is untyped and joined as text, and the folder is not
-    ''' created here.
+    ''' The profile folder the server reads (___BRGeneral.GetLocalFilesDirectory); ProfileName
+    ''' "Studio" ends in GaldeLio/Profiles/Studio. The folder is not created here.
     ''' </summary>
     Public Shared ReadOnly Property ProfilePath(ByVal ProfileName) As String
         Get
             ___BRDebug.EnterMethod()
-            Dim tmp As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\GaldeLio\Profiles\" & ProfileName
+            Dim tmp As String = ___BRGeneral.GetLocalFilesDirectory(ProfileName)
             Dim ret As String = "Profile path is " & tmp
             ___BRDebug.ExitMethod(ret)
             Return tmp

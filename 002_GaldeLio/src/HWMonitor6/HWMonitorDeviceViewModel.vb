@@ -1,7 +1,6 @@
 Imports System.ComponentModel
 Imports System.Collections.ObjectModel
 Imports GaldeLio.HardwareServiceCore6
-Imports GaldeLio.HardCoreClient6
 
 Namespace HWMonitor6
 	Public Class HWMonitorDeviceViewModel
@@ -48,20 +47,20 @@ Namespace HWMonitor6
 			Get
 				With (Device)
 					Dim fullDescription = .Description
-					If .Type = DeviceBase.HardwareDeviceTypeEnum.SerialDevice Then
+					If .Type = DeviceBase.HardwareDeviceTypeEnum.RS232 Then
 						Dim serialDevice = DirectCast(Device, RS232Device)
 						fullDescription &= " (" & serialDevice.PortName & ")"
-					ElseIf .Type = DeviceBase.HardwareDeviceTypeEnum.MidiDevice Then
+					ElseIf .Type = DeviceBase.HardwareDeviceTypeEnum.AdvantechDAQNavi Then
 						fullDescription &= " (ID: " & .DeviceHandle & ")"
 					ElseIf .Type = DeviceBase.HardwareDeviceTypeEnum.KMTronic Then
 						Dim kmDevice = DirectCast(Device, KMTronicDevice)
-						If kmDevice.KMtronicDeviceType = KMTronicDevice.DeviceTypeEnum.ETH002 Then
+						If kmDevice.KMtronicDeviceType = KMTronicDevice.DeviceTypeEnum.LAN Then
 							fullDescription &= " (UDP: " & kmDevice.LanIPAddress & ")"
 						Else
 							fullDescription &= " (USB: " & kmDevice.PortName & ")"
 						End If
-					ElseIf .Type = DeviceBase.HardwareDeviceTypeEnum.BBC_AEQ Then
-					ElseIf .Type = DeviceBase.HardwareDeviceTypeEnum.NetworkedDevice Then
+					ElseIf .Type = DeviceBase.HardwareDeviceTypeEnum.AeqReceiveGpo Then
+					ElseIf .Type = DeviceBase.HardwareDeviceTypeEnum.AeqSendGpi Then
 						Dim sendAeqDevice = DirectCast(Device, SendAEQVirtualGPI)
 						fullDescription &= " (" & sendAeqDevice.IPAddress & ")"
 					End If

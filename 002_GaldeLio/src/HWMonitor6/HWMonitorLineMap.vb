@@ -1,4 +1,4 @@
-Imports GaldeLio.HardCoreClient6
+Imports GaldeLio.HardwareServiceCore6
 Namespace HWMonitor6
 	Public Class HWMonitorLineMap
 		Public Property DeviceReference As Integer
@@ -8,8 +8,8 @@ Namespace HWMonitor6
 		Public Property LineViewModel As HWMonitorLineViewModel
 
 		Public Property LastChangeUtc As System.DateTime
-		Public Property ChangingSource As Global.GaldeLio.HardCoreClient6.HardwareShared.LineChangeSourceEnum
-		Public Property LastChangedSource As Global.GaldeLio.HardCoreClient6.HardwareShared.LineChangeSourceEnum
+		Public Property ChangingSource As Global.GaldeLio.HardwareServiceCore6.HardwareShared.LineChangeSourceEnum
+		Public Property LastChangedSource As Global.GaldeLio.HardwareServiceCore6.HardwareShared.LineChangeSourceEnum
 
 		Public Sub New(ByVal deviceReference As Integer, ByVal lineNumber As Integer, ByVal state As HardwareLineStateEnum, ByVal vm As HWMonitorLineViewModel)
 			Me.DeviceReference = deviceReference

@@ -4,7 +4,7 @@ Imports System.Reflection
 Imports System.Windows
 Imports System.Windows.Input
 Imports GaldeLio.HardwareServiceCore6
-Imports GaldeLio.HardCoreClient6.HardwareShared
+Imports GaldeLio.HardwareServiceCore6.HardwareShared
 Imports GaldeLio.Common6.Logging
 Imports System.ComponentModel
 Imports System.Threading
@@ -23,9 +23,9 @@ Public Class HWMonitorViewModel
         RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(propName))
     End Sub
 
-    Private StatusTextConnected As String = My.Resources.GeneralResources.ConnectedText
+    Private StatusTextConnected As String = Localisation.My.Resources.GeneralResources.ConnectedText
     Private StatusTextServiceStopped As String = My.Resources.HWMonitorResources.HardwareServiceNotRunningText
-    Private StatusTextServiceConnecting As String = My.Resources.GeneralResources.ConnectingText
+    Private StatusTextServiceConnecting As String = Localisation.My.Resources.GeneralResources.ConnectingText
 
     Private Const ApplicationName As String = "HWMonitor v6 by GaldeLio"
     Private Const HardwareServiceName As String = "GaldeLio Hardware Service v6"
@@ -369,7 +369,7 @@ Public Class HWMonitorViewModel
         End Try
 
         Dim el As Xml.Linq.XElement = (
-                    From n In doc.Root.Elements(Xml.Linq.XName.Get("TCPPort", "")) Select n
+                    From n In doc.Root.Elements(Xml.Linq.XName.Get("tcpPort", "")) Select n
                 ).FirstOrDefault
 
         If el Is Nothing Then
@@ -428,12 +428,11 @@ Public Class HWMonitorViewModel
                 Case ConnectionStateEnum.Connected
                     Try
                         ' Pings at most once every 10 seconds. _LastPingUtc starts at
-                        ' DateTime.MinValue, so the first Connected tick pings at once. Ping's
-                        ' return value is not checked; only an exception moves the state back to
-                        ' Connecting.
+                        ' DateTime.MinValue, so the first Connected tick pings at once. A failed
+                        ' ping (Ping answers False) moves the state back to Connecting.
                         If (_LastPingUtc + TimeSpan.FromSeconds(10)) < DateTime.UtcNow Then
                             _LastPingUtc = DateTime.UtcNow
-                            _WCFClient.Ping()
+                            If Not _WCFClient.Ping() Then ConnectionState = ConnectionStateEnum.Connecting
                         End If
                         ' Reads and clears the refresh request in one atomic step. A request set
                         ' on the UI thread between the read and the reset cannot be lost, and two
@@ -579,7 +578,7 @@ Public Class HWMonitorViewModel
         ' Sorts the service's own list in place by Description before filtering.
         deviceList.Sort(Function(a, b) a.Description.CompareTo(b.Description))
 
-        For Each device In deviceList.Where(Function(d) d.Availability = DeviceBase.AvailabilityEnum.Online)
+        For Each device In deviceList.Where(Function(d) d.Availability = DeviceBase.AvailabilityEnum.Enabled)
             Dim deviceVm As New HWMonitorDeviceViewModel(device)
             ListLinesEx(deviceVm, currentStates)
             Devices.Add(deviceVm)
@@ -599,7 +598,7 @@ Public Class HWMonitorViewModel
                 If currState IsNot Nothing Then
                     lnMap.LineIsOn = True
                     lnMap.ChangingSource = LineChangeSourceEnum.None
-                    lnMap.LineState = HardwareLineStateEnum.Active_High
+                    lnMap.LineState = HardwareLineStateEnum.Set
 
                     lnVm.Line.IsOn = True
                     lnVm.IsOn = True
@@ -623,14 +622,14 @@ Public Class HWMonitorViewModel
 
                 ' LineIsOn is toggled, while LineState follows isChecked.
                 lineMap.LineIsOn = Not lineMap.LineIsOn
-                lineMap.LineState = If(isChecked, HardwareLineStateEnum.Active_High, HardwareLineStateEnum.Inactive)
+                lineMap.LineState = If(isChecked, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)
 
                 lineMap.LastChangedSource = lineMap.ChangingSource
-                lineMap.ChangingSource = LineChangeSourceEnum.Client
+                lineMap.ChangingSource = LineChangeSourceEnum.User
 
                 _WCFClient.SetHardwareLine(lineMap.DeviceReference, lineMap.LineNumber, lineMap.LineState, TimeSpan.Zero)
 
-            Case LineChangeSourceEnum.Client
+            Case LineChangeSourceEnum.User
                 Dim lineMap As HWMonitorLineMap = vm.LineMap
 
                 vm.IsOn = lineMap.LineIsOn
@@ -638,7 +637,7 @@ Public Class HWMonitorViewModel
 
                 lineMap.ChangingSource = LineChangeSourceEnum.None
 
-            Case LineChangeSourceEnum.Server
+            Case LineChangeSourceEnum.Service
                 Dim lineMap As HWMonitorLineMap = vm.LineMap
 
                 vm.IsOn = lineMap.LineIsOn
@@ -647,7 +646,7 @@ Public Class HWMonitorViewModel
                 lineMap.LastChangedSource = lineMap.ChangingSource
                 lineMap.ChangingSource = LineChangeSourceEnum.None
 
-            Case LineChangeSourceEnum.Both
+            Case LineChangeSourceEnum.ServiceUserCallback
                 Dim lineMap As HWMonitorLineMap = vm.LineMap
 
                 vm.IsOn = lineMap.LineIsOn
@@ -674,21 +673,20 @@ Public Class HWMonitorViewModel
 
 
 
-                    ' A server event during a pending client change becomes Both. The next
-                    ' check-state callback then takes the realign path instead of sending another
-                    ' write.
+                    ' A server event during a pending client change becomes Both.
                     If lineMap.ChangingSource = LineChangeSourceEnum.None Then
-                        lineMap.ChangingSource = LineChangeSourceEnum.Server
-                    ElseIf lineMap.ChangingSource = LineChangeSourceEnum.Client Then
-                        lineMap.ChangingSource = LineChangeSourceEnum.Both
+                        lineMap.ChangingSource = LineChangeSourceEnum.Service
+                    ElseIf lineMap.ChangingSource = LineChangeSourceEnum.User Then
+                        lineMap.ChangingSource = LineChangeSourceEnum.ServiceUserCallback
                     End If
 
                     ' If the view already shows the new state, no check-change callback will
-                    ' follow. The source is reset here so it cannot stay stuck on Server or Both.
-                    If lineMap.LineViewModel.IsOn <> ev.IsOn Then
-                        lineMap.LineViewModel.Line.IsOn = ev.IsOn
-                        lineMap.LineViewModel.IsOn = ev.IsOn
-                    Else
+                    ' follow. That is so after a click (Both): the box already shows what was
+                    ' clicked. The source is reset here so it cannot stay stuck on Server or Both.
+                    Dim callbackFollows = lineMap.LineViewModel.IsOn <> ev.IsOn AndAlso lineMap.ChangingSource = LineChangeSourceEnum.Service
+                    lineMap.LineViewModel.Line.IsOn = ev.IsOn
+                    lineMap.LineViewModel.IsOn = ev.IsOn
+                    If Not callbackFollows Then
                         lineMap.LastChangedSource = lineMap.ChangingSource
                         lineMap.ChangingSource = LineChangeSourceEnum.None
                     End If
@@ -772,8 +770,8 @@ Public Class HWMonitorViewModel
 
     Private Sub _WCFClient_ConfigurationChanged(sender As Object, e As HardwareConfigEventArgs) Handles _WCFClient.ConfigurationChanged
         ' Refreshes at once instead of through the tick flag, and shows an error dialog on
-        ' failure.
-        RefreshHardware()
+        ' failure. The callback comes on a pool thread, and Devices is bound to the UI.
+        _Parent.Dispatcher.Invoke(Sub() RefreshHardware())
     End Sub
 
 End Class

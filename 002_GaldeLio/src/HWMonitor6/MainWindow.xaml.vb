@@ -64,11 +64,13 @@ Partial Public Class MainWindow
                If Not WindowState = WindowState.Minimized Then
                    WriteWindowPosition(Me, "SOFTWARE\GaldeLio\HardwareService v6\Service Monitor")
                End If
+               ' Stops the polling and leaves the service.
+               ViewModel.Shutdown()
            End Sub)
     End Sub
 
     Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        Me.Language = System.Windows.Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Me.Language = System.Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
         ' Uses the same registry key that the close handler writes.
         ReadWindowPosition(Me, "SOFTWARE\GaldeLio\HardwareService v6\Service Monitor")
 

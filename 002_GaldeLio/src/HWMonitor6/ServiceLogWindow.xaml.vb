@@ -276,7 +276,7 @@ Public Class ServiceLogWindow
 
     Private Sub ConnectionsWindow_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         ' Without this, WPF formats bound values with en-US instead of the user's culture.
-        Me.Language = System.Windows.Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Me.Language = System.Windows.Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
         HelperWpf.DisableMinimizeButton(Me)
     End Sub
 End Class

@@ -65,6 +65,7 @@ Partial Public Class Application
         HWScriptingHelper2.AddHardwareScriptTypes()
 
         BRDebug.InitDebug(Environment.GetCommandLineArgs().ToList())
+        ___BRDebug.ShowError = AddressOf HelperWpf.ShowError
         BRDebug.EnterMethod()
     End Sub
 

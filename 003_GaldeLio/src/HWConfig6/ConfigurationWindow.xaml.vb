@@ -124,13 +124,12 @@ Namespace HWConfig6
                 Case ColumnType
 
                     Select Case Dev.Type
-                        Case DeviceBase.HardwareDeviceTypeEnum.EnhancedBroadcastMicroController, _
-                            DeviceBase.HardwareDeviceTypeEnum.UserInterfaceController, DeviceBase.HardwareDeviceTypeEnum.AEQGPIO
+                        Case DeviceBase.HardwareDeviceTypeEnum.VirtualNetwork, DeviceBase.HardwareDeviceTypeEnum.AeqReceiveGpo
                             ' Virtual devices (or AEQGPO) offer this
                         Case DeviceBase.HardwareDeviceTypeEnum.XKeys
                             Dim XKeysDevice As XKeysDevice = TryCast(Dev, XKeysDevice)
                             ' Of the XKeys models, only the XKeys64 lets its line type be changed.
-                            If XKeysDevice Is Nothing OrElse XKeysDevice.XKeysDeviceType <> XKeysApi.XKeysDeviceTypeEnum.XKeys64 Then
+                            If XKeysDevice Is Nothing OrElse XKeysDevice.XKeysDeviceType <> XKeysApi.XKeysDeviceTypeEnum.GPIO Then
                                 e.Cancel = True
                                 cell.IsInEditMode = False
                                 Exit Sub
@@ -151,7 +150,7 @@ Namespace HWConfig6
                                 newLineType = HardwareLineTypeEnum.Input
                             End If
 
-                            If Dev.Type = DeviceBase.HardwareDeviceTypeEnum.AEQGPIO Then
+                            If Dev.Type = DeviceBase.HardwareDeviceTypeEnum.AeqReceiveGpo Then
                                 ' We need to reset all these line types
                                 Dim StartNumber As Integer, StopNumber As Integer
                                 ' AEQGPIO lines change type in banks of eight (1-8, 9-16, 17-24),
@@ -220,7 +219,7 @@ Namespace HWConfig6
                     ' On and off commands can only be edited when the line has a time type. In
                     ' every case the cell itself stays out of edit mode, because the edit happens
                     ' in a separate dialog.
-                    If vm.Line.LineCommand.TimeType <> VNDLineCommand.LineTimeEnum.None Then
+                    If vm.Line.LineCommand.TimeType <> VNDLineCommand.LineTimeEnum.Never Then
                         Dim vndcw As New VNDLineCommandWindow With {.Owner = Me}
                         vndcw.AllowInsertEncoded = False
                         vndcw.EncodedText = vm.Line.LineCommand.OnCommand
@@ -233,7 +232,7 @@ Namespace HWConfig6
                     cell.IsInEditMode = False
 
                 Case ColumnVNDOff
-                    If vm.Line.LineCommand.TimeType <> VNDLineCommand.LineTimeEnum.None Then
+                    If vm.Line.LineCommand.TimeType <> VNDLineCommand.LineTimeEnum.Never Then
                         Dim vndcw As New VNDLineCommandWindow With {.Owner = Me}
                         vndcw.AllowInsertEncoded = False
                         vndcw.EncodedText = vm.Line.LineCommand.OffCommand

@@ -82,6 +82,16 @@ Public Class HWConfigViewModel
             If _Configuration Is Nothing OrElse Not _Configuration.Equals(value) Then
                 _Configuration = value
                 NotifyPropertyChanged("Configuration")
+                ' The service-level script and startup settings show the new configuration's.
+                If value IsNot Nothing Then
+                    WaitForDevicesOnStartup = value.UseStartupWait
+                    WaitForDevicesDuration = TimeSpan.FromSeconds(value.StartupWaitSeconds)
+                    RunScriptOnStartup = value.EnableStartupCompleteScript
+                    StartupScript = value.StartupCompleteScript
+                    RunScriptOnAnyLineChange = value.EnableGlobalLineChangeScript
+                    AnyLineChangeScript = value.GlobalLineChangeScript
+                    RunLineChangeScriptFromScript = value.AlwaysRunGlobalLineChangeScript
+                End If
             End If
         End Set
     End Property
@@ -227,6 +237,7 @@ Public Class HWConfigViewModel
             If Not _WaitForDevicesOnStartup.Equals(value) Then
                 _WaitForDevicesOnStartup = value
                 NotifyPropertyChanged("WaitForDevicesOnStartup")
+                If _Configuration IsNot Nothing Then _Configuration.UseStartupWait = value
             End If
         End Set
     End Property
@@ -240,6 +251,7 @@ Public Class HWConfigViewModel
             If Not _WaitForDevicesDuration.Equals(value) Then
                 _WaitForDevicesDuration = value
                 NotifyPropertyChanged("WaitForDevicesDuration")
+                If _Configuration IsNot Nothing Then _Configuration.StartupWaitSeconds = CInt(value.TotalSeconds)
             End If
         End Set
     End Property
@@ -253,6 +265,7 @@ Public Class HWConfigViewModel
             If Not _RunScriptOnStartup.Equals(value) Then
                 _RunScriptOnStartup = value
                 NotifyPropertyChanged("RunScriptOnStartup")
+                If _Configuration IsNot Nothing Then _Configuration.EnableStartupCompleteScript = value
             End If
         End Set
     End Property
@@ -266,6 +279,7 @@ Public Class HWConfigViewModel
             If _StartupScript Is Nothing OrElse Not _StartupScript.Equals(value) Then
                 _StartupScript = value
                 NotifyPropertyChanged("StartupScript")
+                If _Configuration IsNot Nothing Then _Configuration.StartupCompleteScript = value
             End If
         End Set
     End Property
@@ -279,6 +293,7 @@ Public Class HWConfigViewModel
             If Not _RunScriptOnAnyLineChange.Equals(value) Then
                 _RunScriptOnAnyLineChange = value
                 NotifyPropertyChanged("RunScriptOnAnyLineChange")
+                If _Configuration IsNot Nothing Then _Configuration.EnableGlobalLineChangeScript = value
             End If
         End Set
     End Property
@@ -292,6 +307,7 @@ Public Class HWConfigViewModel
             If _AnyLineChangeScript Is Nothing OrElse Not _AnyLineChangeScript.Equals(value) Then
                 _AnyLineChangeScript = value
                 NotifyPropertyChanged("AnyLineChangeScript")
+                If _Configuration IsNot Nothing Then _Configuration.GlobalLineChangeScript = value
             End If
         End Set
     End Property
@@ -305,6 +321,7 @@ Public Class HWConfigViewModel
             If Not _RunLineChangeScriptFromScript.Equals(value) Then
                 _RunLineChangeScriptFromScript = value
                 NotifyPropertyChanged("RunLineChangeScriptFromScript")
+                If _Configuration IsNot Nothing Then _Configuration.AlwaysRunGlobalLineChangeScript = value
             End If
         End Set
     End Property
@@ -370,7 +387,7 @@ Public Class HWConfigViewModel
                 Else
                     CurrentDeviceIsEnabled = _CurrentDevice.Device.Availability = DeviceBase.AvailabilityEnum.Enabled
                     EnableDeviceVisibility = Windows.Visibility.Visible
-                    EnableDeviceIsEnabled = _CurrentDevice.Device.Availability <> DeviceBase.AvailabilityEnum.DeviceNotFound
+                    EnableDeviceIsEnabled = _CurrentDevice.Device.Availability <> DeviceBase.AvailabilityEnum.Missing
                 End If
 
                 ' These flags have no setters and are computed from CurrentDevice, so they must be
@@ -462,7 +479,7 @@ Public Class HWConfigViewModel
 
                 ' A device reported as DeviceNotFound never has its Availability overwritten from
                 ' the checkbox.
-                If CurrentDevice IsNot Nothing AndAlso CurrentDevice.Device.Availability <> DeviceBase.AvailabilityEnum.DeviceNotFound Then
+                If CurrentDevice IsNot Nothing AndAlso CurrentDevice.Device.Availability <> DeviceBase.AvailabilityEnum.Missing Then
                     CurrentDevice.Device.Availability = If(_CurrentDeviceIsEnabled,
                         DeviceBase.AvailabilityEnum.Enabled,
                         DeviceBase.AvailabilityEnum.Disabled)
@@ -499,13 +516,13 @@ Public Class HWConfigViewModel
 
     Public ReadOnly Property CurrentDeviceIsBMCM As Boolean
         Get
-            Return CurrentDevice IsNot Nothing AndAlso CurrentDevice.Device.Type = DeviceBase.HardwareDeviceTypeEnum.BMCM_USB_PIO
+            Return CurrentDevice IsNot Nothing AndAlso CurrentDevice.Device.Type = DeviceBase.HardwareDeviceTypeEnum.BmcmUsbPio
         End Get
     End Property
 
     Public ReadOnly Property CurrentDeviceIsKMTronic As Boolean
         Get
-            Return CurrentDevice IsNot Nothing AndAlso CurrentDevice.Device.Type = DeviceBase.HardwareDeviceTypeEnum.KMTronicRelay
+            Return CurrentDevice IsNot Nothing AndAlso CurrentDevice.Device.Type = DeviceBase.HardwareDeviceTypeEnum.KMTronic
         End Get
     End Property
 
@@ -535,13 +552,13 @@ Public Class HWConfigViewModel
 
     Public ReadOnly Property CurrentDeviceIsAEQGPO As Boolean
         Get
-            Return CurrentDevice IsNot Nothing AndAlso CurrentDevice.Device.Type = DeviceBase.HardwareDeviceTypeEnum.ReceiveAEQVirtualGPO
+            Return CurrentDevice IsNot Nothing AndAlso CurrentDevice.Device.Type = DeviceBase.HardwareDeviceTypeEnum.AeqReceiveGpo
         End Get
     End Property
 
     Public ReadOnly Property CurrentDeviceIsAEQGPI As Boolean
         Get
-            Return CurrentDevice IsNot Nothing AndAlso CurrentDevice.Device.Type = DeviceBase.HardwareDeviceTypeEnum.SendAEQVirtualGPI
+            Return CurrentDevice IsNot Nothing AndAlso CurrentDevice.Device.Type = DeviceBase.HardwareDeviceTypeEnum.AeqSendGpi
         End Get
     End Property
 
@@ -569,12 +586,12 @@ Public Class HWConfigViewModel
     Public Sub New(parent As MainWindow)
         _mainWindow = parent
 
-        Dim ProfileName = "Profile1"
+        Dim ProfileName = "profile1"
 
         ' Load profile name from the registry
         Using key = My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\GaldeLio\HardwareService v6", False)
             If key IsNot Nothing Then
-                ProfileName = CStr(key.GetValue("LastProfileName", "Profile1"))
+                ProfileName = CStr(key.GetValue("LastProfileName", "profile1"))
             End If
         End Using
 
@@ -588,6 +605,8 @@ Public Class HWConfigViewModel
         ServiceController.ServiceName = "GaldeLio Hardware Service v6"
         ' Serial port names are read once here; this class does not refresh them.
         ComPorts = SerialPort.GetPortNames.ToList
+        ' The timer's connection uses the profile's port from the start.
+        ReadTCPPortFromConfigFile()
 
         _Timer = New Timer With {
             .AutoReset = True,
@@ -697,7 +716,7 @@ Public Class HWConfigViewModel
         _Connection.Server.Port = _ServiceTcpPort
 
         Dim r = _Connection.Connect()
-        If r = HardwareReturnCodeEnum.Success Then
+        If r = HardwareReturnCodeEnum.OK Then
             _Connection.SubscribeToMonitoring()
         Else
             ' Do nothing - timer will try again to connect
@@ -708,7 +727,7 @@ Public Class HWConfigViewModel
     ''' <summary>
     ''' Reads the service's TCP port from HardwareService6.xml in the current profile's folder. It
     ''' shows a message and returns False when the file is missing, cannot be parsed, or holds a
-    ''' non-numeric or out-of-range port. A missing TCPPort element is not an error and keeps the
+    ''' non-numeric or out-of-range port. A missing tcpPort element is not an error and keeps the
     ''' current port.
     ''' </summary>
     Public Function ReadTCPPortFromConfigFile() As Boolean
@@ -729,7 +748,7 @@ Public Class HWConfigViewModel
             Return False
         End Try
 
-        Dim v As XmlNode = doc.SelectSingleNode("GaldeLio.HardwareService6/TCPPort")
+        Dim v As XmlNode = doc.SelectSingleNode("galdeLio.HardwareService6/tcpPort")
         If v Is Nothing Then
             ' OK not defined - leave it at the existing setting
         ElseIf Not IsNumeric(v.InnerText) Then
@@ -845,15 +864,15 @@ Public Class HWConfigViewModel
         ' builder below, while BMCM, BrSwitcher and every other type leave without adding
         ' anything.
         Select Case obj.DeviceType
-            Case DeviceBase.HardwareDeviceTypeEnum.BMCM_USB_PIO
+            Case DeviceBase.HardwareDeviceTypeEnum.BmcmUsbPio
                 Exit Sub
             Case DeviceBase.HardwareDeviceTypeEnum.BrSwitcher
                 Exit Sub
             Case DeviceBase.HardwareDeviceTypeEnum.RS232
             Case DeviceBase.HardwareDeviceTypeEnum.VirtualNetwork
-            Case DeviceBase.HardwareDeviceTypeEnum.KMTronicRelay
-            Case DeviceBase.HardwareDeviceTypeEnum.ReceiveAEQVirtualGPO
-            Case DeviceBase.HardwareDeviceTypeEnum.SendAEQVirtualGPI
+            Case DeviceBase.HardwareDeviceTypeEnum.KMTronic
+            Case DeviceBase.HardwareDeviceTypeEnum.AeqReceiveGpo
+            Case DeviceBase.HardwareDeviceTypeEnum.AeqSendGpi
 
             Case Else
                 Exit Sub
@@ -867,7 +886,7 @@ Public Class HWConfigViewModel
         ' description number is the count plus one, so KMTronic references 500, 501 and 503 give a
         ' new reference 504 named "KMTronic Relay Device 4".
         Select Case obj.DeviceType
-            Case DeviceBase.HardwareDeviceTypeEnum.KMTronicRelay
+            Case DeviceBase.HardwareDeviceTypeEnum.KMTronic
                 Dim t = From dev In Devices
                         Where dev.Type = obj.DeviceType
 
@@ -876,7 +895,7 @@ Public Class HWConfigViewModel
                                                  Select _dev).ToList
 
                 Dim nextRelay As New KMTronicDevice With {
-                                    .KMtronicDeviceType = KMTronicDevice.DeviceTypeEnum.Relay}
+                                    .KMtronicDeviceType = KMTronicDevice.DeviceTypeEnum.USB}
                 If relevantDevices.Any Then
                     nextRelay.DeviceReference = relevantDevices.OrderByDescending(Function(dev) dev.DeviceReference).Select(Function(dev) dev.DeviceReference + 1).FirstOrDefault
                 Else
@@ -923,7 +942,7 @@ Public Class HWConfigViewModel
                 nextVnd.TcpListenEnabled = True
                 tmp = nextVnd
 
-            Case DeviceBase.HardwareDeviceTypeEnum.ReceiveAEQVirtualGPO
+            Case DeviceBase.HardwareDeviceTypeEnum.AeqReceiveGpo
                 Dim relevantDevices = (From dev In Devices
                                        Where dev.Type = obj.DeviceType
                                        Select TryCast(dev, ReceiveAEQVirtualGPO)).ToList
@@ -938,7 +957,7 @@ Public Class HWConfigViewModel
                     tmp = nextVnd
                 End If
 
-            Case DeviceBase.HardwareDeviceTypeEnum.SendAEQVirtualGPI
+            Case DeviceBase.HardwareDeviceTypeEnum.AeqSendGpi
                 Dim relevantDevices = (From dev In Devices
                                        Where dev.Type = obj.DeviceType
                                        Select TryCast(dev, SendAEQVirtualGPI)).ToList
@@ -992,9 +1011,9 @@ Public Class HWConfigViewModel
 
             Dim BmcmUsbPioClass As New DeviceClass()
             BmcmUsbPioClass.Caption = My.Resources.HWConfigResources.BMCMUSBPIODevicesText
-            BmcmUsbPioClass.DeviceType = DeviceBase.HardwareDeviceTypeEnum.BMCM_USB_PIO
+            BmcmUsbPioClass.DeviceType = DeviceBase.HardwareDeviceTypeEnum.BmcmUsbPio
             BmcmUsbPioClass.DeviceTreeNodes = New ObjectModel.ObservableCollection(Of HWDeviceViewModel)(From dev In _Configuration.Devices
-                                                                                                         Where dev.Type = DeviceBase.HardwareDeviceTypeEnum.BMCM_USB_PIO
+                                                                                                         Where dev.Type = DeviceBase.HardwareDeviceTypeEnum.BmcmUsbPio
                                                                                                          Select New HWDeviceViewModel(dev, _mainWindow, False))
             BmcmUsbPioClass.ViewModel = Me
             madeNodes.DeviceTreeNodes.Add(BmcmUsbPioClass)
@@ -1010,9 +1029,9 @@ Public Class HWConfigViewModel
 
             Dim KmTronicClass As New DeviceClass()
             KmTronicClass.Caption = My.Resources.HWConfigResources.KMTronicRelayDevicesText
-            KmTronicClass.DeviceType = DeviceBase.HardwareDeviceTypeEnum.KMTronicRelay
+            KmTronicClass.DeviceType = DeviceBase.HardwareDeviceTypeEnum.KMTronic
             KmTronicClass.DeviceTreeNodes = New ObjectModel.ObservableCollection(Of HWDeviceViewModel)(From dev In _Configuration.Devices
-                                                                                                       Where dev.Type = DeviceBase.HardwareDeviceTypeEnum.KMTronicRelay
+                                                                                                       Where dev.Type = DeviceBase.HardwareDeviceTypeEnum.KMTronic
                                                                                                        Select New HWDeviceViewModel(dev, _mainWindow, False))
             KmTronicClass.ViewModel = Me
             madeNodes.DeviceTreeNodes.Add(KmTronicClass)
@@ -1037,18 +1056,18 @@ Public Class HWConfigViewModel
 
             Dim aeqGpoClass As New DeviceClass()
             aeqGpoClass.Caption = My.Resources.HWConfigResources.ReceiveFromAEQVirtualGPOText
-            aeqGpoClass.DeviceType = DeviceBase.HardwareDeviceTypeEnum.ReceiveAEQVirtualGPO
+            aeqGpoClass.DeviceType = DeviceBase.HardwareDeviceTypeEnum.AeqReceiveGpo
             aeqGpoClass.DeviceTreeNodes = New ObjectModel.ObservableCollection(Of HWDeviceViewModel)(From dev In _Configuration.Devices
-                                                                                                         Where dev.Type = DeviceBase.HardwareDeviceTypeEnum.ReceiveAEQVirtualGPO
+                                                                                                         Where dev.Type = DeviceBase.HardwareDeviceTypeEnum.AeqReceiveGpo
                                                                                                          Select New HWDeviceViewModel(dev, _mainWindow, False))
             aeqGpoClass.ViewModel = Me
             madeNodes.DeviceTreeNodes.Add(aeqGpoClass)
 
             Dim aeqGpiClass As New DeviceClass()
             aeqGpiClass.Caption = My.Resources.HWConfigResources.SendToAEQVirtualGPIText
-            aeqGpiClass.DeviceType = DeviceBase.HardwareDeviceTypeEnum.SendAEQVirtualGPI
+            aeqGpiClass.DeviceType = DeviceBase.HardwareDeviceTypeEnum.AeqSendGpi
             aeqGpiClass.DeviceTreeNodes = New ObjectModel.ObservableCollection(Of HWDeviceViewModel)(From dev In _Configuration.Devices
-                                                                                                        Where dev.Type = DeviceBase.HardwareDeviceTypeEnum.SendAEQVirtualGPI
+                                                                                                        Where dev.Type = DeviceBase.HardwareDeviceTypeEnum.AeqSendGpi
                                                                                                         Select New HWDeviceViewModel(dev, _mainWindow, False))
             aeqGpiClass.ViewModel = Me
             madeNodes.DeviceTreeNodes.Add(aeqGpiClass)
@@ -1088,14 +1107,15 @@ Public Class HWConfigViewModel
     End Property
 
     Private Sub EditLineChangeScript()
-        Dim w As New MonacoEditorWindow(MonacoEditorWindow.ScriptTypeEnum.SpecificLineChanged, Nothing, Nothing) With {
+        Dim w As New MonacoEditorWindow(MonacoEditorWindow.ScriptTypeEnum.GlobalDeviceLineChanged, Nothing, Nothing) With {
             .Owner = _mainWindow
             }
         ' The edited script is written back only when the editor returns True, so cancelling keeps
         ' the old script.
-        w.Script = _Configuration.GlobalLineChangeScript
+        w.Script = AnyLineChangeScript
         If w.ShowDialog = True Then
-            _Configuration.GlobalLineChangeScript = w.Script
+            AnyLineChangeScript = w.Script
+            BeenEdited = True
         End If
     End Sub
 
@@ -1110,12 +1130,13 @@ Public Class HWConfigViewModel
     End Property
 
     Private Sub EditStartupScript()
-        Dim w As New MonacoEditorWindow(MonacoEditorWindow.ScriptTypeEnum.SpecificLineChanged, Nothing, Nothing) With {
+        Dim w As New MonacoEditorWindow(MonacoEditorWindow.ScriptTypeEnum.ServiceStartup, Nothing, Nothing) With {
             .Owner = _mainWindow
             }
-        w.Script = _Configuration.StartupCompleteScript
+        w.Script = StartupScript
         If w.ShowDialog = True Then
-            _Configuration.StartupCompleteScript = w.Script
+            StartupScript = w.Script
+            BeenEdited = True
         End If
     End Sub
 #End Region
@@ -1241,7 +1262,7 @@ Public Class HWConfigViewModel
             End If
 
             Select Case dev.Type
-                Case DeviceBase.HardwareDeviceTypeEnum.SendAEQVirtualGPI
+                Case DeviceBase.HardwareDeviceTypeEnum.AeqSendGpi
                     Dim vnd As SendAEQVirtualGPI = dev
                     If String.IsNullOrWhiteSpace(vnd.IPAddress) Then
                         Throw New Exception($"No IP Address/Name specified for Send To AEQ Device '{vnd.Description}'.")
@@ -1283,7 +1304,7 @@ Public Class HWConfigViewModel
                     End If
 
                     ' In NoMatch mode the on and off expressions must each contain {0}.
-                    If vnd.StringMatchMode = VirtualNetworkDevice.StringMatchEnum.NoMatch Then
+                    If vnd.StringMatchMode = VirtualNetworkDevice.StringMatchEnum.Single Then
                         If Not vnd.OnExpression.Contains("{0}") Then
                             Throw New Exception(My.Resources.HWConfigResources.ErrLineOnHasNoPlaceHolderText)
                         End If
@@ -1302,12 +1323,12 @@ Public Class HWConfigViewModel
     End Sub
 
     ''' <summary>
-    ''' Sends the whole configuration to the service. Any return code other than Success becomes an
+    ''' Sends the whole configuration to the service. Any return code other than OK becomes an
     ''' exception whose message is the code's text.
     ''' </summary>
     Public Sub WriteConfiguration()
         Dim response = _HardwareServer.SetHardwareConfig(_Configuration)
-        If response <> HardwareReturnCodeEnum.Success Then
+        If response <> HardwareReturnCodeEnum.OK Then
             Throw New Exception($"{response}")
         End If
     End Sub
@@ -1377,7 +1398,29 @@ Public Class HWConfigViewModel
         CanRefresh = True
     End Function
 
+    ''' <summary>
+    ''' Re-queries the server's hardware, as the Windows Forms dialog's Refresh does: edits are
+    ''' first offered for saving (Yes saves and refreshes only if the save works, No drops them,
+    ''' Cancel stays).
+    ''' </summary>
     Private Sub Refresh()
+        If BeenEdited Then
+            Select Case MessageBox.Show("The configuration has been modified.  Do you want to save your changes before re-querying the server's hardware?",
+                                        GetApplicationTitle(), MessageBoxButton.YesNoCancel, MessageBoxImage.Question)
+                Case MessageBoxResult.Yes
+                    Try
+                        Validate()
+                        WriteConfiguration()
+                    Catch ex As Exception
+                        ReportError(My.Resources.HWConfigResources.ErrSavingHardwareConfigText, ex, False)
+                        Return
+                    End Try
+                Case MessageBoxResult.Cancel
+                    Return
+            End Select
+        End If
+        QueryHardware()
+        BeenEdited = False
     End Sub
 #End Region
 
@@ -1656,7 +1699,7 @@ Public Class HWConfigViewModel
     End Property
 
     Private Sub ShowAboutInfo()
-        With New AboutInfo With {.Owner = _mainWindow}
+        With New HWMonitor6.AboutDialog With {.Owner = _mainWindow}
             .ShowDialog()
         End With
     End Sub
@@ -1681,11 +1724,11 @@ Public Class HWConfigViewModel
         ' A Nothing type or any type not listed leaves tmp as Nothing, so nothing is added. The
         ' AEQ receive builder also returns Nothing when one already exists.
         Select Case deviceType
-            Case DeviceBase.HardwareDeviceTypeEnum.KMTronicRelay : tmp = GetNewKMTronicDevice()
+            Case DeviceBase.HardwareDeviceTypeEnum.KMTronic : tmp = GetNewKMTronicDevice()
             Case DeviceBase.HardwareDeviceTypeEnum.RS232 : tmp = GetNewRS232Device()
             Case DeviceBase.HardwareDeviceTypeEnum.VirtualNetwork : tmp = GetNewVirtualNetworkDevice()
-            Case DeviceBase.HardwareDeviceTypeEnum.ReceiveAEQVirtualGPO : tmp = GetNewAeqReceiveDevice()
-            Case DeviceBase.HardwareDeviceTypeEnum.SendAEQVirtualGPI : tmp = GetNewAeqSendDevice()
+            Case DeviceBase.HardwareDeviceTypeEnum.AeqReceiveGpo : tmp = GetNewAeqReceiveDevice()
+            Case DeviceBase.HardwareDeviceTypeEnum.AeqSendGpi : tmp = GetNewAeqSendDevice()
         End Select
 
         If tmp IsNot Nothing Then
@@ -1720,10 +1763,10 @@ Public Class HWConfigViewModel
 
         ' Find a suitable new KMTronic device name, Com Port, device reference
         Dim kmTronicRelayDevices = _Configuration.Devices.Where(Function(d) d IsNot Nothing AndAlso
-                                                               d.Type = DeviceBase.HardwareDeviceTypeEnum.KMTronicRelay)
+                                                               d.Type = DeviceBase.HardwareDeviceTypeEnum.KMTronic)
 
         Dim maxHandle As Long = 0
-        For Each Device As DeviceBase In _Configuration.Devices.Where(Function(d) d.Type = DeviceBase.HardwareDeviceTypeEnum.KMTronicRelay)
+        For Each Device As DeviceBase In _Configuration.Devices.Where(Function(d) d.Type = DeviceBase.HardwareDeviceTypeEnum.KMTronic)
             If Device.DeviceHandle > maxHandle Then
                 maxHandle = Device.DeviceHandle
             End If
@@ -1732,7 +1775,7 @@ Public Class HWConfigViewModel
 
         Dim nextDevicePort = 499
         For Each existing In _Configuration.Devices.Where(Function(device) device IsNot Nothing AndAlso
-                                                            device.Type = DeviceBase.HardwareDeviceTypeEnum.KMTronicRelay)
+                                                            device.Type = DeviceBase.HardwareDeviceTypeEnum.KMTronic)
             If existing.DeviceReference > nextDevicePort Then
                 nextDevicePort = existing.DeviceReference
             End If
@@ -1845,7 +1888,7 @@ Public Class HWConfigViewModel
 
         ' Find a suitable new device name
         Dim aeqGpoDevices = _Configuration.Devices.Where(Function(d) d IsNot Nothing AndAlso
-                                                         d.Type = DeviceBase.HardwareDeviceTypeEnum.ReceiveAEQVirtualGPO)
+                                                         d.Type = DeviceBase.HardwareDeviceTypeEnum.AeqReceiveGpo)
 
         ' Only one AEQ receive device is allowed, and returning Nothing makes AddDevice add
         ' nothing. Its reference is always 800.
@@ -1855,6 +1898,7 @@ Public Class HWConfigViewModel
         End If
 
         tmp.DeviceReference = 800
+        tmp.Description = "Receive From AEQ Virtual GPO 1"
 
         tmp.Modified = True
         tmp.Availability = DeviceBase.AvailabilityEnum.Enabled
@@ -1866,14 +1910,15 @@ Public Class HWConfigViewModel
 
         ' Find a suitable new device name
         Dim aeqGpiDevices = _Configuration.Devices.Where(Function(d) d IsNot Nothing AndAlso
-                                                         d.Type = DeviceBase.HardwareDeviceTypeEnum.SendAEQVirtualGPI)
+                                                         d.Type = DeviceBase.HardwareDeviceTypeEnum.AeqSendGpi)
 
-        ' The reference is 900 plus the number of AEQ send devices already present, so two
-        ' existing devices give 902.
+        ' As in AddNewDevice: the reference is one above the highest AEQ send reference, or 900
+        ' for the first, and the name number is the count plus one.
         Dim existingVnds = aeqGpiDevices.Count
-        Dim proposedReference = 900 + existingVnds
+        Dim proposedReference = If(existingVnds = 0, 900, aeqGpiDevices.Max(Function(d) d.DeviceReference) + 1)
 
         tmp.DeviceReference = proposedReference
+        tmp.Description = "Send To AEQ Virtual GPI " & ToInvariantString(existingVnds + 1)
         tmp.Modified = True
         tmp.Availability = DeviceBase.AvailabilityEnum.Enabled
         Return tmp
@@ -1894,12 +1939,12 @@ Public Class HWConfigViewModel
 
         Select Case CurrentDevice.Device.Type
             Case DeviceBase.HardwareDeviceTypeEnum.AdvantechDAQNavi : Return True
-            Case DeviceBase.HardwareDeviceTypeEnum.BMCM_USB_PIO : Return True
-            Case DeviceBase.HardwareDeviceTypeEnum.KMTronicRelay : Return True
+            Case DeviceBase.HardwareDeviceTypeEnum.BmcmUsbPio : Return True
+            Case DeviceBase.HardwareDeviceTypeEnum.KMTronic : Return True
             Case DeviceBase.HardwareDeviceTypeEnum.RS232 : Return True
             Case DeviceBase.HardwareDeviceTypeEnum.VirtualNetwork : Return True
-            Case DeviceBase.HardwareDeviceTypeEnum.ReceiveAEQVirtualGPO : Return True
-            Case DeviceBase.HardwareDeviceTypeEnum.SendAEQVirtualGPI : Return True
+            Case DeviceBase.HardwareDeviceTypeEnum.AeqReceiveGpo : Return True
+            Case DeviceBase.HardwareDeviceTypeEnum.AeqSendGpi : Return True
             Case Icon_XKeys : Return True
         End Select
 
@@ -1951,12 +1996,9 @@ Public Class HWConfigViewModel
                     If DateTime.Compare(_LastPingUtc + TimeSpan.FromSeconds(10), DateTime.UtcNow) < 0 Then
                         _LastPingUtc = DateTime.UtcNow
 
-                        ' Send a ping to make sure the connection is still active
-                        Try
-                            _Connection.Ping()
-                        Catch ex As Exception
-                            ConnectionState = ConnectionStateEnum.Disconnected
-                        End Try
+                        ' Send a ping to make sure the connection is still active. Ping answers
+                        ' False when it fails.
+                        If Not _Connection.Ping() Then ConnectionState = ConnectionStateEnum.Disconnected
                     End If
                 ' Connection states advance one step per tick. Disconnected becomes Connecting on
                 ' one tick, and the next tick builds a new Connection and calls Connect. Only the
@@ -1975,7 +2017,8 @@ Public Class HWConfigViewModel
                     _Connection = New Connection("HWConfig6")
                     _Connection.Server.Address = "localhost"
                     _Connection.Server.Port = _ServiceTcpPort
-                    _Connection.Connect()
+                    ' As in OpenServerConnection, so live line states go on after a reconnect.
+                    If _Connection.Connect() = HardwareReturnCodeEnum.OK Then _Connection.SubscribeToMonitoring()
             End Select
         Catch ex As Exception
             AppendException2(ex)

@@ -187,12 +187,12 @@ Namespace HWConfig6
                         asText &= " (" & CType(Device, SendAEQVirtualGPI).IPAddress & ")"
                 End Select
 
-                ' Only Missing changes the text. Connected and Disconnected add nothing.
+                ' Only Missing changes the text. Enabled and Disabled add nothing.
                 Select Case Device.Availability
                     Case DeviceBase.AvailabilityEnum.Missing
                         asText &= " (Missing)"
-                    Case DeviceBase.AvailabilityEnum.Connected
-                    Case DeviceBase.AvailabilityEnum.Disconnected
+                    Case DeviceBase.AvailabilityEnum.Enabled
+                    Case DeviceBase.AvailabilityEnum.Disabled
                 End Select
 
                 Return asText

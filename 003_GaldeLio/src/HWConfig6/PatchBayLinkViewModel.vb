@@ -22,11 +22,11 @@ Public Class PatchBayLinkViewModel
         ' PatchBayLink.
         PatchBayLink = link
 
-        ' Only devices in the Operating state are offered. The query is deferred, so each use
+        ' Only enabled devices are offered. The query is deferred, so each use
         ' below enumerates devices again.
-        Dim workingDevices = devices.Where(Function(dev) dev.Availability.Equals(DeviceBase.AvailabilityEnum.Operating))
+        Dim workingDevices = devices.Where(Function(dev) dev.Availability.Equals(DeviceBase.AvailabilityEnum.Enabled))
 
-        ' If a referenced device is not operating, no match is found. The setter then receives
+        ' If a referenced device is not enabled, no match is found. The setter then receives
         ' Nothing and writes 0 back into the link's Device1Reference.
         Device1 = workingDevices.Where(Function(dev) dev.DeviceReference = link.Device1Reference).FirstOrDefault
         Device2 = workingDevices.Where(Function(dev) dev.DeviceReference = link.Device2Reference).FirstOrDefault
@@ -56,9 +56,9 @@ Public Class PatchBayLinkViewModel
         Direction = link.Direction
 
         Devices1 = New ObservableCollection(Of DeviceBase)(workingDevices)
-        ' The second end is offered only on devices that have at least one input line, either
-        ' plain or with tie lines. This matches the filter the Device2 setter applies to Lines2.
-        Devices2 = New ObservableCollection(Of DeviceBase)(workingDevices.Where(Function(dev) dev.Lines.Any(Function(li) li.LineType = HardwareLineTypeEnum.InputLineType OrElse li.LineType = HardwareLineTypeEnum.InputLineTypeWithTieLines)))
+        ' The second end is offered only on devices that have at least one input line. This
+        ' matches the filter the Device2 setter applies to Lines2.
+        Devices2 = New ObservableCollection(Of DeviceBase)(workingDevices.Where(Function(dev) dev.Lines.Any(Function(li) li.LineType = HardwareLineTypeEnum.Input)))
 
         ' Assigned only here, from the initial line selection. The other setters never recompute
         ' it.
@@ -173,8 +173,8 @@ Public Class PatchBayLinkViewModel
                     Lines2.Clear()
                     Me.PatchBayLink.Device2Reference = 0
                 Else
-                    ' The second end may only be an input line, plain or with tie lines.
-                    Me.Lines2 = New ObservableCollection(Of HWLineViewModel)(_Device2.Lines.Where(Function(li) li.LineType = HardwareLineTypeEnum.InputLineType OrElse li.LineType = HardwareLineTypeEnum.InputLineTypeWithTieLines).Select(Function(li) New HWLineViewModel(Me.Device2, li, _Parent)))
+                    ' The second end may only be an input line.
+                    Me.Lines2 = New ObservableCollection(Of HWLineViewModel)(_Device2.Lines.Where(Function(li) li.LineType = HardwareLineTypeEnum.Input).Select(Function(li) New HWLineViewModel(Me.Device2, li, _Parent)))
                     Me.PatchBayLink.Device2Reference = _Device2.DeviceReference
                 End If
             End If
@@ -368,7 +368,7 @@ Public Class PatchBayLinkViewModel
         If Line1 Is Nothing Then Throw New Exception(HWConfigResources.SelectLine1Text)
         If Device2 Is Nothing Then Throw New Exception(HWConfigResources.SelectDevice2Text)
         If Line2 Is Nothing Then Throw New Exception(HWConfigResources.SelectLine2Text)
-        If ActivationType = PatchBayLink.ActivationTypeEnum.ConstrainedActivation Then
+        If ActivationType = PatchBayLink.ActivationTypeEnum.Constrained Then
             If ActivationDevice Is Nothing Then Throw New Exception(HWConfigResources.ConstrainedActivationDeviceRequiredText)
             If ActivationLine Is Nothing Then Throw New Exception(HWConfigResources.ConstrainedActivationLineRequiredText)
             ' Compares by DeviceReference and LineIndex rather than by instance. Each lines
@@ -377,9 +377,9 @@ Public Class PatchBayLinkViewModel
             If ActivationDevice.DeviceReference = Device1.DeviceReference AndAlso ActivationLine.Line.LineIndex = Line1.Line.LineIndex Then Throw New Exception(HWConfigResources.ErrCannotConstrainToLinkLineText)
             If ActivationDevice.DeviceReference = Device2.DeviceReference AndAlso ActivationLine.Line.LineIndex = Line2.Line.LineIndex Then Throw New Exception(HWConfigResources.ErrCannotConstrainToLinkLineText)
         End If
-        If Direction = PatchBayLink.DirectionEnum.OneAnyWayTwobidirectional Then
+        If Direction = PatchBayLink.DirectionEnum.TwoWay Then
             ' A two-way link is rejected when either end is an output line.
-            If Line1.Line.LineType = HardwareLineTypeEnum.OutputLineType OrElse Line2.Line.LineType = HardwareLineTypeEnum.OutputLineType Then Throw New Exception(HWConfigResources.ErrNoTwoWayLinkOnInputLineText)
+            If Line1.Line.LineType = HardwareLineTypeEnum.Output OrElse Line2.Line.LineType = HardwareLineTypeEnum.Output Then Throw New Exception(HWConfigResources.ErrNoTwoWayLinkOnInputLineText)
         End If
         ' The same device reference together with the same line index would patch a line to
         ' itself.

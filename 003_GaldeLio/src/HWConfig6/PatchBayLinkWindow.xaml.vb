@@ -48,7 +48,7 @@ Public Class PatchBayLinkWindow
     Private Sub PatchBayLinkWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         ' WPF formats bound values as en-US unless Language is set, so the current culture is
         ' applied here.
-        Me.Language = Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Me.Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
         HelperWpf.DisableMinimizeButton(Me)
         HelperWpf.DisableMaximizeButton(Me)
     End Sub

@@ -97,9 +97,9 @@ Public Class PatchBayViewModel
 
         Dim retVal As HardwareReturnCodeEnum = server.GetPatchBayConfiguration(PatchBay)
 
-        ' Links are built only on Success. On any other code, _HardwareConfig keeps its previous
+        ' Links are built only on OK. On any other code, _HardwareConfig keeps its previous
         ' value.
-        If retVal = HardwareReturnCodeEnum.Success Then
+        If retVal = HardwareReturnCodeEnum.OK Then
             _HardwareConfig = server.QueryHardware3
 
 
@@ -115,7 +115,7 @@ Public Class PatchBayViewModel
         Try
             Dim retVal As HardwareReturnCodeEnum = _Server.SetPatchBayConfiguration(PatchBay)
 
-            If retVal <> HardwareReturnCodeEnum.Success Then
+            If retVal <> HardwareReturnCodeEnum.OK Then
                 ' The numeric code is appended to the message; for example, code 5 ends the text
                 ' with "5".
                 Throw New Exception(My.Resources.HWConfigResources.ErrUpdatingPatchBayColonText & CType(retVal, Integer))

@@ -57,7 +57,7 @@ Partial Public Class PatchBayWindow
 
 #Region " Window Load/Close "
     Private Sub PatchBayWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        Language = Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
 
         ' The connection must be open before GetPatchBay reads from HardwareServer.
         _ConfigVm.OpenServerConnection()

@@ -77,7 +77,7 @@ Partial Public Class ScriptViewerWindow
 
 #Region " Window Load/Close "
     Private Sub ScriptViewerWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        Language = Markup.XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Language = Markup.XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
         CreateCodeEditor()
         ' Values set before Loaded were skipped by CreateScript, so the script is rendered here
         ' once the editor exists.

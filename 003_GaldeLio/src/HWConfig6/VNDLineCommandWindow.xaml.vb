@@ -94,7 +94,7 @@ Public Class VNDLineCommandWindow
 
     Private Sub VNDLineCommandWindow_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         ' Makes bindings format with the user's culture rather than the WPF default.
-        Me.Language = XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Me.Language = XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
 
         HelperWpf.DisableMinimizeButton(Me)
         HelperWpf.DisableMaximizeButton(Me)

@@ -106,7 +106,7 @@ Public Class VNDLineTimeWindow
 
 
     Private Sub VNDLineTimeWindow_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles MyClass.Loaded
-        Me.Language = XmlLanguage.GetLanguage(Threading.Thread.CurrentThread.CurrentCulture.Name)
+        Me.Language = XmlLanguage.GetLanguage(System.Threading.Thread.CurrentThread.CurrentCulture.Name)
 
         HelperWpf.DisableMinimizeButton(Me)
         HelperWpf.DisableMaximizeButton(Me)

@@ -20,12 +20,12 @@ Namespace My
         ''' <summary>
         ''' Returns information about the current application.
         ''' </summary>
-        Friend ReadOnly Property Application() As Application
+        Friend ReadOnly Property Application() As HWConfig6.Application
             Get
                 ' Returns Nothing when no WPF Application exists yet. CType throws
                 ' InvalidCastException if Application.Current is not this project's Application
                 ' type.
-                Return CType(Global.System.Windows.Application.Current, Application)
+                Return CType(Global.System.Windows.Application.Current, HWConfig6.Application)
             End Get
         End Property
 
@@ -62,10 +62,9 @@ Namespace My
         End Property
 
         ''' <summary>
-        ''' Names the create and dispose methods that give every Window type in the project its own
-        ''' property below.
+        ''' Each window listed below gets its own property, made and dropped through the create and
+        ''' dispose methods.
         ''' </summary>
-        <Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")> _
         <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Never)> _
         Friend NotInheritable Class MyWindows
 
@@ -144,14 +143,14 @@ Namespace My
             End Function
 
             ''' <summary>
-            ''' Returns the instance of the AboutWindow Window.
+            ''' Returns the instance of the About window.
             ''' </summary>
-            Public Property AboutWindow() As AboutWindow
+            Public Property AboutWindow() As HWMonitor6.AboutDialog
                 Get
                     Me.m_AboutWindow = MyWindows.Create__Instance__(Me.m_AboutWindow)
                     Return Me.m_AboutWindow
                 End Get
-                Set(ByVal value As AboutWindow)
+                Set(ByVal value As HWMonitor6.AboutDialog)
                     ' Assigning the current value is a no-op, so setting Nothing twice does not
                     ' throw.
                     If value Is Me.m_AboutWindow Then Return
@@ -165,17 +164,17 @@ Namespace My
             End Property
 
             <Global.System.ComponentModel.EditorBrowsable(Global.System.ComponentModel.EditorBrowsableState.Never)> _
-            Public m_AboutWindow As AboutWindow
+            Public m_AboutWindow As HWMonitor6.AboutDialog
 
             ''' <summary>
             ''' Returns the instance of the MainWindow Window.
             ''' </summary>
-            Public Property MainWindow() As MainWindow
+            Public Property MainWindow() As HWConfig6.MainWindow
                 Get
                     Me.m_MainWindow = MyWindows.Create__Instance__(Me.m_MainWindow)
                     Return Me.m_MainWindow
                 End Get
-                Set(ByVal value As MainWindow)
+                Set(ByVal value As HWConfig6.MainWindow)
                     If value Is Me.m_MainWindow Then Return
                     If value IsNot Nothing Then
                         Throw New Global.System.ArgumentException("Property can only be set to Nothing")
@@ -185,17 +184,17 @@ Namespace My
             End Property
 
             <Global.System.ComponentModel.EditorBrowsable(Global.System.ComponentModel.EditorBrowsableState.Never)> _
-            Public m_MainWindow As MainWindow
+            Public m_MainWindow As HWConfig6.MainWindow
 
             ''' <summary>
             ''' Returns the instance of the ScriptViewerWindow Window.
             ''' </summary>
-            Public Property ScriptViewerWindow() As ScriptViewerWindow
+            Public Property ScriptViewerWindow() As HWConfig6.ScriptViewerWindow
                 Get
                     Me.m_ScriptViewerWindow = MyWindows.Create__Instance__(Me.m_ScriptViewerWindow)
                     Return Me.m_ScriptViewerWindow
                 End Get
-                Set(ByVal value As ScriptViewerWindow)
+                Set(ByVal value As HWConfig6.ScriptViewerWindow)
                     If value Is Me.m_ScriptViewerWindow Then Return
                     If value IsNot Nothing Then
                         Throw New Global.System.ArgumentException("Property can only be set to Nothing")
@@ -205,17 +204,17 @@ Namespace My
             End Property
 
             <Global.System.ComponentModel.EditorBrowsable(Global.System.ComponentModel.EditorBrowsableState.Never)> _
-            Public m_ScriptViewerWindow As ScriptViewerWindow
+            Public m_ScriptViewerWindow As HWConfig6.ScriptViewerWindow
 
             ''' <summary>
             ''' Returns the instance of the VNDLineCommandWindow Window.
             ''' </summary>
-            Public Property VNDLineCommandWindow() As VNDLineCommandWindow
+            Public Property VNDLineCommandWindow() As HWConfig6.VNDLineCommandWindow
                 Get
                     Me.m_VNDLineCommandWindow = MyWindows.Create__Instance__(Me.m_VNDLineCommandWindow)
                     Return Me.m_VNDLineCommandWindow
                 End Get
-                Set(ByVal value As VNDLineCommandWindow)
+                Set(ByVal value As HWConfig6.VNDLineCommandWindow)
                     If value Is Me.m_VNDLineCommandWindow Then Return
                     If value IsNot Nothing Then
                         Throw New Global.System.ArgumentException("Property can only be set to Nothing")
@@ -225,7 +224,7 @@ Namespace My
             End Property
 
             <Global.System.ComponentModel.EditorBrowsable(Global.System.ComponentModel.EditorBrowsableState.Never)> _
-            Public m_VNDLineCommandWindow As VNDLineCommandWindow
+            Public m_VNDLineCommandWindow As HWConfig6.VNDLineCommandWindow
         End Class
 
     End Module

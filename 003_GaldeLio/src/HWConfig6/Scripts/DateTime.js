@@ -1,0 +1,2 @@
+var now = DateTime.Now;
+Debug.WriteLine("The time is " + now.ToString("HH:mm:ss"));

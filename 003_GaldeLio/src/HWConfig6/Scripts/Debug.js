@@ -1,0 +1,1 @@
+Debug.WriteLine("This text goes to the service log.");

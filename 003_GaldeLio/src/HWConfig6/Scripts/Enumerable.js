@@ -1,0 +1,2 @@
+var numbers = Enumerable.Range(1, 5);
+Debug.WriteLine("Sum: " + Enumerable.Sum(numbers));

@@ -1,0 +1,2 @@
+var response = Helper.SendHttpGet("http://localhost/status");
+Helper.Wait(100);

@@ -1,0 +1,5 @@
+if (Context.State == HardwareLineStateEnum.Set) {
+    Debug.WriteLine("Line " + Context.LineNumber + " is set");
+} else {
+    Debug.WriteLine("Line " + Context.LineNumber + " is clear");
+}

@@ -1,0 +1,2 @@
+var n = Int32.Parse("7");
+Debug.WriteLine(Int32.MaxValue.toString());

@@ -1,0 +1,1 @@
+Debug.WriteLine(Math.Max(3, 9).toString());

@@ -1,0 +1,2 @@
+var line = Random.Next(1, 5);
+Hardware.WriteLine(Context.DeviceReference, line, HardwareLineStateEnum.Set);

@@ -1,0 +1,2 @@
+var text = String.Format("Line {0} changed", Context.LineNumber);
+Debug.WriteLine(text.toUpperCase());

@@ -1,0 +1,2 @@
+var t = TimeSpan.FromSeconds(90);
+Debug.WriteLine(t.ToString());

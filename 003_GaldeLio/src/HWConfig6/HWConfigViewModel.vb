@@ -477,7 +477,7 @@ Public Class HWConfigViewModel
                 _CurrentDeviceIsEnabled = value
                 NotifyPropertyChanged("CurrentDeviceIsEnabled")
 
-                ' A device reported as DeviceNotFound never has its Availability overwritten from
+                ' A device reported as Missing never has its Availability overwritten from
                 ' the checkbox.
                 If CurrentDevice IsNot Nothing AndAlso CurrentDevice.Device.Availability <> DeviceBase.AvailabilityEnum.Missing Then
                     CurrentDevice.Device.Availability = If(_CurrentDeviceIsEnabled,

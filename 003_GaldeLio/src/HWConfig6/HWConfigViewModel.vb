@@ -1303,7 +1303,7 @@ Public Class HWConfigViewModel
                         End If
                     End If
 
-                    ' In NoMatch mode the on and off expressions must each contain {0}.
+                    ' In Single match mode the on and off expressions must each contain {0}.
                     If vnd.StringMatchMode = VirtualNetworkDevice.StringMatchEnum.Single Then
                         If Not vnd.OnExpression.Contains("{0}") Then
                             Throw New Exception(My.Resources.HWConfigResources.ErrLineOnHasNoPlaceHolderText)

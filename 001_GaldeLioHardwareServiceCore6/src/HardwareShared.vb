@@ -19,7 +19,7 @@ Public NotInheritable Class HardwareShared
     Public Const HW_CONFIG_DIR_NAME_V6 As String = "Hardware Service v6" 'Directory name in the ApplicationIo full local path
 
     ''' <summary>
-    ''' The profile folder the server reads (___BRGeneral.GetLocalFilesDirectory); ProfileName
+    ''' Per-machine profile folder, the one the server reads (GetLocalFilesDirectory); ProfileName
     ''' "Studio" ends in GaldeLio/Profiles/Studio. The folder is not created here.
     ''' </summary>
     Public Shared ReadOnly Property ProfilePath(ByVal ProfileName) As String

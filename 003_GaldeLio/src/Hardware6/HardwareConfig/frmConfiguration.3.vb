@@ -52,14 +52,14 @@ Namespace Hardware6.HardwareConfig
                     Next i
 
                     ' OUTPUT lines...
-                    For i As Integer = device.InputLineCount + device.ExtraOutputLineCount To device.InputLineCount + device.ExtraOutputLineCount + device.OutputLineCount - 1
+                    For i As Integer = device.InputLineCount + device.ExtraInputLineCount To device.InputLineCount + device.ExtraInputLineCount + device.OutputLineCount - 1
                         .Rows(i).Cells(0).Value = (i + 1).ToString
                         .Rows(i).Cells(1).Value = GetLineTypeDescription(device.Lines(i).LineType)
                         .Rows(i).Cells(9).Value = "Edit..."
                         .Rows(i).Cells(9).Style.BackColor = If(String.IsNullOrWhiteSpace(device.Lines(i).Script), Color.LightGray, Color.White)
                     Next i
                     ' ...extra OUTPUT lines
-                    For i As Integer = device.OutputLineCount To device.OutputLineCount + device.ExtraOutputLineCount - 1
+                    For i As Integer = device.InputLineCount + device.ExtraInputLineCount + device.OutputLineCount To device.Lines.Count - 1
                         With .Rows(i)
                             .Cells(0).Value = (i + 1).ToString
                             .Cells(1).Value = GetLineTypeDescription(device.Lines(i).LineType)
@@ -92,8 +92,8 @@ Namespace Hardware6.HardwareConfig
 
                 End With
 
-                grdMain.Columns(3).Visible = (device.Type) <> HardwareDeviceTypeEnum.VirtualNetworkDevice
-                lblActiveLowDesc.Visible = (device.Type) <> HardwareDeviceTypeEnum.VirtualNetworkDevice
+                grdMain.Columns(3).Visible = (device.Type) <> HardwareDeviceTypeEnum.VirtualNetwork
+                lblActiveLowDesc.Visible = (device.Type) <> HardwareDeviceTypeEnum.VirtualNetwork
 
                 ' Each panel is placed 8 pixels below the description box, and the grid label 12
                 ' pixels below the panel. For example, a box with Top 40 and Height 20 gives a
@@ -106,7 +106,7 @@ Namespace Hardware6.HardwareConfig
 
                 Select Case device.Type
 
-                    Case HardwareDeviceTypeEnum.VirtualNetworkDevice
+                    Case HardwareDeviceTypeEnum.VirtualNetwork
                         Dim VND As VirtualNetworkDevice
 
                         ' Bring the frame onto screen and show it...
@@ -167,7 +167,7 @@ Namespace Hardware6.HardwareConfig
                         '-------------------------------------------------------------------------------------------------
 
 
-                    Case HardwareDeviceTypeEnum.RS232Device
+                    Case HardwareDeviceTypeEnum.RS232
                         Dim rs232 As RS232Device
 
                         ' Bring the frame onto screen and show it...
@@ -187,7 +187,7 @@ Namespace Hardware6.HardwareConfig
                         cboRS232SerialPort.SelectedItem = rs232.PortName
                         ShowTextMatchModeColumns(False)
 
-                    Case HardwareDeviceTypeEnum.BMCMUSBDevice
+                    Case HardwareDeviceTypeEnum.BmcmUsbPio
                         Dim bmcm As BmcmUsbPioDevice
 
                         ' Bring the frame onto screen and show it...
@@ -205,7 +205,7 @@ Namespace Hardware6.HardwareConfig
                         txtBMCMDeviceIdOrSerial.Text = bmcm.DeviceIdOrSerial
                         ShowTextMatchModeColumns(False)
 
-                    Case HardwareDeviceTypeEnum.USBDevice
+                    Case HardwareDeviceTypeEnum.KMTronic
                         Dim km As KMTronicDevice
 
                         ' Bring the frame onto screen and show it...
@@ -220,7 +220,7 @@ Namespace Hardware6.HardwareConfig
                         km = TryCast(device, KMTronicDevice)
                         ' Only LanUdp shows the UDP panel. Every other KMTronic type shows the USB
                         ' panel.
-                        If km.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.LanUdp Then
+                        If km.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.LAN Then
                             optKMUDP.Checked = True
                             pnlKMUDP.Visible = True
                             pnlKMUSB.Visible = False
@@ -238,7 +238,7 @@ Namespace Hardware6.HardwareConfig
 
                         ShowTextMatchModeColumns(False)
 
-                    Case HardwareDeviceTypeEnum.SendAEQVirtualGPIDevice
+                    Case HardwareDeviceTypeEnum.AeqSendGpi
                         Dim aeqGpo As SendAEQVirtualGPI
 
                         tabConfigHidden.Controls.Remove(pnlAeqGpo)
@@ -252,10 +252,6 @@ Namespace Hardware6.HardwareConfig
                         aeqGpo = TryCast(device, SendAEQVirtualGPI)
                         txtAeqGpoIpAddress.Text = aeqGpo.IPAddress
                         ShowTextMatchModeColumns(False)
-
-                    ' DigiDevice runs no statements, so no panel is moved and lblLineConfig stays
-                    ' where it was.
-                    Case HardwareDeviceTypeEnum.DigiDevice
 
                     ' The panels go back to the form itself and are hidden there. pnlBrSwitcher is
                     ' only hidden and keeps its parent.
@@ -311,8 +307,8 @@ Namespace Hardware6.HardwareConfig
                 End If
 
 
-                ' Status monitoring is requested only for a device marked Available.
-                If device.Availability = AvailabilityEnum.Available Then
+                ' Status monitoring is requested only for a device marked Enabled.
+                If device.Availability = DeviceBase.AvailabilityEnum.Enabled Then
                     ' Subscribe to device status
                     mClient.SubscribeToMonitoring()
                 End If
@@ -332,7 +328,7 @@ Namespace Hardware6.HardwareConfig
 
         ''' <summary>
         ''' Drops any open channel, then builds an unsecured net.tcp duplex channel to the service
-        ''' on this machine. The MaxValue timeouts mean neither idle periods nor long calls ever
+        ''' on this machine. The longest timeouts mean neither idle periods nor long calls ever
         ''' time out. A reply larger than 512000 bytes, such as a large hardware configuration,
         ''' fails to arrive.
         ''' </summary>
@@ -341,8 +337,6 @@ Namespace Hardware6.HardwareConfig
             ___BRDebug.EnterMethod()
 
             Dim netOptions As NetTcpBinding
-            Dim sess As OptionalReliableSession
-            Dim session As Channels.ReliableSessionBindingElement
             Dim preAddress As Channels.AddressHeader()
             Dim addr As EndpointAddress
 
@@ -355,7 +349,8 @@ Namespace Hardware6.HardwareConfig
             ' Create TCP binding options...
             netOptions = New NetTcpBinding(SecurityMode.None, True)
             With netOptions
-                .SendTimeout = TimeSpan.MaxValue
+                ' The longest send timeout a socket takes (Mono refuses TimeSpan.MaxValue): 24 days.
+                .SendTimeout = TimeSpan.FromMilliseconds(Integer.MaxValue)
                 .ReceiveTimeout = TimeSpan.MaxValue
                 .CloseTimeout = TimeSpan.MaxValue
                 .OpenTimeout = TimeSpan.MaxValue
@@ -363,26 +358,26 @@ Namespace Hardware6.HardwareConfig
 
             End With
 
-            ' Create reliable session options...
-            session = New Channels.ReliableSessionBindingElement With {
-                .MaxPendingChannels = 16384
-            }
-
-            ' Create optional reliable session wrapper...
-            sess = New OptionalReliableSession(session)
-            With sess
-                .Enabled = True
-                .InactivityTimeout = TimeSpan.MaxValue
-            End With
-            netOptions.ReliableSession = sess
+            ' The binding's own reliable session is configured in place; Mono has none.
+            If netOptions.ReliableSession IsNot Nothing Then
+                netOptions.ReliableSession.Enabled = True
+                netOptions.ReliableSession.InactivityTimeout = TimeSpan.MaxValue
+            End If
 
             ' Create the end point address...
             preAddress = {}
-            addr = New EndpointAddress(New Uri("net.tcp://" & My.Computer.Name & ":" & mServicePort & "/GaldeLio.HardwareService5"), preAddress)
+            addr = New EndpointAddress(New Uri("net.tcp://localhost:" & mServicePort & "/GaldeLio.HardwareService5"), preAddress)
 
             ' Let's go for a nice duplexed connection...
-            mFactory = New DuplexChannelFactory(Of IHardwareServer)(Me, netOptions, addr)
-            mServer = mFactory.CreateChannel
+            ' Mono connects here, so with no server running this fails: the error is shown and
+            ' the query that follows finds no server.
+            Try
+                mFactory = New DuplexChannelFactory(Of IHardwareServer)(Me, netOptions, addr)
+                mServer = mFactory.CreateChannel
+            Catch ex As Exception
+                ReportError(" connecting to the hardware server ", ex, False)
+                MsgBox("The GaldeLio Hardware Service v6 could not be reached: " & ex.Message, vbExclamation, My.Application.Info.Title)
+            End Try
 
             ___BRDebug.ExitMethod()
 
@@ -420,7 +415,8 @@ Namespace Hardware6.HardwareConfig
             End Try
 
             ' Get the TCP port to connect on...
-            configFileTcpNode = configFileXml.SelectSingleNode("GaldeLio.HardwareService6/TCPPort")
+            configFileTcpNode = configFileXml.SelectSingleNode("galdeLio.HardwareService6/tcpPort")
+            If configFileTcpNode Is Nothing Then configFileTcpNode = configFileXml.SelectSingleNode("GaldeLio.HardwareService6/TCPPort")
             If Not configFileTcpNode Is Nothing Then
 
                 If IsNumeric(configFileTcpNode.InnerText) Then
@@ -535,6 +531,8 @@ Namespace Hardware6.HardwareConfig
 
             Catch ex As Exception
                 ReportError(" querying the hardware server ", ex, False)
+                cmdRefresh.Enabled = True
+                lblQuerying.Visible = False
                 Me.Cursor = Cursors.Default
                 Exit Sub
 
@@ -573,7 +571,7 @@ Namespace Hardware6.HardwareConfig
                 ' tree. Both AEQ types use image 9.
                 Select Case dev.Type
 
-                    Case HardwareDeviceTypeEnum.DAQNaviAnalogIn
+                    Case HardwareDeviceTypeEnum.AdvantechDAQNavi
                         deviceIconKey = 0
                         devTree = iconDaqNavi
 
@@ -581,31 +579,31 @@ Namespace Hardware6.HardwareConfig
                         deviceIconKey = 1
                         devTree = iconSerial
 
-                    Case HardwareDeviceTypeEnum.VirtualNetworkDevice
+                    Case HardwareDeviceTypeEnum.VirtualNetwork
                         deviceIconKey = 4
                         devTree = iconNetwork
 
-                    Case HardwareDeviceTypeEnum.RS232Device
+                    Case HardwareDeviceTypeEnum.RS232
                         deviceIconKey = 5
                         devTree = iconTextClipboard
 
-                    Case HardwareDeviceTypeEnum.BMCMUSBDevice
+                    Case HardwareDeviceTypeEnum.BmcmUsbPio
                         deviceIconKey = 6
                         devTree = iconBMCM
 
-                    Case HardwareDeviceTypeEnum.USBDevice
+                    Case HardwareDeviceTypeEnum.KMTronic
                         deviceIconKey = 7
                         devTree = iconKMTronic
 
-                    Case HardwareDeviceTypeEnum.SendAEQVirtualGPIDevice
+                    Case HardwareDeviceTypeEnum.AeqSendGpi
                         deviceIconKey = 9
                         devTree = iconAeqGpi
 
-                    Case HardwareDeviceTypeEnum.ReceiveFromAEQVirtualGPIODevice
+                    Case HardwareDeviceTypeEnum.AeqReceiveGpo
                         deviceIconKey = 9
                         devTree = iconAeqGpo
 
-                    Case HardwareDeviceTypeEnum.XKeysDevice
+                    Case HardwareDeviceTypeEnum.XKeys
                         deviceIconKey = Icon_XKeys
                         devTree = iconXKeys
 
@@ -650,7 +648,7 @@ Namespace Hardware6.HardwareConfig
             ' Connect to the server for subscriptions...
             mClient = New Connection("HWConfig")
             mClient.Server.Address = "localhost"
-            mClient.Server.Port = 12542
+            mClient.Server.Port = mServicePort
             mClient.Connect()
 
             Me.Cursor = Cursors.Default
@@ -726,12 +724,12 @@ Namespace Hardware6.HardwareConfig
 
                 mCurrentDevice = currentDevice
 
-                ' Only Available shows as checked, so Disabled and Unavailable both show
-                ' unchecked. The box cannot be changed for an Unavailable device. Setting Checked
+                ' Only Enabled shows as checked, so Disabled and Missing both show
+                ' unchecked. The box cannot be changed for a Missing device. Setting Checked
                 ' raises chkEnabled_CheckedChanged whenever the value changes.
-                enableState = mCurrentDevice.Availability = AvailabilityEnum.Available
+                enableState = mCurrentDevice.Availability = DeviceBase.AvailabilityEnum.Enabled
                 chkEnabled.Visible = True
-                chkEnabled.Enabled = (mCurrentDevice.Availability <> AvailabilityEnum.Unavailable)
+                chkEnabled.Enabled = (mCurrentDevice.Availability <> DeviceBase.AvailabilityEnum.Missing)
                 chkEnabled.Checked = enableState
 
             Else
@@ -795,22 +793,22 @@ Namespace Hardware6.HardwareConfig
 
                 End With
 
-                lblActiveLowDesc.Visible = .Equals(True) AndAlso .Equals((mCurrentDevice.Type) <> HardwareDeviceTypeEnum.VirtualNetworkDevice)
+                lblActiveLowDesc.Visible = .Equals(True) AndAlso .Equals((mCurrentDevice.Type) <> HardwareDeviceTypeEnum.VirtualNetwork)
                 lblNoDeviceSelected.Visible = False
 
                 ' With bEnabled True, .Equals(condition) is just the condition, so a panel shows
                 ' only when the frame is enabled and the device type matches.
-                pnlNetworkDevice.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.VirtualNetworkDevice)
+                pnlNetworkDevice.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.VirtualNetwork)
 
-                pnlBMCMUSBPIODevice.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.BMCMUSBDevice)
+                pnlBMCMUSBPIODevice.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.BmcmUsbPio)
 
-                pnlKMTronicDevice.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.USBDevice)
+                pnlKMTronicDevice.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.KMTronic)
 
-                pnlRS232.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.RS232Device)
+                pnlRS232.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.RS232)
 
-                pnlAeqGpo.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.SendAEQVirtualGPIDevice)
+                pnlAeqGpo.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.AeqSendGpi)
 
-                cmdDAQInfo.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.DAQNaviAnalogIn)
+                cmdDAQInfo.Visible = .Equals(True) AndAlso .Equals(mCurrentDevice.Type = HardwareDeviceTypeEnum.AdvantechDAQNavi)
                 cmdLoadPreset.Enabled = .Equals(True)
                 cmdSavePreset.Enabled = .Equals(True)
 
@@ -819,7 +817,7 @@ Namespace Hardware6.HardwareConfig
         End Sub
 
         ''' <summary>
-        ''' Availability moves only between Available and Disabled, and an Unavailable device keeps
+        ''' Availability moves only between Enabled and Disabled, and a Missing device keeps
         ''' its state. The tree text is rebuilt so it shows the new state.
         ''' </summary>
         Private Sub chkEnabled_CheckedChanged(sender As Object, e As EventArgs) Handles chkEnabled.CheckedChanged
@@ -828,9 +826,9 @@ Namespace Hardware6.HardwareConfig
 
             If currentDevice IsNot Nothing Then
 
-                ' Unavailable device cannot be enabled / disabled...
-                If Not currentDevice.Availability = AvailabilityEnum.Unavailable Then
-                    currentDevice.Availability = If(chkEnabled.Checked, AvailabilityEnum.Available, AvailabilityEnum.Disabled)
+                ' Missing device cannot be enabled / disabled...
+                If Not currentDevice.Availability = DeviceBase.AvailabilityEnum.Missing Then
+                    currentDevice.Availability = If(chkEnabled.Checked, DeviceBase.AvailabilityEnum.Enabled, DeviceBase.AvailabilityEnum.Disabled)
                 End If
 
                 SetTreeNodeText(tvwHardware.SelectedNode)
@@ -839,7 +837,7 @@ Namespace Hardware6.HardwareConfig
 
             ShowDeviceDetails(currentDevice)
 
-            Dim enableState As Boolean = currentDevice.Availability = AvailabilityEnum.Available
+            Dim enableState As Boolean = currentDevice.Availability = DeviceBase.AvailabilityEnum.Enabled
             ShowDeviceFrame(enableState)
 
             Me.BeenEdited = True

@@ -1,7 +1,6 @@
 Imports System.ServiceModel
 Imports GaldeLio.HardwareServiceCore6
-Imports GaldeLio.Common6.Win32.Debugging.BRDebug
-Imports GaldeLio.HardCoreClient6
+Imports GaldeLio.Common6.___BRDebug
 
 Namespace Hardware6.HardwareConfig
 ''' <summary>
@@ -101,9 +100,10 @@ Public Class frmPatchBay
           SecurityMode.None, True)
 
 
-        ' Timeouts are unlimited so that long service operations and idle sessions never time out
+        ' Timeouts are as long as they go so that long service operations and idle sessions never time out
         ' on the client side.
-        bindAs.SendTimeout = TimeSpan.MaxValue
+        ' The longest send timeout a socket takes (Mono refuses TimeSpan.MaxValue): 24 days.
+        bindAs.SendTimeout = TimeSpan.FromMilliseconds(Integer.MaxValue)
         bindAs.ReceiveTimeout = TimeSpan.MaxValue
         bindAs.CloseTimeout = TimeSpan.MaxValue
         bindAs.OpenTimeout = TimeSpan.MaxValue
@@ -112,19 +112,15 @@ Public Class frmPatchBay
         ' QueryHardware3.
         bindAs.MaxReceivedMessageSize = 512000
 
-        Dim rrsBindEle As New System.ServiceModel.Channels.ReliableSessionBindingElement()
-        rrsBindEle.MaxPendingChannels = 16384
-
-        Dim optreliablesession As New OptionalReliableSession(rrsBindEle)
-        optreliablesession.Enabled = True
         ' With no inactivity limit, the reliable session stays up however long the dialog waits
-        ' between calls.
-        optreliablesession.InactivityTimeout = TimeSpan.MaxValue
-
-        bindAs.ReliableSession = optreliablesession
+        ' between calls. It is configured in place; Mono has none.
+        If bindAs.ReliableSession IsNot Nothing Then
+            bindAs.ReliableSession.Enabled = True
+            bindAs.ReliableSession.InactivityTimeout = TimeSpan.MaxValue
+        End If
 
         Dim address As New EndpointAddress( _
-          New Uri("net.tcp://" & My.Computer.Name & ":" & mServicePort & "/GaldeLio.HardwareService5") _
+          New Uri("net.tcp://localhost:" & mServicePort & "/GaldeLio.HardwareService5") _
          )
 
         ' Me is passed as the callback instance, so IHardwareCallback calls from the service
@@ -179,7 +175,7 @@ Public Class frmPatchBay
             mConfig = mServer.QueryHardware3
             ' On a failed return code, no rows are added. Exit Sub still runs the Finally block,
             ' so the connection is closed.
-            If mServer.GetPatchBayConfiguration(mPatchBay) <> HardwareReturnCodeEnum.rcOK Then
+            If mServer.GetPatchBayConfiguration(mPatchBay) <> HardwareReturnCodeEnum.OK Then
                 BRDebug.ReportError(" querying the hardware server for the Patch Bay configuration", CType(Nothing, Exception), False)
                 Exit Sub
             End If
@@ -207,7 +203,7 @@ Public Class frmPatchBay
         ' The query is deferred, so Count runs it. Only enabled devices count toward allowing an
         ' add.
         Dim availableDevices = (From d As DeviceBase In mConfig.Devices _
-                                Where d IsNot Nothing AndAlso d.Availability = AvailabilityEnum.Enabled)
+                                Where d IsNot Nothing AndAlso d.Availability = DeviceBase.AvailabilityEnum.Enabled)
 
         If availableDevices Is Nothing OrElse availableDevices.Count = 0 Then
             MsgBox("You cannot add a Patch Bay link as there are no available Devices.", MsgBoxStyle.Exclamation, My.Application.Info.Title)
@@ -257,7 +253,7 @@ Public Class frmPatchBay
         Dim device1Desc As String = "<Unknown Device>"
         Dim line1Desc As String = "<Unknown Line>"
         Select Case link.Direction
-            Case PatchBayLink.DirectionEnum.OneWay, PatchBayLink.DirectionEnum.OneWayPulse, PatchBayLink.DirectionEnum.OneWayToggle
+            Case PatchBayLink.DirectionEnum.OneWay, PatchBayLink.DirectionEnum.OneWayPulse, PatchBayLink.DirectionEnum.OneWayToggle, PatchBayLink.DirectionEnum.OneWayInverted
                 ' Image indexes follow imgDirections: 0 is one-way, 1 is two-way, and adding 2
                 ' gives the disabled variant of each. Any other Direction leaves ImageIndex
                 ' unchanged.
@@ -271,23 +267,23 @@ Public Class frmPatchBay
         If device1 IsNot Nothing Then
             device1Desc = device1.Description
             Select Case device1.Type
-                Case HardwareDeviceTypeEnum.BRIOGPIO8Channel
+                Case HardwareDeviceTypeEnum.BrSwitcher
                     ' The DirectCast assumes the Type value matches the concrete device class. A
                     ' mismatch throws InvalidCastException.
                     device1Desc &= String.Format(" {0}", DirectCast(device1, BRSwitcherDevice).SerialNumber)
                 Case HardwareDeviceTypeEnum.KMTronic
                     Dim kmTronicDevice = DirectCast(device1, KMTronicDevice)
-                    If kmTronicDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.USBLAN Then
+                    If kmTronicDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.LAN Then
                         device1Desc &= String.Format(" {0}", kmTronicDevice.LanIPAddress)
                     Else
                         device1Desc &= String.Format(" {0}", kmTronicDevice.PortName)
                     End If
             End Select
-            If device1.Availability = AvailabilityEnum.Enabled Then
-                link.Status = PatchBayLink.StatusEnum.Active
+            If device1.Availability = DeviceBase.AvailabilityEnum.Enabled Then
+                link.Status = PatchBayLink.StatusEnum.OK
             Else
                 device1Desc &= " (disabled)"
-                link.Status = PatchBayLink.StatusEnum.Inactive
+                link.Status = PatchBayLink.StatusEnum.Invalid
                 it.ImageIndex += 2
             End If
             line1 = (From l As Line In device1.Lines _
@@ -298,10 +294,10 @@ Public Class frmPatchBay
         End If
         it.SubItems(ColumnDevice1).Text = device1Desc
         it.SubItems(ColumnLine1).Text = line1Desc
-        ' Choose is 1-based and returns Nothing outside 1..4. This mapping therefore relies on the
-        ' Direction values being 1 to 4 in this order.
+        ' Choose is 1-based and returns Nothing outside 1..5. This mapping therefore relies on the
+        ' Direction values being 1 to 5 in this order.
         it.SubItems(ColumnDirection).Text = _
-          Choose(link.Direction, "One Way", "Two Way", "One Way Pulse", "One Way Toggle")
+          Choose(link.Direction, "One Way", "Two Way", "One Way Pulse", "One Way Toggle", "One Way With Inversion")
         it.SubItems(ColumnActivation).Text = If(link.ActivationType = PatchBayLink.ActivationTypeEnum.Always, "Always", "Constrained")
 
         Dim device2 As DeviceBase = Nothing
@@ -314,21 +310,21 @@ Public Class frmPatchBay
         If device2 IsNot Nothing Then
             device2Desc = device2.Description
             Select Case device2.Type
-                Case HardwareDeviceTypeEnum.BRIOGPIO8Channel
+                Case HardwareDeviceTypeEnum.BrSwitcher
                     device2Desc &= String.Format(" {0}", DirectCast(device2, BRSwitcherDevice).SerialNumber)
                 Case HardwareDeviceTypeEnum.KMTronic
                     Dim kmTronicDevice = DirectCast(device2, KMTronicDevice)
-                    If kmTronicDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.USBLAN Then
+                    If kmTronicDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.LAN Then
                         device2Desc &= String.Format(" {0}", kmTronicDevice.LanIPAddress)
                     Else
                         device2Desc &= String.Format(" {0}", kmTronicDevice.PortName)
                     End If
             End Select
-            If device2.Availability = AvailabilityEnum.Enabled Then
-                link.Status = PatchBayLink.StatusEnum.Active
+            If device2.Availability = DeviceBase.AvailabilityEnum.Enabled Then
+                link.Status = PatchBayLink.StatusEnum.OK
             Else
                 device2Desc &= " (disabled)"
-                link.Status = PatchBayLink.StatusEnum.Inactive
+                link.Status = PatchBayLink.StatusEnum.Invalid
                 ' The guard stops a second +2 when both devices are disabled. For example, one-way
                 ' gives 0, device 1 raises it to 2, and device 2 leaves it at 2 rather than 4.
                 If it.ImageIndex < 2 Then it.ImageIndex += 2
@@ -371,8 +367,8 @@ Public Class frmPatchBay
             ' The full link set is sent in one call. The form closes only when the call returns
             ' rcOK; on failure it stays open with its changes.
             Dim rc As HardwareReturnCodeEnum = mServer.SetPatchBayConfiguration(mPatchBay)
-            If rc <> HardwareReturnCodeEnum.rcOK Then
-                BRDebug.ReportError("updating the Patch Bay configuration", rc.ToString, False)
+            If rc <> HardwareReturnCodeEnum.OK Then
+                BRDebug.ReportError("updating the Patch Bay configuration", New Exception(rc.ToString), False)
             Else
                 Me.DialogResult = System.Windows.Forms.DialogResult.OK
             End If
@@ -443,6 +439,8 @@ Public Class frmPatchBay
                 dir = "one-way toggle"
             Case PatchBayLink.DirectionEnum.TwoWay
                 dir = "two-way"
+            Case PatchBayLink.DirectionEnum.OneWayInverted
+                dir = "one-way inverted"
         End Select
         If MsgBox(String.Format("Delete {0} link between{1}{2}""{3}::{4}""{5}{6}and{7}{8}""{9}::{10}"" ?", _
                                 dir, _
@@ -491,7 +489,8 @@ Public Class frmPatchBay
                   MsgBoxStyle.YesNo Or MsgBoxStyle.Question, _
                   My.Application.Info.Title) = MsgBoxResult.Yes Then
             lvwLinks.BeginUpdate()
-            For Each lvi In lvwLinks.Items
+            ' A copy of the list is walked, so removing items doesn't skip any.
+            For Each lvi In lvwLinks.Items.Cast(Of ListViewItem).ToList()
                 Dim pbl = TryCast(lvi.Tag, PatchBayLink)
                 If pbl Is Nothing Then Continue For
                 mPatchBay.Links.Remove(pbl)

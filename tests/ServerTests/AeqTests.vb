@@ -15,18 +15,15 @@ Public Class AeqTests
     <Fact>
     Public Sub LineWritesReachTheConsoleOncePerWrite()
         Using console = Peer(2001)
-            console.Client.ReceiveTimeout = 2500
             Using ts As New TestServer(DeviceXml(9, 900, "<aeqIpAddress>127.0.0.1</aeqIpAddress>"), "<latency>1000</latency>")
                 Dim c = ts.Connect()
                 Assert.Equal(HardwareReturnCodeEnum.OK, c.SetHardwareLine(900, 1, HardwareLineStateEnum.Set, TimeSpan.Zero))
                 Assert.Equal(HardwareReturnCodeEnum.OK, c.SetHardwareLine(900, 2, HardwareLineStateEnum.Set, TimeSpan.Zero))
                 Dim received As New List(Of String)
-                Try
-                    Do
-                        received.Add(BitConverter.ToString(console.Receive(Nothing)))
-                    Loop
-                Catch ex As Net.Sockets.SocketException
-                End Try
+                ' Whatever arrives until 2.5 s pass without a datagram (Mono does not always honour ReceiveTimeout).
+                Do While console.Client.Poll(2500000, Net.Sockets.SelectMode.SelectRead)
+                    received.Add(BitConverter.ToString(console.Receive(Nothing)))
+                Loop
                 Assert.Equal({BitConverter.ToString(Gpi(1, True)), BitConverter.ToString(Gpi(2, True))}, received)
             End Using
         End Using

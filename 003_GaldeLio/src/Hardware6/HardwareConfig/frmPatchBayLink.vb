@@ -32,17 +32,7 @@ Namespace Hardware6.HardwareConfig
                 grid.Controls.Add(New Label With {.Text = row.Item1, .AutoSize = True, .Anchor = AnchorStyles.Left})
                 grid.Controls.Add(row.Item2)
             Next
-            Dim buttons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .FlowDirection = FlowDirection.RightToLeft, .AutoSize = True}
-            buttons.Controls.AddRange({cmdCancel, cmdOK, cmdViewScript})
-            Controls.Add(grid)
-            Controls.Add(buttons)
-            AcceptButton = cmdOK
-            CancelButton = cmdCancel
-            StartPosition = FormStartPosition.CenterParent
-            MinimizeBox = False
-            MaximizeBox = False
-            ShowInTaskbar = False
-            ClientSize = New Size(420, 300)
+            LayOutDialog(Me, {grid}, {cmdCancel, cmdOK, cmdViewScript}, cmdOK, cmdCancel, New Size(420, 300))
             For Each d As PatchBayLink.DirectionEnum In [Enum].GetValues(GetType(PatchBayLink.DirectionEnum))
                 cboDirection.Items.Add(d)
             Next

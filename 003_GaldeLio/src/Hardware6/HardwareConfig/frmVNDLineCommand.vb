@@ -13,17 +13,7 @@ Namespace Hardware6.HardwareConfig
         Private ReadOnly cmdCancel As New Button With {.Text = "Cancel", .DialogResult = DialogResult.Cancel}
 
         Public Sub New()
-            Dim buttons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .FlowDirection = FlowDirection.RightToLeft, .AutoSize = True}
-            buttons.Controls.AddRange({cmdCancel, cmdOK, cmdInsertEncoded})
-            Controls.Add(txtEdit)
-            Controls.Add(buttons)
-            AcceptButton = cmdOK
-            CancelButton = cmdCancel
-            StartPosition = FormStartPosition.CenterParent
-            MinimizeBox = False
-            MaximizeBox = False
-            ShowInTaskbar = False
-            ClientSize = New Size(455, 80)
+            LayOutDialog(Me, {txtEdit}, {cmdCancel, cmdOK, cmdInsertEncoded}, cmdOK, cmdCancel, New Size(455, 80))
         End Sub
 
         Private _AllowInsertEncoded As Boolean

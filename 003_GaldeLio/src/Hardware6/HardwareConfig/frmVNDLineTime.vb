@@ -23,18 +23,7 @@ Namespace Hardware6.HardwareConfig
             cboDay.SelectedIndex = DayOfWeek.Monday
             Dim top As New FlowLayoutPanel With {.Dock = DockStyle.Top, .AutoSize = True}
             top.Controls.AddRange({cboTimeType, cboDay, txtStart, txtEnd, cmdAdd, cmdRemove})
-            Dim buttons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .FlowDirection = FlowDirection.RightToLeft, .AutoSize = True}
-            buttons.Controls.AddRange({cmdCancel, cmdOK})
-            Controls.Add(lstTimes)
-            Controls.Add(top)
-            Controls.Add(buttons)
-            AcceptButton = cmdOK
-            CancelButton = cmdCancel
-            StartPosition = FormStartPosition.CenterParent
-            MinimizeBox = False
-            MaximizeBox = False
-            ShowInTaskbar = False
-            ClientSize = New Size(520, 300)
+            LayOutDialog(Me, {lstTimes, top}, {cmdCancel, cmdOK}, cmdOK, cmdCancel, New Size(520, 300))
         End Sub
 
         Public Property LineCommand As VNDLineCommand

@@ -78,9 +78,18 @@ Public Class ConfigurationDialogTests
         End Using
     End Sub
 
-    ''' <summary>Types the file name into the file dialog and presses its button.</summary>
+    ''' <summary>
+    ''' Goes to the file's folder in the file dialog, types the file's name and presses the button.
+    ''' The dialog opens in the folder it last used (or the desktop), and refuses any name while
+    ''' that folder is gone; it reads a folder on a thread of its own, which ends before it closes.
+    ''' </summary>
     Private Shared Sub ChooseFile(d As Form, file As String, button As String)
-        All(Of ComboBox)(d)(1).Text = file
+        Dim view = All(Of ListView)(d).Single()
+        view.GetType().GetMethod("ChangeDirectory", {GetType(Object), GetType(String)}).Invoke(view, {Nothing, Path.GetDirectoryName(file)})
+        Dim flags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        Dim folders = view.GetType().GetField("vfs", flags).GetValue(view)
+        Pump(Function() Not If(CType(folders.GetType().GetField("worker", flags).GetValue(folders), Threading.Thread)?.IsAlive, False))
+        All(Of ComboBox)(d)(1).Text = Path.GetFileName(file)
         Press(d, button)
     End Sub
 
@@ -109,15 +118,22 @@ Public Class ConfigurationDialogTests
 
     <Fact>
     Public Sub RemovesTheRightClickedDeviceAndAMissingDevicesConfiguration()
-        Using ts As New TestServer(Vnd & DeviceXml(4, 301, "VND B") & DeviceXml(1, 100, "Stick")), f = Open(ts)
-            Assert.Contains(DeviceNodes(f), Function(n) n.Text = "Stick (Missing)")
-            SelectDevice(f, "VND")
-            RightClick(f, DeviceNodes(f).First(Function(n) n.Text = "VND B"))
-            Answering(Sub(d) Press(d, "Yes"), Sub() Member(Of ToolStripMenuItem)(f, "mnuRemoveDevice").PerformClick())
-            RightClick(f, DeviceNodes(f).First(Function(n) n.Text = "Stick (Missing)"))
-            Answering(Sub(d) Press(d, "Yes"), Sub() Member(Of ToolStripMenuItem)(f, "mnuDeleteDevice").PerformClick())
-            Assert.Equal({"VND"}, DeviceNodes(f).Select(Function(n) n.Text).Where(Function(t) t.StartsWith("VND") OrElse t.StartsWith("Stick")))
-        End Using
+        ' No X-keys unit is attached while the server starts, so the saved one is missing.
+        Dim units = PIEHidDotNet.PIEDevice.Attached.ToList()
+        PIEHidDotNet.PIEDevice.Attached.Clear()
+        Try
+            Using ts As New TestServer(Vnd & DeviceXml(4, 301, "VND B") & DeviceXml(10, 1000, "Keys")), f = Open(ts)
+                Assert.Contains(DeviceNodes(f), Function(n) n.Text = "Keys (Missing)")
+                SelectDevice(f, "VND")
+                RightClick(f, DeviceNodes(f).First(Function(n) n.Text = "VND B"))
+                Answering(Sub(d) Press(d, "Yes"), Sub() Member(Of ToolStripMenuItem)(f, "mnuRemoveDevice").PerformClick())
+                RightClick(f, DeviceNodes(f).First(Function(n) n.Text = "Keys (Missing)"))
+                Answering(Sub(d) Press(d, "Yes"), Sub() Member(Of ToolStripMenuItem)(f, "mnuDeleteDevice").PerformClick())
+                Assert.Equal({"VND"}, DeviceNodes(f).Select(Function(n) n.Text).Where(Function(t) t.StartsWith("VND") OrElse t.StartsWith("Keys")))
+            End Using
+        Finally
+            PIEHidDotNet.PIEDevice.Attached.AddRange(units)
+        End Try
     End Sub
 
 End Class

@@ -45,22 +45,47 @@ Public Module DialogDriver
         Return f.GetType().GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, args)
     End Function
 
-    ''' <summary>Runs answer on the next dialog that opens, while action (which opens it) runs.</summary>
+    ''' <summary>
+    ''' Runs answer on the next dialog that opens, while action (which opens it) runs. A dialog that
+    ''' is still open 20 seconds on, or whose answer throws, is closed and the test fails, so a
+    ''' dialog that nobody answers never blocks the run.
+    ''' </summary>
     Public Sub Answering(answer As Action(Of Form), action As Action)
         Dim known = OpenDialogs()
+        Dim fresh = Function() OpenDialogs().Where(Function(x) Not known.Contains(x)).ToList()
         Dim answered = False
+        Dim failure As Exception = Nothing
         Dim t As New Timer With {.Interval = 100}
+        ' Mono fires no timer inside its own tick, so a second timer closes what is left open.
+        Dim watchdog As New Timer With {.Interval = 20000}
         AddHandler t.Tick, Sub()
-                               Dim d = OpenDialogs().FirstOrDefault(Function(x) Not known.Contains(x))
+                               Dim d = fresh().FirstOrDefault()
                                If d Is Nothing OrElse answered Then Return
                                answered = True
                                t.Stop()
-                               answer(d)
+                               Try
+                                   answer(d)
+                               Catch ex As Exception
+                                   failure = ex
+                                   d.Close()
+                               End Try
                            End Sub
+        AddHandler watchdog.Tick, Sub()
+                                      watchdog.Stop()
+                                      Dim left = fresh()
+                                      failure = If(failure, New TimeoutException("Left open: " & String.Join(", ", left.Select(Function(x) x.Text))))
+                                      left.ForEach(Sub(x) x.Close())
+                                  End Sub
         t.Start()
-        action()
-        Pump(Function() answered)
-        t.Dispose()
+        watchdog.Start()
+        Try
+            action()
+            Pump(Function() answered)
+        Finally
+            t.Dispose()
+            watchdog.Dispose()
+        End Try
+        If failure IsNot Nothing Then Throw failure
     End Sub
 
     ''' <summary>

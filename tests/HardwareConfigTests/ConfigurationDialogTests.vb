@@ -10,8 +10,7 @@ Public Class ConfigurationDialogTests
     Private Shared Function Open(ts As TestServer) As frmConfiguration
         PointDialogsAt(ts)
         Dim f As New frmConfiguration
-        f.Show()
-        Pump(Function() Tree(f).Nodes.Count > 0 AndAlso Find(Of Button)(f, "cmdRefresh").Enabled)
+        Pump(Function() Tree(f).Nodes.Count > 0 AndAlso Find(Of Button)(f, "cmdRefresh").Enabled, first:=AddressOf f.Show)
         Return f
     End Function
 

@@ -14,12 +14,39 @@ Public Module DialogDriver
         IO.File.WriteAllText(file, $"<galdeLio.HardwareService6><tcpPort>{ts.Port}</tcpPort></galdeLio.HardwareService6>")
     End Sub
 
-    Public Sub Pump(condition As Func(Of Boolean), Optional timeoutMs As Integer = 10000)
-        Assert.True(TestServer.WaitFor(Function()
-                                           Application.DoEvents()
-                                           Return condition()
-                                       End Function, timeoutMs))
+    ''' <summary>
+    ''' Runs first (such as showing a form), then the message loop until condition holds. A dialog
+    ''' that the code under test shows unasked would block them: it is closed once the wait is over,
+    ''' and named in the failure.
+    ''' </summary>
+    Public Sub Pump(condition As Func(Of Boolean), Optional timeoutMs As Integer = 10000, Optional first As Action = Nothing)
+        Dim left As String = Nothing
+        Using CloseDialogsAfter(timeoutMs + 1000, Sub(names) left = names)
+            first?.Invoke()
+            Dim met = TestServer.WaitFor(Function()
+                                             Application.DoEvents()
+                                             Return condition()
+                                         End Function, timeoutMs)
+            Assert.True(met, If(left Is Nothing, Nothing, "Left open: " & left))
+        End Using
     End Sub
+
+    ''' <summary>
+    ''' Starts a timer that, ms on, closes the dialogs opened since it started and hands on their
+    ''' titles. Mono fires no timer inside its own tick, so this one also fires inside another's.
+    ''' </summary>
+    Private Function CloseDialogsAfter(ms As Integer, closed As Action(Of String)) As Timer
+        Dim known = OpenDialogs()
+        Dim t As New Timer With {.Interval = ms}
+        AddHandler t.Tick, Sub()
+                               t.Stop()
+                               Dim left = OpenDialogs().Where(Function(x) Not known.Contains(x)).ToList()
+                               closed(String.Join(", ", left.Select(Function(x) x.Text)))
+                               left.ForEach(Sub(x) x.Close())
+                           End Sub
+        t.Start()
+        Return t
+    End Function
 
     Public Function Find(Of T As Control)(f As Control, name As String) As T
         Return CType(f.Controls.Find(name, True).Single(), T)
@@ -52,14 +79,11 @@ Public Module DialogDriver
     ''' </summary>
     Public Sub Answering(answer As Action(Of Form), action As Action)
         Dim known = OpenDialogs()
-        Dim fresh = Function() OpenDialogs().Where(Function(x) Not known.Contains(x)).ToList()
         Dim answered = False
         Dim failure As Exception = Nothing
         Dim t As New Timer With {.Interval = 100}
-        ' Mono fires no timer inside its own tick, so a second timer closes what is left open.
-        Dim watchdog As New Timer With {.Interval = 20000}
         AddHandler t.Tick, Sub()
-                               Dim d = fresh().FirstOrDefault()
+                               Dim d = OpenDialogs().FirstOrDefault(Function(x) Not known.Contains(x))
                                If d Is Nothing OrElse answered Then Return
                                answered = True
                                t.Stop()
@@ -70,21 +94,15 @@ Public Module DialogDriver
                                    d.Close()
                                End Try
                            End Sub
-        AddHandler watchdog.Tick, Sub()
-                                      watchdog.Stop()
-                                      Dim left = fresh()
-                                      failure = If(failure, New TimeoutException("Left open: " & String.Join(", ", left.Select(Function(x) x.Text))))
-                                      left.ForEach(Sub(x) x.Close())
-                                  End Sub
         t.Start()
-        watchdog.Start()
-        Try
-            action()
-            Pump(Function() answered)
-        Finally
-            t.Dispose()
-            watchdog.Dispose()
-        End Try
+        Using CloseDialogsAfter(20000, Sub(names) failure = If(failure, New TimeoutException("Left open: " & names)))
+            Try
+                action()
+                Pump(Function() answered)
+            Finally
+                t.Dispose()
+            End Try
+        End Using
         If failure IsNot Nothing Then Throw failure
     End Sub
 

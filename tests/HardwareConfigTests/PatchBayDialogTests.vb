@@ -10,10 +10,9 @@ Public Class PatchBayDialogTests
     Private Shared Function Open(ts As TestServer) As frmPatchBay
         PointDialogsAt(ts)
         Dim f As New frmPatchBay
-        f.Show()
         ' The links are read once the dialog is shown: then its configuration is there.
         Pump(Function() GetType(frmPatchBay).GetField("mConfig", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(f) IsNot Nothing AndAlso
-                 Not Find(Of Label)(f, "lblQuerying").Visible)
+                 Not Find(Of Label)(f, "lblQuerying").Visible, first:=AddressOf f.Show)
         Return f
     End Function
 

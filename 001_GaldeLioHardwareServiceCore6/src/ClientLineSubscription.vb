@@ -20,7 +20,7 @@ Public NotInheritable Class ClientLineSubscription
     ''' <summary>
     ''' The parent connection to use to subscribe the line.
     ''' </summary>
-    Public Property Parent As Connection
+    <Runtime.Serialization.IgnoreDataMember> Public Property Parent As Connection
 
     Public Property LastError As String = ""
 
@@ -33,9 +33,9 @@ Public NotInheritable Class ClientLineSubscription
 
 #Region "DO NOT SERIALIZE"
 
-    Public Property Tag As Object
+    <Runtime.Serialization.IgnoreDataMember> Public Property Tag As Object
 
-    Public Property Tag2 As Object
+    <Runtime.Serialization.IgnoreDataMember> Public Property Tag2 As Object
 
 #End Region
 

@@ -125,6 +125,9 @@ Public Class WcfJobTests
             Assert.Equal(HardwareReturnCodeEnum.OK, c.RegisterHeartbeatLine(301, 1))
             Dim seen As New HashSet(Of Boolean)
             Assert.True(TestServer.WaitFor(Function() seen.Add(watcher.GetLineIsOn(301, 1)) AndAlso seen.Count = 2, 3000))
+            ' Another client reads the admin state, which lists the heartbeat line, and keeps its channel.
+            Assert.Equal(1, watcher.AdminQueryStateObject(HardwareShared.AdminPassword).Clients.Single(Function(i) i.HeartbeatLine IsNot Nothing).HeartbeatLine.DeviceLineIndex)
+            Assert.True(watcher.Ping())
 
             Assert.Equal(HardwareReturnCodeEnum.OK, c.UnregisterHeartbeatLine(301, 1))
             Assert.Equal(HardwareLineStateEnum.Clear, watcher.GetLineState(301, 1))

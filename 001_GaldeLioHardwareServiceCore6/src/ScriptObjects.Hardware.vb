@@ -12,7 +12,7 @@ Public Class HardwareScriptObject
     ''' <summary>
     ''' Fractional seconds are allowed. For example, 0.5 gives a 500 ms pulse.
     ''' </summary>
-    Public Function PulseLine(deviceReference As Integer, lineNumber As Integer, pulseDurationSeconds As Single) As HardwareReturnCodeEnum
+    Public Function PulseLine(deviceReference As Integer, lineNumber As Integer, pulseDurationSeconds As Double) As HardwareReturnCodeEnum
         Return HardwareServer.Instance.InternalSetHardwareLine(deviceReference, lineNumber, HardwareLineStateEnum.Pulse, TimeSpan.FromSeconds(pulseDurationSeconds), HWStateChange.LineStateChangeSourceEnum.Script, Nothing, Nothing)
     End Function
 End Class

@@ -56,12 +56,15 @@ Public Class ScriptTests
             Dim config = WcfJobTests.Channel(ts, New Connection("config"))
             Dim hw = config.QueryHardware3()
             hw.Devices.Single(Function(d) d.DeviceReference = DaqBoard.Ref).Lines.Single(Function(l) l.LineIndex = 1).Script =
-                "if (Context.State == HardwareLineStateEnum.Set) Hardware.WriteLine(Context.DeviceReference, 9, HardwareLineStateEnum.Set);"
+                "if (Context.State == HardwareLineStateEnum.Set) { Hardware.WriteLine(Context.DeviceReference, 9, HardwareLineStateEnum.Set); Hardware.PulseLine(Context.DeviceReference, 10, 0.6); }"
             Assert.Equal(HardwareReturnCodeEnum.OK, config.SetHardwareConfig(hw))
 
             DaqBoard.SetInputs(1)
             Assert.True(DaqBoard.WaitForLine(c, 9, HardwareLineStateEnum.Set))
             Assert.True(TestServer.WaitFor(Function() DaqBoard.OutputIsOn(9)))
+            ' A fractional pulse length.
+            Assert.True(DaqBoard.WaitForLine(c, 10, HardwareLineStateEnum.Pulse))
+            Assert.True(DaqBoard.WaitForLine(c, 10, HardwareLineStateEnum.Clear))
         End Using
     End Sub
 

@@ -7,10 +7,13 @@ Imports System.Threading
 Module Program
 
     Function Main(args As String()) As Integer
-        Dim profile As String = "profile1"
-        For Each arg In args
-            If arg.ToLower().StartsWith("/profile=") Then profile = arg.Substring(arg.IndexOf("=") + 1)
-        Next
+        ' Windows' service manager starts the program with no user session; mono-service runs it in
+        ' an application domain of its own (Mono's UserInteractive is always False).
+        If Not Environment.UserInteractive AndAlso (Type.GetType("Mono.Runtime") Is Nothing OrElse Not AppDomain.CurrentDomain.IsDefaultAppDomain()) Then
+            ServiceProcess.ServiceBase.Run(New HardwareService())
+            Return 0
+        End If
+        Dim profile As String = ProfileName(args)
 
         Dim server As New HardwareServer()
         If Not server.StartServer(profile) Then Return 1
@@ -39,6 +42,15 @@ Module Program
             signal.Dispose()
         Next
         Return 0
+    End Function
+
+    ''' <summary>The profile named by /profile=NAME (any case), else profile1.</summary>
+    Friend Function ProfileName(args As String()) As String
+        Dim profile As String = "profile1"
+        For Each arg In args
+            If arg.ToLower().StartsWith("/profile=") Then profile = arg.Substring(arg.IndexOf("=") + 1)
+        Next
+        Return profile
     End Function
 
     ''' <summary>

@@ -22,4 +22,26 @@ Public Class StartTests
         Assert.Contains("<tcpPort>12542</tcpPort>", IO.File.ReadAllText(file))
     End Sub
 
+    ''' <summary>The service starts for the profile its start arguments name, as HWConfig6 passes it, and stops.</summary>
+    <Fact>
+    Public Sub ServiceStartsAndStopsAsTheServiceManagerDrivesIt()
+        Dim root = Path.Combine(Path.GetTempPath(), "galdelio-tests", Guid.NewGuid().ToString("N"))
+        Environment.SetEnvironmentVariable("GALDELIO_PROFILES", root)
+        Environment.SetEnvironmentVariable("GALDELIO_HTTP_PORT", TestServer.FreePort().ToString())
+        Dim port = TestServer.FreePort()
+        Dim file = Path.Combine(root, "svc", "Hardware Service v6", "HardwareService6.xml")
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        IO.File.WriteAllText(file, $"<galdeLio.HardwareService6><tcpPort>{port}</tcpPort><devices /></galdeLio.HardwareService6>")
+        Using service As New HardwareService()
+            Dim run = Sub(name As String, args As Object()) GetType(HardwareService).GetMethod(name, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(service, args)
+            run("OnStart", {New String() {"/PROFILE=svc"}})
+            Dim c As New Connection("service client")
+            c.Server.Address = "127.0.0.1"
+            c.Server.Port = port
+            Assert.Equal(HardwareReturnCodeEnum.OK, c.Connect())
+            c.Disconnect()
+            run("OnStop", {})
+        End Using
+    End Sub
+
 End Class

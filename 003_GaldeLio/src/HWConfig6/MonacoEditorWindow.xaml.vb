@@ -673,7 +673,7 @@ Public Class MonacoEditorWindow
         Next
 
         ' Order here is the top-level order shown in the tree.
-        Me.TreeNodes.AddRange({_javascriptKeywordsRootNode, GetScriptObjectsAndMethods(), _languageExamplesRootNode, _exampleScriptsRootNode})
+        Me.TreeNodes = New List(Of TreeNode)({_javascriptKeywordsRootNode, GetScriptObjectsAndMethods(), _languageExamplesRootNode, _exampleScriptsRootNode})
 
         ' Editor loading starts only after the tree is built.
         Await EnsureMonacoEditorAsync()

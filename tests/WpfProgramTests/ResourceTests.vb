@@ -5,6 +5,15 @@ Imports System.Text.RegularExpressions
 ''' <summary>The pages and images the WPF programs name, looked up in their built *.g.resources.</summary>
 Public Class ResourceTests
 
+    ''' <summary>The folder of GaldeLio.slnx, above the tests' bin folder.</summary>
+    Friend Shared Function RepoRoot() As String
+        Dim root = AppDomain.CurrentDomain.BaseDirectory
+        Do Until File.Exists(Path.Combine(root, "GaldeLio.slnx"))
+            root = Path.GetDirectoryName(root)
+        Loop
+        Return root
+    End Function
+
     ''' <summary>
     ''' Every StartupUri, /NAME;component/ URI and relative image URI in the program's XAML and code
     ''' is a key of its HWMonitor6.g.resources / HWConfig6.g.resources (pages as .baml, at the root).
@@ -13,11 +22,7 @@ Public Class ResourceTests
     <InlineData("002_GaldeLio", "HWMonitor6")>
     <InlineData("003_GaldeLio", "HWConfig6")>
     Public Sub EveryNamedPageAndImageIsBuiltIn(part As String, program As String)
-        Dim root = AppDomain.CurrentDomain.BaseDirectory
-        Do Until File.Exists(Path.Combine(root, "GaldeLio.slnx"))
-            root = Path.GetDirectoryName(root)
-        Loop
-        Dim src = Path.Combine(root, part, "src")
+        Dim src = Path.Combine(RepoRoot(), part, "src")
         Dim exe = Assembly.ReflectionOnlyLoadFrom(Path.Combine(src, "bin", "Debug", "net48", program & ".exe"))
         Dim keys As New List(Of String)
         Using reader As New ResourceReader(exe.GetManifestResourceStream(program & ".g.resources"))

@@ -46,9 +46,27 @@ Public Class VirtualNetworkDevice
     <DataMember> Public Property ComPort As String = ""
     ''' <summary>Baud rate, data bits, parity (0 = none) and stop bits, as the configuration tools default it.</summary>
     <DataMember> Public Property ComPortSettings As String = "9600,8,0,1"
-    <DataMember> Public Property Terminator As String = WebUtility.UrlEncode(HardwareShared.PacketTerminator)
+    Private _Terminator As String = WebUtility.UrlEncode(HardwareShared.PacketTerminator)
+    <DataMember> Public Property Terminator As String
+        Get
+            Return _Terminator
+        End Get
+        Set(value As String)
+            _Terminator = value
+            NotifyPropertyChanged("Terminator")
+        End Set
+    End Property
     <DataMember> Public Property SendCommandOnConnect As Boolean
-    <DataMember> Public Property OnConnectCommand As String = ""
+    Private _OnConnectCommand As String = ""
+    <DataMember> Public Property OnConnectCommand As String
+        Get
+            Return _OnConnectCommand
+        End Get
+        Set(value As String)
+            _OnConnectCommand = value
+            NotifyPropertyChanged("OnConnectCommand")
+        End Set
+    End Property
     <DataMember> Public Property StringMatchMode As StringMatchEnum = StringMatchEnum.Single
     <DataMember> Public Property OnExpression As String = "ON {0}"
     <DataMember> Public Property OffExpression As String = "OFF {0}"

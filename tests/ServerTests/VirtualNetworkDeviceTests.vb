@@ -84,4 +84,15 @@ Public Class VirtualNetworkDeviceTests
         End Using
     End Sub
 
+    ''' <summary>The terminator and on-connect command tell bound views of a change, as the other settings do.</summary>
+    <Fact>
+    Public Sub TerminatorAndOnConnectCommandNotifyChanges()
+        Dim dev As New VirtualNetworkDevice
+        Dim changed As New List(Of String)
+        AddHandler dev.PropertyChanged, Sub(sender, e) changed.Add(e.PropertyName)
+        dev.Terminator = "%0A"
+        dev.OnConnectCommand = "HELLO%0D"
+        Assert.Equal({"Terminator", "OnConnectCommand"}, changed)
+    End Sub
+
 End Class

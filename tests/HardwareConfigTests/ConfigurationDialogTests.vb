@@ -106,6 +106,25 @@ Public Class ConfigurationDialogTests
         End Using
     End Sub
 
+    ''' <summary>Types into a line's description editor and ends it with the key.</summary>
+    Private Shared Sub EditLine(f As frmConfiguration, row As Integer, text As String, key As Keys)
+        Grid(f).CurrentCell = Grid(f).Rows(row).Cells(4)
+        Run(f, "grdMain_CellMouseClick", Grid(f), New DataGridViewCellMouseEventArgs(4, row, 1, 1, New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0)))
+        Find(Of TextBox)(f, "txtEdit").Text = text
+        Run(f, "txtEdit_KeyUp", Find(Of TextBox)(f, "txtEdit"), New KeyEventArgs(key))
+        Application.DoEvents()
+    End Sub
+
+    <Fact>
+    Public Sub RenamesALineWithEnterAndKeepsItsNameWithEscape()
+        Using ts As New TestServer(Vnd), f = Open(ts)
+            SelectDevice(f, "VND")
+            EditLine(f, 0, "Mic Live", Keys.Enter)
+            EditLine(f, 1, "Not Wanted", Keys.Escape)
+            Assert.Equal({"Mic Live", "Input Line 2"}, {Grid(f).Rows(0).Cells(4).Value, Grid(f).Rows(1).Cells(4).Value})
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ShowsLiveLineStates()
         Using ts As New TestServer(Vnd), f = Open(ts)

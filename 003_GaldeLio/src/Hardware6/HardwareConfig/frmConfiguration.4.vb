@@ -135,7 +135,8 @@ Partial Public Class frmConfiguration
                 End With
             End If
         Else
-            If bApplyEdit Then
+            ' Hiding the box moves the focus, and its late LostFocus finds the box hidden.
+            If bApplyEdit AndAlso txtEdit.Visible Then
                 '--- Apply value ---
                 If String.Compare(CStr(txtEdit.Tag), txtEdit.Text, False) <> 0 Then
                     ' The typed value goes to every selected cell, not only the one the editor was

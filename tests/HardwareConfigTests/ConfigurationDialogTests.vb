@@ -126,6 +126,20 @@ Public Class ConfigurationDialogTests
     End Sub
 
     <Fact>
+    Public Sub KeepsTheDevicesEditsAcrossTheTimesDialogAndTheEnableBox()
+        Using ts As New TestServer(Vnd), f = Open(ts)
+            SelectDevice(f, "VND")
+            Find(Of TextBox)(f, "txtDeviceDesc").Text = "Studio VND"
+            RenameLine(f, 0, "Mic Live")
+            Find(Of TextBox)(f, "txtLineOnExpression").Text = "GO {0}"
+            Answering(Sub(d) Press(d, "OK"), Sub() Run(f, "grdMain_CellContentClick", Grid(f), New DataGridViewCellEventArgs(5, 0)))
+            Find(Of CheckBox)(f, "chkEnabled").Checked = False
+            Find(Of CheckBox)(f, "chkEnabled").Checked = True
+            Assert.Equal({"Studio VND", "Mic Live", "GO {0}"}, {Find(Of TextBox)(f, "txtDeviceDesc").Text, Grid(f).Rows(0).Cells(4).Value, Find(Of TextBox)(f, "txtLineOnExpression").Text})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ShowsLiveLineStates()
         Using ts As New TestServer(Vnd), f = Open(ts)
             SelectDevice(f, "VND")

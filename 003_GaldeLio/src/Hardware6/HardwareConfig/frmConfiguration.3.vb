@@ -835,8 +835,6 @@ Namespace Hardware6.HardwareConfig
 
             End If
 
-            ShowDeviceDetails(currentDevice)
-
             Dim enableState As Boolean = currentDevice.Availability = DeviceBase.AvailabilityEnum.Enabled
             ShowDeviceFrame(enableState)
 

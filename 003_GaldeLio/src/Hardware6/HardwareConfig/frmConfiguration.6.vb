@@ -368,8 +368,9 @@ Partial Public Class frmConfiguration
                         vnd.LineCommands.Add(lineCmd) ' no original exists.
                     End If
 
-                    ' Redraws the details so the grid colours reflect the new TimeType.
-                    ShowDeviceDetails(mCurrentDevice)
+                    ' Redraws the line commands' cells and colours only, so the screen's other
+                    ' edits, not yet on the device, stay.
+                    ShowAdvancedVNDLineConfig(mCurrentDevice)
                     BeenEdited = True
                 End If
             End Using

@@ -7,6 +7,7 @@ Module Program
     <STAThread>
     Sub Main()
         Application.EnableVisualStyles()
+        GaldeLio.Common6.___BRDebug.ShowError = Sub(message) MessageBox.Show(message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Error)
         Using f As New frmConfiguration
             Console.WriteLine($"Configuration: {f.ShowDialog()}")
         End Using

@@ -158,6 +158,7 @@ Friend NotInheritable Class ServerProgram
     Implements IDisposable
 
     Private ReadOnly _Process As Process
+    Private ReadOnly _Connections As New List(Of Connection)
     Public ReadOnly Property Port As Integer = TestServer.FreePort()
     Public ReadOnly Property ProfileFolder As String = Path.Combine(Path.GetTempPath(), "galdelio-tests", Guid.NewGuid().ToString("N"), "test")
 
@@ -183,10 +184,12 @@ Friend NotInheritable Class ServerProgram
         c.Server.Address = "127.0.0.1"
         c.Server.Port = Port
         Assert.Equal(HardwareReturnCodeEnum.OK, c.Connect())
+        _Connections.Add(c)
         Return c
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        _Connections.ForEach(Sub(c) c.Disconnect())
         _Process.StandardInput.WriteLine()
         If Not _Process.WaitForExit(15000) Then _Process.Kill()
     End Sub

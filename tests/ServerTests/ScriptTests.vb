@@ -21,21 +21,22 @@ Public Class ScriptTests
         Public Sub New()
             _Listener.Prefixes.Add(Url)
             _Listener.Start()
-            Dim t As New Threading.Thread(Sub()
-                                             Do While _Listener.IsListening
-                                                 Try
-                                                     Dim ctx = _Listener.GetContext()
-                                                     SyncLock _Requests
-                                                         _Requests.Add($"{ctx.Request.HttpMethod} {ctx.Request.Url.AbsolutePath}")
-                                                     End SyncLock
-                                                     ' One request per connection.
-                                                     ctx.Response.KeepAlive = False
-                                                     ctx.Response.Close()
-                                                 Catch
-                                                 End Try
-                                             Loop
-                                         End Sub) With {.IsBackground = True}
-            t.Start()
+            _Listener.BeginGetContext(AddressOf Received, Nothing)
+        End Sub
+
+        ''' <summary>Records one request and waits for the next without a thread of its own, so nothing outlives the listener.</summary>
+        Private Sub Received(result As IAsyncResult)
+            Try
+                Dim ctx = _Listener.EndGetContext(result)
+                _Listener.BeginGetContext(AddressOf Received, Nothing)
+                SyncLock _Requests
+                    _Requests.Add($"{ctx.Request.HttpMethod} {ctx.Request.Url.AbsolutePath}")
+                End SyncLock
+                ' One request per connection.
+                ctx.Response.KeepAlive = False
+                ctx.Response.Close()
+            Catch
+            End Try
         End Sub
 
         Public Function Count(request As String) As Integer

@@ -16,6 +16,8 @@ Public NotInheritable Class TestServer
     Public ReadOnly Property ProfileFolder As String
     Public ReadOnly Property ConfigFile As String
     Private ReadOnly _Connections As New List(Of Connection)
+    ''' <summary>Channels opened without a Connection: aborted at the end, else their receive loops outlive the test.</summary>
+    Public ReadOnly Property Channels As New List(Of ServiceModel.ICommunicationObject)
 
     ''' <summary>Writes the configuration (or none, for the default one) and starts the server.</summary>
     Public Sub New(Optional devicesXml As String = Nothing, Optional extraXml As String = "")
@@ -68,6 +70,7 @@ Public NotInheritable Class TestServer
             Catch
             End Try
         Next
+        Channels.ForEach(Sub(channel) channel.Abort())
         Server.StopServer()
         Server.Dispose()
     End Sub

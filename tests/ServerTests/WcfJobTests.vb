@@ -15,7 +15,9 @@ Public Class WcfJobTests
     ''' <summary>A duplex channel of its own, as the configuration tools open one; callback receives its callbacks.</summary>
     Friend Shared Function Channel(ts As TestServer, callback As Object) As IHardwareServer
         Dim address As New EndpointAddress($"net.tcp://127.0.0.1:{ts.Port}/GaldeLio.HardwareService5")
-        Return New DuplexChannelFactory(Of IHardwareServer)(callback, New NetTcpBinding(SecurityMode.None, True), address).CreateChannel()
+        Dim server = New DuplexChannelFactory(Of IHardwareServer)(callback, New NetTcpBinding(SecurityMode.None, True), address).CreateChannel()
+        ts.Channels.Add(CType(server, ICommunicationObject))
+        Return server
     End Function
 
     ''' <summary>Collects the events a connection receives.</summary>

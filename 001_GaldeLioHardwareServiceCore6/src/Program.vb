@@ -41,6 +41,9 @@ Module Program
         For Each signal In signals
             signal.Dispose()
         Next
+        ' Once Main returns, Mono waits for its pool threads, and one that misses the wake-up holds the
+        ' process for up to a minute after the server has stopped; so the program ends here.
+        Environment.Exit(0)
         Return 0
     End Function
 

@@ -106,6 +106,21 @@ Public Class ConfigurationDialogTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SavesTheEditsOfADeviceAfterAPresetOfAnotherTypeIsRefused()
+        Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".hwp")
+        IO.File.WriteAllText(file, "<galdeLio.HardwareService6><devicePreset deviceType=""XKeys"" /></galdeLio.HardwareService6>")
+        Using ts As New TestServer(Vnd), f = Open(ts)
+            SelectDevice(f, "VND")
+            Answering(Sub(d) ChooseFile(d, file, "Open"), Sub() Find(Of Button)(f, "cmdLoadPreset").PerformClick())
+            Find(Of TextBox)(f, "txtDeviceDesc").Text = "After Refusal"
+            RenameLine(f, 0, "Edited Line")
+            Answering(Sub(d) Press(d, "Yes"), Sub() Find(Of Button)(f, "cmdOK").PerformClick())
+            Dim saved = ts.Connect().QueryHardware3().Devices.Single(Function(d) d.DeviceReference = 300)
+            Assert.Equal(("After Refusal", "Edited Line"), (saved.Description, saved.Lines(0).Description))
+        End Using
+    End Sub
+
     ''' <summary>Types into a line's description editor and ends it with the key.</summary>
     Private Shared Sub EditLine(f As frmConfiguration, row As Integer, text As String, key As Keys)
         Grid(f).CurrentCell = Grid(f).Rows(row).Cells(4)

@@ -93,6 +93,7 @@ Partial Public Class frmConfiguration
             ' The backup JSON has no type information, so it has to be deserialised into the
             ' concrete class chosen from the device type. A type not listed here keeps whatever
             ' partial state the failed load left.
+            Dim objFailedDevice As DeviceBase = mCurrentDevice
             Try
                 'Restore the current device
                 Select Case mCurrentDevice.Type
@@ -115,6 +116,11 @@ Partial Public Class frmConfiguration
                     Case HardwareDeviceTypeEnum.XKeys
                         mCurrentDevice = JsonConvert.DeserializeObject(Of XKeysDevice)(strCurrentDevice)
                 End Select
+                ' The restored device takes the old one's place in the configuration and on the
+                ' selected node, where later edits, the save and GetConfigDevice look for it.
+                Dim intIndex As Integer = mCurrentConfig.Devices.IndexOf(objFailedDevice)
+                If intIndex >= 0 Then mCurrentConfig.Devices(intIndex) = mCurrentDevice
+                If tvwHardware.SelectedNode?.Tag Is objFailedDevice Then tvwHardware.SelectedNode.Tag = mCurrentDevice
             Catch ex2 As Exception
                 'Just ignore this error
             End Try

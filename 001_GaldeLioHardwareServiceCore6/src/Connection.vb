@@ -97,6 +97,7 @@ Public NotInheritable Class Connection
             EndPointBind.ReaderQuotas.MaxStringContentLength = p
 
             'Create the channel.
+            If mChannelFactory IsNot Nothing Then mChannelFactory.Abort()
             mChannelFactory = New DuplexChannelFactory(Of IHardwareServer)(Me, EndPointBind, EndPointAddr)
             mServerChannel = mChannelFactory.CreateChannel()    'Create an instance of the channel interface and keep a reference to it so it can also be accessed directly.
 
@@ -127,13 +128,13 @@ Public NotInheritable Class Connection
                     Next
                 End If
                 Connect = HardwareReturnCodeEnum.OK
+                ' Registration succeeded, so we are connected at this point
+                mState = HardwareClientConnectionStateEnum.Connected
                 RaiseEvent Connected(Me, EventArgs.Empty)
             Else
                 Connect = newState
+                mState = HardwareClientConnectionStateEnum.Disconnected
             End If
-
-            ' Assume that we are connected at this point
-            mState = HardwareClientConnectionStateEnum.Connected
         Catch ex As Exception
             ___BRDebug.Append(ex.Message(), DebugMode.Verbose, DebugIndent.None)
             mLastError = ex.Message()
@@ -451,6 +452,9 @@ Public NotInheritable Class Connection
     Public Function ClearSubscriptions() As Boolean
         ___BRDebug.EnterMethod()
         Try
+            For Each line In LineConnections
+                _LineSubscriptions.Remove(line)
+            Next
             _LineSubscriptions.Clear()
             ClearSubscriptions = True
         Catch ex As Exception

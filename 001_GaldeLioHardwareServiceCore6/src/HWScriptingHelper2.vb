@@ -143,7 +143,7 @@ Public Class HWScriptingHelper2
                 Dim method As MethodInfo = DirectCast(mi, MethodInfo)
 
                 For Each param As ParameterInfo In method.GetParameters
-                    AddAssociatedType(param.Name, param.ParameterType)
+                    AddAssociatedType(param.ParameterType.Name, param.ParameterType)
                 Next
 
                 ' Void return types are recorded as well.
@@ -197,7 +197,7 @@ Public Class HWScriptingHelper2
             If f.IsLiteral Then
                 ' We use static get here because compiled constants will be inlined into the code when the script is compiled
                 definitions.Add(vbLf)
-                definitions.Add(vbTab & String.Format("'{0}',{1}{2}'static readonly {3} = {4}',", GetXmlComment(f, item), vbLf, vbTab, f.Name, f.GetRawConstantValue))
+                definitions.Add(vbTab & String.Format(Globalization.CultureInfo.InvariantCulture, "'{0}',{1}{2}'static readonly {3} = {4}',", GetXmlComment(f, item), vbLf, vbTab, f.Name, f.GetRawConstantValue))
             ElseIf f.IsStatic Then
                 definitions.Add(vbLf)
                 definitions.Add(vbTab & String.Format("'{0}',{1}{2}'static {3} : {4}',", GetXmlComment(f, item), vbLf, vbTab, f.Name, f.FieldType.Name))
@@ -302,10 +302,10 @@ Public Class HWScriptingHelper2
 
             Dim enumComment As String = GetEnumComment(enumMember)
             Dim enumName As String = enumMember.Name
-            ' The member is matched to its value by the name ToString returns. If two members
-            ' share a value, ToString yields only one of the names, so First throws for the other.
+            ' The member is matched to its value by the value its field holds, so members that
+            ' share a value each find it.
             Dim enumValue As Integer = CInt(enumValues.Cast(Of Object).
-                Where(Function(v) v.ToString = enumMember.Name).
+                Where(Function(v) v.Equals(enumMember.GetValue(Nothing))).
                 First)
 
             definitions.Add(String.Format("'{0}{1}{2}:bigint={3}',",

@@ -152,8 +152,8 @@ Partial Public NotInheritable Class HardwareServer
 
             client.SubscribesToMonitoring = False
             AddServerLogEntry(client, String.Format("{0}: Unsubscribed from Monitoring", client.TheirConnectionReference), HardwareServerLogEntry.StatusEnum.OK)
-            Dim requestProperty As RemoteEndpointMessageProperty = DirectCast(OperationContext.Current.IncomingMessageProperties(RemoteEndpointMessageProperty.Name), RemoteEndpointMessageProperty)
-            ___BRDebug.ExitMethod("Unsubscribe request from " & requestProperty.Address)
+            Dim requestProperty As RemoteEndpointMessageProperty = If(OperationContext.Current Is Nothing, Nothing, DirectCast(OperationContext.Current.IncomingMessageProperties(RemoteEndpointMessageProperty.Name), RemoteEndpointMessageProperty))
+            ___BRDebug.ExitMethod("Unsubscribe request from " & requestProperty?.Address)
             UnsubscribeFromMonitoring = HardwareReturnCodeEnum.OK
         Catch ex As Exception
             ___BRDebug.Append("Error unsubscribing from monitoring: " & ex.Message, DebugMode.LongForm, DebugIndent.None)

@@ -103,7 +103,7 @@ Partial Public NotInheritable Class HardwareServer
 
                 ' The backup name is the config path plus a timestamp to the second and
                 ' "-backup".
-                Dim backup As String = Path & "." & Date.Now.ToString("yyyy-MM-dd-hh-mm-ss") + "-backup"
+                Dim backup As String = Path & "." & Date.Now.ToString("yyyy-MM-dd-HH-mm-ss") + "-backup"
 
                 ' CopyFile without the overwrite flag throws if the target exists, so a backup
                 ' with the same name is removed first.

@@ -268,11 +268,11 @@ Partial Public NotInheritable Class HardwareServer
                 End Select
             Next
 
-            ' Assigned before the patch bay loads, so if the patch bay throws, _Config is already
-            ' replaced although False is returned. The patch bay sees the detected devices added
+            ' Assigned after the patch bay loads, so if the patch bay throws, _Config keeps the
+            ' previous device list. The patch bay sees the detected devices added
             ' above.
+            _PatchBay.LoadFromXElement(root.XPathSelectElement("patchBay"), config.Devices)
             _Config = config
-            _PatchBay.LoadFromXElement(root.XPathSelectElement("patchBay"), _Config.Devices)
             ReadConfigurationv5 = True
 
         Catch ex As Exception

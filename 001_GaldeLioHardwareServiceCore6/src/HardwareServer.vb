@@ -254,6 +254,7 @@ Partial Public NotInheritable Class HardwareServer
                     ___BRDebug.Append(sMethodName, DebugMode.Verbose, DebugIndent.None)
                     ' This is also returned when the handle exists but the endpoint differs. No
                     ' log entry or event is produced.
+                    ___BRDebug.ExitMethod()
                     Return HardwareReturnCodeEnum.NotRegistered
                 End If
                 ' This runs after the client is removed from _Clients, so only the local reference

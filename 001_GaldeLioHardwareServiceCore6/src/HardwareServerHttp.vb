@@ -47,12 +47,6 @@ Partial Public NotInheritable Class HardwareServer
             Dim valueExists As Boolean = False
             SyncLock _SrClientsLock
 
-                If _SrClients.Count >= 256 Then
-                    result.Result = HardwareReturnCodeEnum.TooManyClients
-                    ___BRDebug.ExitMethod2(DebugMode.Trace, result.Result.ToString)
-                    Return result
-                End If
-
                 ___BRDebug.Append2(DebugMode.Trace, "Register request from HTTP " & ipAddress)
 
                 For i As Integer = _SrClients.Count - 1 To 0 Step -1
@@ -63,6 +57,12 @@ Partial Public NotInheritable Class HardwareServer
                         Return result
                     End If
                 Next
+
+                If _SrClients.Count >= 256 Then
+                    result.Result = HardwareReturnCodeEnum.TooManyClients
+                    ___BRDebug.ExitMethod2(DebugMode.Trace, result.Result.ToString)
+                    Return result
+                End If
 
                 Dim lAllClients = (From c In _Clients Select c).ToList
                 lAllClients.AddRange(_SrClients)

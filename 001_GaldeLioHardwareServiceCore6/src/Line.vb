@@ -278,7 +278,7 @@ Public Class Line
         WasOn = IsOn
         PreviousState = State
     End Sub
-    Public Overloads Function ToString() As String
+    Public Overrides Function ToString() As String
         Return String.Format("Line {0}, {1}", LineIndex, LineType)
     End Function
 End Class

@@ -653,7 +653,7 @@ Public Class VoidResult
     End Sub
 
     Public Sub New(ex As Exception)
-        ExceptionMessage = If(ex Is Nothing, Nothing, ex.Message)
+        MyBase.New(ex)
     End Sub
 
     Public Overrides Function ToString() As String
@@ -681,7 +681,7 @@ Public Class ObjectResult(Of T)
     End Sub
 
     Public Sub New(ex As Exception)
-        ExceptionMessage = If(ex Is Nothing, Nothing, ex.Message)
+        MyBase.New(ex)
     End Sub
 
     Public Sub New(result As T, ex As Exception)

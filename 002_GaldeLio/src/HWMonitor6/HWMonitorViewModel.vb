@@ -361,7 +361,7 @@ Public Class HWMonitorViewModel
         Dim doc As Xml.Linq.XDocument = Nothing
         Try
             Using fs As IO.FileStream = IO.File.Open(CfgFilename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite Or IO.FileShare.Delete)
-                doc = Xml.Linq.XDocument.Load(CfgFilename)
+                doc = Xml.Linq.XDocument.Load(fs)
             End Using
         Catch ex As Exception
             AppendException2(ex)
@@ -547,7 +547,7 @@ Public Class HWMonitorViewModel
                 CurrentStates = _WCFClient.GetAllLineStates(HardwareShared.AdminPassword)
             End If
 
-            ListDevicesEx(_hardwareConfig.Devices, CurrentStates)
+            ListDevicesEx(_hardwareConfig?.Devices, CurrentStates)
 
             ' Subscribes only after the list is built, so incoming events can find their device
             ' and line view models.

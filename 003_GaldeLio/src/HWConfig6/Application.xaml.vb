@@ -119,7 +119,7 @@ Partial Public Class Application
 
         Dim hc = Office2019Palette.Palette.ReadOnlyBackgroundColor
         Dim hb = New SolidColorBrush(hc)
-        Application.Current.Resources.Item("TabStripHeaderColor") = tbc
+        Application.Current.Resources.Item("TabStripHeaderColor") = hc
         Application.Current.Resources.Item("TabStripHeaderBrush") = hb
 
         Dim txth = Office2019Palette.Palette.MainForegroundColor

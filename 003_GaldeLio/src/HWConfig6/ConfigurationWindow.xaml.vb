@@ -115,9 +115,9 @@ Namespace HWConfig6
             If cell Is Nothing Then Exit Sub
 
             Dim colNumber As Double = Val(cell.Column.Tag)
-            ' This is a 1-based position because it is compared with Line.LineIndex, which counts
-            ' lines from 1. Row 0 of the grid matches LineIndex 1.
-            Dim rowNumber As Integer = Me.LinesGridView.Items.IndexOf(cell.ParentRow.DataContext) + 1
+            ' This is the clicked line's own LineIndex, which counts lines from 1, so it does not
+            ' depend on the order of the rows in the grid.
+            Dim rowNumber As Integer = vm.Line.LineIndex
             Dim Dev As DeviceBase = ViewModel.CurrentDevice.Device
 
             Select Case colNumber

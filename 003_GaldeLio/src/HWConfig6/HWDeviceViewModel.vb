@@ -129,6 +129,7 @@ Namespace HWConfig6
                         Lines.Clear()
                         Caption = Nothing
                     Else
+                        Me.Lines.Clear()
                         For Each theLine As Line In _Device.Lines
                             Me.Lines.Add(New HWLineViewModel(_Device, theLine, _Parent))
                         Next

@@ -92,7 +92,9 @@ Namespace HWConfig6
                     ' Writes the colour back to the model. If Line raises PropertyChanged for
                     ' Color, SetColour runs again and the equality check above ends the loop, as
                     ' long as ToArgb keeps the same RGB.
-                    Line.Color = HelperWpf.ToArgb(_Colour)
+                    If Line IsNot Nothing Then
+                        Line.Color = HelperWpf.ToArgb(_Colour)
+                    End If
 
                 End If
             End Set

@@ -158,7 +158,7 @@ Public Class MonacoEditorWindow
             ' Keeps WebViewContainerGrid's children in step with the property. Setting Nothing
             ' removes the current browser from the grid.
             If Me._WebBrowser Is Nothing OrElse Not Me._WebBrowser.Equals(value) Then
-                If value Is Nothing Then WebViewContainerGrid.Children.Remove(Me._WebBrowser)
+                If Me._WebBrowser IsNot Nothing Then WebViewContainerGrid.Children.Remove(Me._WebBrowser)
                 Me._WebBrowser = value
                 NotifyPropertyChanged("WebBrowser")
                 If Me._WebBrowser IsNot Nothing Then WebViewContainerGrid.Children.Add(Me._WebBrowser)
@@ -578,7 +578,6 @@ Public Class MonacoEditorWindow
     End Sub
 
     Private Async Function OnWebView2LoadedAsync() As Task
-        Me.WebView2DidLoad = True
         With Me.WebBrowser.CoreWebView2.Settings
             .AreDefaultContextMenusEnabled = False
             .AreDefaultScriptDialogsEnabled = False
@@ -615,7 +614,7 @@ Public Class MonacoEditorWindow
         ' thread, so they run only after this handler has finished, by which time _WebView2DidLoad
         ' is True.
         Me._event.Set()
-        Me._WebView2DidLoad = True
+        Me.WebView2DidLoad = True
         Me.IsEditorLoading = False
         SetMonacoEditorText(Me.Script)
         Me._WebBrowser.CoreWebView2.AddHostObjectToScript("MonacoCallback", Me._callback)

@@ -39,7 +39,7 @@ Public Class PatchBayLinkViewModel
         End If
 
         If Device2 IsNot Nothing Then
-            Lines2 = New ObservableCollection(Of HWLineViewModel)(Device2.Lines.Select(Function(li) New HWLineViewModel(Me.Device2, li, _Parent)))
+            Lines2 = New ObservableCollection(Of HWLineViewModel)(Device2.Lines.Where(Function(li) li.LineType = HardwareLineTypeEnum.Input).Select(Function(li) New HWLineViewModel(Me.Device2, li, _Parent)))
             Line2 = Lines2.Where(Function(vm) vm.Line.LineIndex = link.Line2Reference).FirstOrDefault
         End If
 

@@ -127,10 +127,10 @@ Public Class VNDLineCommandWindow
         If command.ShowDialog Then
 
             Dim encText As String = command.EncodedText
-            ' Each "+" is turned back into a space before the EncodedText setter decodes the text
-            ' into PlainText. A literal plus arrives as "%2B" and is not affected.
+            ' Each "+" is turned back into a space before the encoded text is stored
+            ' in PlainText. A literal plus arrives as "%2B" and is not affected.
             encText = encText.Replace("+", " ")
-            EncodedText = encText
+            PlainText = encText
         End If
     End Sub
 

@@ -351,7 +351,8 @@ Partial Public Class frmConfiguration
                     ' All rows in the range get the opposite of the press row's value. For
                     ' example, a press row of "Y" clears rows 3 to 6. The loop counts up, so
                     ' releasing above the press row changes nothing.
-                    Dim SetChecked As Boolean = grdMain.Rows(mSelectionStartRow).Cells(3).Value.ToString = "Y"
+                    If mSelectionStartRow < 0 Then Exit Select
+                    Dim SetChecked As Boolean = grdMain.Rows(mSelectionStartRow).Cells(3).Value & "" = "Y"
 
                     For i As Integer = mSelectionStartRow To e.RowIndex
                         grdMain.Rows(i).Cells(3).Value = IIf(Not SetChecked, "Y", "")
@@ -445,7 +446,7 @@ Partial Public Class frmConfiguration
                             ShowEditControl(True, False)
                         End If
                 End Select
-                BeenEdited = True
+                If oCell.ColumnIndex = 3 AndAlso (e.KeyCode = Keys.Back OrElse e.KeyCode = Keys.Space) Then BeenEdited = True
             Next
         End If
 

@@ -90,7 +90,11 @@ Namespace My
                     ' The type is recorded before New T() runs, so the check above can see it
                     ' while the constructor executes.
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     Return instance
                 End If

@@ -140,6 +140,23 @@ Public Class ConfigurationDialogTests
         End Using
     End Sub
 
+    ''' <summary>Presses the Active Low column on one row and releases it on another.</summary>
+    Private Shared Sub DragActiveLow(f As frmConfiguration, pressRow As Integer, releaseRow As Integer)
+        Dim mouse = New MouseEventArgs(MouseButtons.Left, 1, 1, 1, 0)
+        Run(f, "grdMain_CellMouseDown", Grid(f), New DataGridViewCellMouseEventArgs(3, pressRow, 1, 1, mouse))
+        Run(f, "grdMain_CellMouseUp", Grid(f), New DataGridViewCellMouseEventArgs(3, releaseRow, 1, 1, mouse))
+    End Sub
+
+    <Fact>
+    Public Sub SetsActiveLowOnTheDraggedRowsAndIgnoresAPressOnTheHeader()
+        Using ts As New TestServer(Vnd), f = Open(ts)
+            SelectDevice(f, "VND")
+            DragActiveLow(f, 0, 2)
+            DragActiveLow(f, -1, 0)
+            Assert.Equal({"Y", "Y", "Y", ""}, Enumerable.Range(0, 4).Select(Function(i) Grid(f).Rows(i).Cells(3).Value & ""))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub KeepsTheDevicesEditsAcrossTheTimesDialogAndTheEnableBox()
         Using ts As New TestServer(Vnd), f = Open(ts)

@@ -155,8 +155,8 @@ Public Class MonacoEditorWindow
             Return Me._WebBrowser
         End Get
         Set(ByVal value As Microsoft.Web.WebView2.Wpf.WebView2)
-            ' Keeps WebViewContainerGrid's children in step with the property. Setting Nothing
-            ' removes the current browser from the grid.
+            ' Keeps WebViewContainerGrid's children in step with the property. A browser that is
+            ' replaced or set to Nothing leaves the grid.
             If Me._WebBrowser Is Nothing OrElse Not Me._WebBrowser.Equals(value) Then
                 If Me._WebBrowser IsNot Nothing Then WebViewContainerGrid.Children.Remove(Me._WebBrowser)
                 Me._WebBrowser = value

@@ -103,23 +103,23 @@ Public NotInheritable Class Connection
 
             ' Keep a reference to the communication object. This allows the ConnectionState property to function.
             mCommObject = CType(mServerChannel, ICommunicationObject)
-            Dim newState As HardwareReturnCodeEnum = mServerChannel.Register("{ECECA602-9DAB-46F8-8E46-62B24AF38E18}", ConnectionReference, mClientHandle, ClientKey)
+            Dim returnCode As HardwareReturnCodeEnum = mServerChannel.Register("{ECECA602-9DAB-46F8-8E46-62B24AF38E18}", ConnectionReference, mClientHandle, ClientKey)
 
-            ___BRDebug.Append("Create Channel : " & newState.ToString(), DebugMode.Verbose, DebugIndent.None)
+            ___BRDebug.Append("Create Channel : " & returnCode.ToString(), DebugMode.Verbose, DebugIndent.None)
 
-            If newState = HardwareReturnCodeEnum.OK = True Then
+            If returnCode = HardwareReturnCodeEnum.OK = True Then
                 ' At this point you CAN subscribe to events for the various line states.
                 ' Invoke here. Assume the connection is OK, and start subscribing to the various client connections
                 If AutoSubscribeToLines Then
                     For Each c In LineConnections
                         ___BRDebug.Append("Subscribing to " & c.Parent.Server.Description & ", line: " & c.RemoteName & " (remote name), " & c.LocalName & " (local name)", DebugMode.Verbose, DebugIndent.None)
                         Try
-                            newState = mServerChannel.Subscribe(mClientHandle, c.ServerDeviceIndex, c.DeviceLineIndex)
-                            ___BRDebug.Append("Subscribe : " & newState.ToString(), DebugMode.Verbose, DebugIndent.None)
-                            If newState = HardwareReturnCodeEnum.DeviceNotAvailable Then
+                            returnCode = mServerChannel.Subscribe(mClientHandle, c.ServerDeviceIndex, c.DeviceLineIndex)
+                            ___BRDebug.Append("Subscribe : " & returnCode.ToString(), DebugMode.Verbose, DebugIndent.None)
+                            If returnCode = HardwareReturnCodeEnum.DeviceNotAvailable Then
                                 RaiseEvent DeviceUnavailable(Me, New HardwareServerEventArgs(ClientKey, Server))
                             End If
-                            If newState = HardwareReturnCodeEnum.LineNotAvailable Then
+                            If returnCode = HardwareReturnCodeEnum.LineNotAvailable Then
                                 RaiseEvent LineUnavailable(Me, New HardwareServerEventArgs(ClientKey, Server))
                             End If
                         Catch ex As Exception
@@ -132,7 +132,7 @@ Public NotInheritable Class Connection
                 mState = HardwareClientConnectionStateEnum.Connected
                 RaiseEvent Connected(Me, EventArgs.Empty)
             Else
-                Connect = newState
+                Connect = returnCode
                 mState = HardwareClientConnectionStateEnum.Disconnected
             End If
         Catch ex As Exception
@@ -488,9 +488,9 @@ Public NotInheritable Class Connection
                 Next
             End If
             If e.OldItems IsNot Nothing Then
-                For Each newItem As ClientLineSubscription In e.OldItems
-                    ___BRDebug.Append("Unsubscribing to " & newItem.Parent.Server.Description & ", line: " & newItem.RemoteName & " (remote name), " & newItem.LocalName & " (local name)", DebugMode.Verbose, DebugIndent.None)
-                    mServerChannel.Unsubscribe(mClientHandle, newItem.ServerDeviceIndex, newItem.DeviceLineIndex)
+                For Each oldItem As ClientLineSubscription In e.OldItems
+                    ___BRDebug.Append("Unsubscribing to " & oldItem.Parent.Server.Description & ", line: " & oldItem.RemoteName & " (remote name), " & oldItem.LocalName & " (local name)", DebugMode.Verbose, DebugIndent.None)
+                    mServerChannel.Unsubscribe(mClientHandle, oldItem.ServerDeviceIndex, oldItem.DeviceLineIndex)
                 Next
             End If
         End If

@@ -23,10 +23,10 @@ Public Class DaqNaviDevices
 
         Try
             Using dev As New InstantDoCtrl
-                Dim deviceNumber As New DeviceInformation
+                Dim deviceInfo As New DeviceInformation
 
-                deviceNumber.DeviceNumber = device.DeviceHandle
-                dev.SelectedDevice = deviceNumber
+                deviceInfo.DeviceNumber = device.DeviceHandle
+                dev.SelectedDevice = deviceInfo
 
                 sb.AppendLine(String.Format("Board Id: {0}", dev.BoardId))
                 sb.AppendLine(String.Format("Board Version: {0}", dev.BoardVersion))
@@ -130,18 +130,18 @@ Public Class DaqNaviDevices
                                                                          ' use.
                                                                          device.DeviceReference = de
                                                                          'Create a device object to read the input count
-                                                                         Dim divice As New InstantDiCtrl()
+                                                                         Dim din As New InstantDiCtrl()
                                                                          Dim deviceInfo As New DeviceInformation()
                                                                          deviceInfo.DeviceNumber = args.DeviceNumber
-                                                                         divice.SelectedDevice = deviceInfo
+                                                                         din.SelectedDevice = deviceInfo
                                                                          ' Eight lines per port, so 2 input ports give 16
                                                                          ' input lines.
-                                                                         device.InputLineCount = divice.PortCount * 8
+                                                                         device.InputLineCount = din.PortCount * 8
                                                                          device.ExtraInputLineCount = 0
 
                                                                          ' The probe control is only needed for its port
                                                                          ' count.
-                                                                         divice.Cleanup()
+                                                                         din.Cleanup()
 
                                                                          ' Line indexes start at 1, and inputs are marked
                                                                          ' active low.

@@ -224,27 +224,27 @@ Partial Public NotInheritable Class HardwareServer
         If device IsNot Nothing AndAlso line IsNot Nothing Then
             If line.State = HardwareLineStateEnum.Pulse Then
                 'Find any patched lines and set their pulse ends
-                For Each path As PatchBayLink In _PatchBay.Links
+                For Each link As PatchBayLink In _PatchBay.Links
                     Dim patchedLine As Line = Nothing
                     Dim patchedDevice As DeviceBase = Nothing
 
-                    If path.Direction = PatchBayLink.DirectionEnum.OneWay Then
-                        If path.Device1Reference = device.DeviceReference AndAlso path.Line1Reference = line.LineIndex Then
-                            patchedDevice = (From d As DeviceBase In _Config.Devices Where d.DeviceReference = path.Device2Reference).FirstOrDefault
+                    If link.Direction = PatchBayLink.DirectionEnum.OneWay Then
+                        If link.Device1Reference = device.DeviceReference AndAlso link.Line1Reference = line.LineIndex Then
+                            patchedDevice = (From d As DeviceBase In _Config.Devices Where d.DeviceReference = link.Device2Reference).FirstOrDefault
                             If patchedDevice IsNot Nothing Then
-                                patchedLine = (From l As Line In patchedDevice.Lines Where l.LineIndex = path.Line2Reference).FirstOrDefault
+                                patchedLine = (From l As Line In patchedDevice.Lines Where l.LineIndex = link.Line2Reference).FirstOrDefault
                             End If
                         End If
-                    ElseIf path.Direction = PatchBayLink.DirectionEnum.TwoWay Then
-                        If path.Device1Reference = device.DeviceReference AndAlso path.Line1Reference = line.LineIndex Then
-                            patchedDevice = (From d As DeviceBase In _Config.Devices Where d.DeviceReference = path.Device2Reference).FirstOrDefault
+                    ElseIf link.Direction = PatchBayLink.DirectionEnum.TwoWay Then
+                        If link.Device1Reference = device.DeviceReference AndAlso link.Line1Reference = line.LineIndex Then
+                            patchedDevice = (From d As DeviceBase In _Config.Devices Where d.DeviceReference = link.Device2Reference).FirstOrDefault
                             If patchedDevice IsNot Nothing Then
-                                patchedLine = (From l As Line In patchedDevice.Lines Where l.LineIndex = path.Line2Reference).FirstOrDefault
+                                patchedLine = (From l As Line In patchedDevice.Lines Where l.LineIndex = link.Line2Reference).FirstOrDefault
                             End If
-                        ElseIf path.Device2Reference = device.DeviceReference AndAlso path.Line2Reference = line.LineIndex Then
-                            patchedDevice = (From d As DeviceBase In _Config.Devices Where d.DeviceReference = path.Device1Reference).FirstOrDefault
+                        ElseIf link.Device2Reference = device.DeviceReference AndAlso link.Line2Reference = line.LineIndex Then
+                            patchedDevice = (From d As DeviceBase In _Config.Devices Where d.DeviceReference = link.Device1Reference).FirstOrDefault
                             If patchedDevice IsNot Nothing Then
-                                patchedLine = (From l As Line In patchedDevice.Lines Where l.LineIndex = path.Line1Reference).FirstOrDefault
+                                patchedLine = (From l As Line In patchedDevice.Lines Where l.LineIndex = link.Line1Reference).FirstOrDefault
                             End If
                         End If
                     End If

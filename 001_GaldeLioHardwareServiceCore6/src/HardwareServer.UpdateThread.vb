@@ -25,8 +25,8 @@ Partial Public NotInheritable Class HardwareServer
     Private Sub UpdateThreadEx()
         EnterMethod(DebugMode.ReadWrite)
         Dim properties As New Dictionary(Of String, Double)
-        Dim value As Double
-        Dim value2 As Double
+        Dim setCount As Double
+        Dim clearCount As Double
         ' The startup script runs once, after the first hardware pass and while the mutex is held.
         Dim startupScriptPending As Boolean = (_Config.EnableStartupCompleteScript AndAlso Not String.IsNullOrWhiteSpace(_Config.StartupCompleteScript))
         Dim aCheckTime As Date = Date.UtcNow.AddSeconds(30)
@@ -59,23 +59,23 @@ Partial Public NotInheritable Class HardwareServer
             ReleaseMutex()
             If eventsEx.Count <> 0 Then
                 properties.Clear()
-                value2 = 0.0R
-                value = 0.0R
+                clearCount = 0.0R
+                setCount = 0.0R
                 For Each lineEvent In eventsEx
                     If lineEvent.LineType = HardwareLineTypeEnum.Input Then
                         ' Only Clear-to-Set and Set-to-Clear changes on inputs are counted.
                         ' Changing states and output lines add nothing. For 3 sets and 2 clears,
                         ' totalCount is 5.
                         If lineEvent.NewState = HardwareLineStateEnum.Set AndAlso lineEvent.PreviousState = HardwareLineStateEnum.Clear Then
-                            value += 1.0
+                            setCount += 1.0
                         ElseIf lineEvent.NewState = HardwareLineStateEnum.Clear AndAlso lineEvent.PreviousState = HardwareLineStateEnum.[Set] Then
-                            value2 += 1.0
+                            clearCount += 1.0
                         End If
                     End If
                 Next
-                properties.Add("setCount", value)
-                properties.Add("clearCount", value2)
-                properties.Add("totalCount", value + value2)
+                properties.Add("setCount", setCount)
+                properties.Add("clearCount", clearCount)
+                properties.Add("totalCount", setCount + clearCount)
                 MetricsWatcher.TrackEvent("InputLinesChanged", Nothing, properties)
             End If
             If Date.Compare(aCheckTime, Date.UtcNow) <= 0 Then

@@ -130,12 +130,12 @@ Partial Public NotInheritable Class HardwareServer
                 Next
 
                 'find an unused client handle
-                Dim freeClientHandles = _Clients.ToList()
-                freeClientHandles.AddRange(_SrClients)
+                Dim allClients = _Clients.ToList()
+                allClients.AddRange(_SrClients)
                 ' Handles held in both _Clients and _SrClients count as used. The query is
                 ' deferred, so each Contains call below re-runs it over the snapshot list, not the
                 ' live collections. Example: with handles 1, 2 and 4 in use, the loop picks 3.
-                Dim usedClientHandles = (From c As ClientConnectionInfo In freeClientHandles Select c.ClientHandle Order By ClientHandle)
+                Dim usedClientHandles = (From c As ClientConnectionInfo In allClients Select c.ClientHandle Order By ClientHandle)
                 'the loop below looks for the smallest client handle that is greater than 0 and has no associated client object.
 
                 For i = 1 To 256

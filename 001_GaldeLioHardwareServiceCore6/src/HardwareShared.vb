@@ -25,10 +25,10 @@ Public NotInheritable Class HardwareShared
     Public Shared ReadOnly Property ProfilePath(ByVal ProfileName) As String
         Get
             ___BRDebug.EnterMethod()
-            Dim tmp As String = ___BRGeneral.GetLocalFilesDirectory(ProfileName)
-            Dim ret As String = "Profile path is " & tmp
-            ___BRDebug.ExitMethod(ret)
-            Return tmp
+            Dim profileFolder As String = ___BRGeneral.GetLocalFilesDirectory(ProfileName)
+            Dim logText As String = "Profile path is " & profileFolder
+            ___BRDebug.ExitMethod(logText)
+            Return profileFolder
         End Get
     End Property
 

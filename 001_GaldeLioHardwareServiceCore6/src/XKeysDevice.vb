@@ -83,25 +83,25 @@ Public Class XKeysDevice
         Dim data As Byte() = GetNewWriteArray()
         data(1) = XK_SET_OUTPUTS
 
-        Dim usePulse As Boolean
+        Dim isOn As Boolean
 
         For Each l As Line In Lines.Where(Function(ln) ln.LineType = HardwareLineTypeEnum.Output)
-            usePulse = False
+            isOn = False
             ' Flash follows the line's current IsOn phase. Pulse and Set count as on, and any
             ' other state stays off. Invalid lines are skipped entirely and their last output
             ' entry is left unchanged.
             Select Case l.State
                 Case HardwareLineStateEnum.Flash
-                    usePulse = l.IsOn
+                    isOn = l.IsOn
                 Case HardwareLineStateEnum.Pulse
-                    usePulse = True
+                    isOn = True
                 Case HardwareLineStateEnum.Set
-                    usePulse = True
+                    isOn = True
                 Case HardwareLineStateEnum.Invalid
                     Continue For
             End Select
 
-            If _lastOutputs.ContainsKey(l.LineIndex) = False OrElse _lastOutputs(l.LineIndex) <> usePulse Then
+            If _lastOutputs.ContainsKey(l.LineIndex) = False OrElse _lastOutputs(l.LineIndex) <> isOn Then
 
                 Select Case l.LineIndex
                     Case 5, 6, 7, 8, 9, 10, 11, 12
@@ -114,7 +114,7 @@ Public Class XKeysDevice
                 End Select
 
                 ' Byte 3 carries the on/off value for the output chosen in byte 2.
-                data(3) = If(usePulse, 1, 0)
+                data(3) = If(isOn, 1, 0)
 
                 Dim retVal As Integer = 404
 
@@ -126,7 +126,7 @@ Public Class XKeysDevice
                     retryCounter += 1
                 End While
 
-                _lastOutputs(l.LineIndex) = usePulse
+                _lastOutputs(l.LineIndex) = isOn
             End If
 
 

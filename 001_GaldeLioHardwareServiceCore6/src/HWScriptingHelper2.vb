@@ -149,7 +149,7 @@ Public Class HWScriptingHelper2
                 ' Void return types are recorded as well.
                 AddAssociatedType(method.ReturnType.Name, method.ReturnType)
 
-                item.Methods.Add(DirectCast(mi, MethodInfo))
+                item.Methods.Add(method)
             End If
         Next
         Dim props As PropertyInfo() = item.ObjectOrEnumType.GetProperties

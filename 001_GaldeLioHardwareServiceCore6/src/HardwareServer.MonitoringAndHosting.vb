@@ -283,10 +283,10 @@ Partial Public NotInheritable Class HardwareServer
                 For Each theDevice As DeviceBase In Me._Config.Devices.Where(Function(dev) dev IsNot Nothing AndAlso dev.Availability = DeviceBase.AvailabilityEnum.Enabled)
                     devicesCount += 1
 
-                    If deviceTypeCounts.ContainsKey(CType(theDevice.Type, HardwareDeviceTypeEnum)) Then
-                        deviceTypeCounts(CType(theDevice.Type, HardwareDeviceTypeEnum)) += 1
+                    If deviceTypeCounts.ContainsKey(theDevice.Type) Then
+                        deviceTypeCounts(theDevice.Type) += 1
                     Else
-                        deviceTypeCounts.Add(CType(theDevice.Type, HardwareDeviceTypeEnum), 1)
+                        deviceTypeCounts.Add(theDevice.Type, 1)
                     End If
                     Select Case theDevice.Type
                         Case DeviceBase.HardwareDeviceTypeEnum.VirtualNetwork

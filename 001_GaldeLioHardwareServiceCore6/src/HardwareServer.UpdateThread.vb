@@ -316,7 +316,7 @@ Partial Public NotInheritable Class HardwareServer
             Next
         End If
 
-        For Each ev In dvOriginalAndSurvivingPbEvents.Values.Select(Function(kvp) kvp) ' goal is to have a List(of HardwareEvent)
+        For Each ev In dvOriginalAndSurvivingPbEvents.Values
             Append2(DebugMode.ReadWrite, $"Output of filter: Dev {ev.ServiceDeviceIndex} Line {ev.DeviceLineIndex} State {ev.NewState}")
         Next
 

@@ -85,7 +85,7 @@ Partial Public NotInheritable Class HardwareServer
                                                                           Where line IsNot Nothing
                                                                           Select New XElement("hardwareLine",
                                                                               New XElement("lineIndex", line.LineIndex),
-                                                                              New XElement("lineType", Int(CInt(line.LineType))),
+                                                                              New XElement("lineType", CInt(line.LineType)),
                                                                               New XElement("colour", line.Color),
                                                                               New XElement("activeLow", Int(line.ActiveLow)),
                                                                               New XElement("description", New XCData(line.Description)),

@@ -64,7 +64,7 @@ Partial Public NotInheritable Class HardwareServer
                     Return result
                 End If
 
-                Dim lAllClients = (From c In _Clients Select c).ToList
+                Dim lAllClients = _Clients.ToList()
                 lAllClients.AddRange(_SrClients)
                 Dim lClientIDs = (From c In lAllClients Select c.ClientHandle).OrderBy(Function(xx) xx).ToList
                 For clientId As Integer = 1 To 256

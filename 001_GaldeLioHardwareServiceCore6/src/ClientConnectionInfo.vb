@@ -12,7 +12,7 @@ Imports System.Runtime.Serialization
 ''' callback.
 ''' </summary>
 <DataContract()> Public NotInheritable Class ClientConnectionInfo
-    <DataMember()> Public Property ClientHandle As UInteger = 666666
+    <DataMember()> Public Property ClientHandle As UInteger = HardwareShared.InvalidClientHandle
     <DataMember()> Public Property HeartbeatLine As ClientLineSubscription
     <DataMember()> Public Property ClientIdKey As String
     <DataMember()> Public Property SubscribesToMonitoring As Boolean

@@ -382,7 +382,7 @@ Public NotInheritable Class Connection
     Private WithEvents mCommObject As ICommunicationObject
     Private mServerChannel As IHardwareServer
     Private mChannelFactory As DuplexChannelFactory(Of IHardwareServer)
-    Private mClientHandle As UInteger = 666666
+    Private mClientHandle As UInteger = HardwareShared.InvalidClientHandle
     Private mLastError As String = ""
     Private mState As HardwareClientConnectionStateEnum
     Private disposedValue As Boolean

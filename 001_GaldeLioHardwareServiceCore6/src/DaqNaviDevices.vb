@@ -209,7 +209,7 @@ Public Class DaqNaviDevices
 
         Try
             'Terminate any existing instances, just to clean out the arrays
-            For i = 0 To 999
+            For i = 0 To HardwareShared.MaxDevices - 1
                 ' hardwareDevs may hold fewer entries than the loop allows. At most the first 1000
                 ' are looked at.
                 If i > hardwareDevs.Count - 1 Then Exit For
@@ -310,7 +310,7 @@ Public Class DaqNaviDevices
 
         Try
             'Terminate any existing instances
-            For i = 0 To 999
+            For i = 0 To HardwareShared.MaxDevices - 1
                 ' Only controls reporting Initialized are closed, so controls whose open failed
                 ' are skipped.
                 If mInputDevices(i) Is Nothing = False AndAlso mInputDevices(i).Initialized = True Then

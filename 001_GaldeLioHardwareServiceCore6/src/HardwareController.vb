@@ -10,7 +10,7 @@ Public Class HardwareController
         Await Task.CompletedTask
         Me.MetricsWatcher.TrackEvent("ReadLine")
         EnterMethod2(DebugMode.Error, $"deviceReference: {deviceReference}, lineNumber: {lineNumber}")
-        Dim Result = HardwareServer.Instance.GetLineState(123456UI, deviceReference, lineNumber)
+        Dim Result = HardwareServer.Instance.GetLineState(HardwareShared.HTTPClientHandleStub, deviceReference, lineNumber)
         ExitMethod2(DebugMode.Error, $"result: {Result}")
         Return New EnumResult(Of HardwareLineStateEnum)(Result)
     End Function
@@ -22,7 +22,7 @@ Public Class HardwareController
 
         Me.MetricsWatcher.TrackEvent("WriteLine")
 
-        Dim Result = HardwareServer.Instance.SetHardwareLine(123456UI, deviceReference, lineNumber, lineState, TimeSpan.FromSeconds(1))
+        Dim Result = HardwareServer.Instance.SetHardwareLine(HardwareShared.HTTPClientHandleStub, deviceReference, lineNumber, lineState, TimeSpan.FromSeconds(1))
         ExitMethod2(DebugMode.Error, $"result: {Result}")
         Return New EnumResult(Of HardwareReturnCodeEnum)(Result)
     End Function

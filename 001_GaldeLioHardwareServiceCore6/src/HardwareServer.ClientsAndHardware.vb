@@ -55,7 +55,7 @@ Partial Public NotInheritable Class HardwareServer
     Private Sub CheckClientsAlive()
 
         _BadClients.AddRange(
-            _Clients.Where(Function(c) c IsNot Nothing AndAlso c.LastCommunicationTime.AddMinutes(2.5) < Date.UtcNow))
+            _Clients.Where(Function(c) c IsNot Nothing AndAlso c.LastCommunicationTime.AddMinutes(ClientExpiryTimeoutMins) < Date.UtcNow))
 
         For Each b In _BadClients
             Dim msg = "Client timeout: " & b.IPEndpoint.Address.ToString
@@ -104,7 +104,7 @@ Partial Public NotInheritable Class HardwareServer
             ' looping. The lock covers the whole query and removal.
             Dim srClientsRemove As List(Of ClientConnectionInfo) =
                        (From client As ClientConnectionInfo In _SrClients
-                        Where client.LastCommunicationTime.AddMinutes(2.5) < Date.UtcNow).ToList
+                        Where client.LastCommunicationTime.AddMinutes(ClientExpiryTimeoutMins) < Date.UtcNow).ToList
 
             For Each srClient In srClientsRemove
                 Dim msg = $"removing dead http client {srClient.ClientHandle} '{srClient.TheirConnectionReference}'"
@@ -325,7 +325,7 @@ Partial Public NotInheritable Class HardwareServer
 
             ' Controller references start at 100 and go up only for controllers that report
             ' capabilities, so the numbers stay in sequence when slots are empty.
-            Dim deviceReference As Integer = 100
+            Dim deviceReference As Integer = DeviceBase.DeviceBaseIndexJoystick
             Dim joystickCount As Integer = modJoystick.NativeMethods.joyGetNumDevs()
             Dim caps As New modJoystick.JOYCAPSW
             Dim sizeOfCaps = System.Runtime.InteropServices.Marshal.SizeOf(caps)
@@ -379,12 +379,12 @@ Partial Public NotInheritable Class HardwareServer
 
         Dim hList As New List(Of DeviceBase)
 
-        Dim d As Integer = 400
+        Dim d As Integer = DeviceBase.DeviceBaseIndexRS232
         ' The reference is 400 plus the number in the port name. For example, "COM3" gives 403.
         ' The counter d does not affect it.
         For Each p In IO.Ports.SerialPort.GetPortNames()
             Dim h As New RS232Device With {
-                .DeviceReference = 400 + Val(Replace(p.ToUpper, "COM", "")),
+                .DeviceReference = DeviceBase.DeviceBaseIndexRS232 + Val(Replace(p.ToUpper, "COM", "")),
                 .PortName = p,
                 .Availability = DeviceBase.AvailabilityEnum.Disabled
             }
@@ -400,11 +400,11 @@ Partial Public NotInheritable Class HardwareServer
 
         Dim hList As New List(Of DeviceBase)
 
-        Dim d As Integer = 500
+        Dim d As Integer = DeviceBase.DeviceBaseIndexKMTronic
         ' Same numbering as serial devices but based at 500. For example, "com7" gives 507.
         For Each p In IO.Ports.SerialPort.GetPortNames()
             Dim h As New KMTronicDevice With {
-                .DeviceReference = 500 + Val(Replace(p.ToUpper, "COM", "")),
+                .DeviceReference = DeviceBase.DeviceBaseIndexKMTronic + Val(Replace(p.ToUpper, "COM", "")),
                 .PortName = p,
                 .Availability = DeviceBase.AvailabilityEnum.Disabled
             }
@@ -437,7 +437,7 @@ Partial Public NotInheritable Class HardwareServer
                     Dim h As New BmcmUsbPioDevice With {
                         .Description = "USB-PIO Device " & devId,
                         .DeviceIdOrSerial = devId,
-                        .DeviceReference = 600 + devId,
+                        .DeviceReference = DeviceBase.DeviceBaseIndexBmcmUsbPio + devId,
                         .Availability = DeviceBase.AvailabilityEnum.Disabled
                     }
                     hList.Add(h)

@@ -41,7 +41,7 @@ Partial Public NotInheritable Class HardwareServer
             'We don't have a configuration file, create a default one
             AddServerLogEntry(Nothing, "Creating default configuration", HardwareServerLogEntry.StatusEnum.Error)
             ' This is the same port number that ServerInfo is given when an existing file is read.
-            _TcpPort = 12542
+            _TcpPort = HardwareShared.DefaultPort
             _Config = GetAllHardware()
             'Make the Daq Navi devices available by default
             For Each d In _Config.Devices
@@ -54,7 +54,7 @@ Partial Public NotInheritable Class HardwareServer
             dev.TcpListenEnabled = True
             dev.StringMatchMode = VirtualNetworkDevice.StringMatchEnum.Single
             dev.Availability = DeviceBase.AvailabilityEnum.Enabled
-            dev.DeviceReference = 300
+            dev.DeviceReference = DeviceBase.DeviceBaseIndexVirtualNetwork
             dev.Description = "Virtual Network Device 1"
             _Config.Devices.Add(dev)
 
@@ -130,7 +130,7 @@ Partial Public NotInheritable Class HardwareServer
         ' rather than returning False.
         Dim ipHostInfo = Dns.GetHostEntry(My.Computer.Name)
         ' The port given here is always 12542, independent of the tcpPort value read above.
-        _ServerInfo = New ServerInfo(-1, ipHostInfo.HostName, My.Computer.Name, 12542)
+        _ServerInfo = New ServerInfo(-1, ipHostInfo.HostName, My.Computer.Name, HardwareShared.DefaultPort)
 
         Try
 

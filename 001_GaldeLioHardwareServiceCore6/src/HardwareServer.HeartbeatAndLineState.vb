@@ -224,7 +224,7 @@ Partial Public NotInheritable Class HardwareServer
 
         Dim l As HardwareLineStateEnum
         Try
-            Dim b As Boolean = (ClientHandle = 123456) 'the HTTP API (admin web UI) handle, as in SetHardwareLine
+            Dim b As Boolean = (ClientHandle = HardwareShared.HTTPClientHandleStub) 'the HTTP API (admin web UI) handle, as in SetHardwareLine
             For Each c In _Clients
                 If c.ClientHandle = ClientHandle Then
                     b = True

@@ -87,7 +87,7 @@ Partial Public NotInheritable Class HardwareServer
         Try
             Dim clientFound As Boolean = False
             Dim client As ClientConnectionInfo = Nothing
-            Dim AdminWebUiCall As Boolean = (ClientHandle = 123456)
+            Dim AdminWebUiCall As Boolean = (ClientHandle = HardwareShared.HTTPClientHandleStub)
 
             If AdminWebUiCall = False Then
                 'Find this client

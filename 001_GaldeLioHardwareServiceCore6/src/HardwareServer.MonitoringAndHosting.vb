@@ -27,7 +27,7 @@ Imports System.Security.Principal
 Partial Public NotInheritable Class HardwareServer
     Implements IHardwareServer, IDisposable
 
-    Public Const HARDCORE_SR_PORT As Integer = 9180
+    Public Const HARDCORE_SR_PORT As Integer = HardwareShared.DefaultHttpPort
     Public Const ServiceBasePathv5 As String = "Hardware"
     Public Const ServiceBasePathv6 As String = "HardwareV6"
 
@@ -79,7 +79,7 @@ Partial Public NotInheritable Class HardwareServer
             End If
         End If
 
-        If Me._Clients.Count >= 256 Then
+        If Me._Clients.Count >= HardwareShared.MaxClients Then
             ___BRDebug.ExitMethod(HardwareReturnCodeEnum.TooManyClients.ToString())
             Return HardwareReturnCodeEnum.TooManyClients
         Else

@@ -52,7 +52,7 @@ Partial Public NotInheritable Class HardwareServer
         ' This lookup sits outside the Try, so a name resolution failure goes to the caller
         ' instead of returning False.
         Dim hostEntry As System.Net.IPHostEntry = System.Net.Dns.GetHostEntry(My.Computer.Name)
-        _ServerInfo = New ServerInfo(-1, hostEntry.HostName, My.Computer.Name, 12542)
+        _ServerInfo = New ServerInfo(-1, hostEntry.HostName, My.Computer.Name, HardwareShared.DefaultPort)
         Try
             Dim deviceNodes As IEnumerable(Of XElement) = root.XPathSelectElements("devices/device")
             Dim cnt As Integer = 0

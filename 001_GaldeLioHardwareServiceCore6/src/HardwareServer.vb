@@ -96,7 +96,7 @@ Partial Public NotInheritable Class HardwareServer
 
         ' This cap matches the 1 to 256 handle range searched below. It is checked outside the
         ' lock and before stale duplicates are removed.
-        If _Clients.Count >= 256 Then
+        If _Clients.Count >= HardwareShared.MaxClients Then
             Dim rc As HardwareReturnCodeEnum = HardwareReturnCodeEnum.TooManyClients
             ___BRDebug.ExitMethod(rc.ToString())
             Return rc
@@ -104,7 +104,7 @@ Partial Public NotInheritable Class HardwareServer
 
         Dim result As HardwareReturnCodeEnum
         Try
-            Dim nextClientHandle As UInteger = 666666
+            Dim nextClientHandle As UInteger = HardwareShared.InvalidClientHandle
             Dim foundClientHandle As Boolean = False
             Dim remoteMessageProperty As RemoteEndpointMessageProperty = CType(OperationContext.Current.IncomingMessageProperties(RemoteEndpointMessageProperty.Name), RemoteEndpointMessageProperty)
             Dim newIPEndpoint As New IPEndPoint(IPAddress.Parse(remoteMessageProperty.Address), remoteMessageProperty.Port)
@@ -138,7 +138,7 @@ Partial Public NotInheritable Class HardwareServer
                 Dim usedClientHandles = (From c As ClientConnectionInfo In allClients Select c.ClientHandle Order By ClientHandle)
                 'the loop below looks for the smallest client handle that is greater than 0 and has no associated client object.
 
-                For i = 1 To 256
+                For i = 1 To HardwareShared.MaxClients
                     foundClientHandle = False
                     If usedClientHandles.Contains(CUInt(i)) = True Then   'if we have a handle in our list of clients
                         foundClientHandle = True
@@ -150,8 +150,8 @@ Partial Public NotInheritable Class HardwareServer
                 Next
 
 
-                ' The value stays 666666 only when every handle from 1 to 256 is taken.
-                If nextClientHandle = 666666 Then
+                ' The value stays InvalidClientHandle only when every handle from 1 to 256 is taken.
+                If nextClientHandle = HardwareShared.InvalidClientHandle Then
                     Dim rc As HardwareReturnCodeEnum = HardwareReturnCodeEnum.TooManyClients
                     sMethodName = "Too many clients"
                     ___BRDebug.ExitMethod(sMethodName)

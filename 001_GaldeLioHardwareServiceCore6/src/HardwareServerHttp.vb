@@ -43,7 +43,7 @@ Partial Public NotInheritable Class HardwareServer
         Try
 
             Dim clientConnectionTemp As ClientConnectionInfo
-            Dim newClientId As UInt32 = 666666
+            Dim newClientId As UInt32 = HardwareShared.InvalidClientHandle
             Dim valueExists As Boolean = False
             SyncLock _SrClientsLock
 
@@ -58,7 +58,7 @@ Partial Public NotInheritable Class HardwareServer
                     End If
                 Next
 
-                If _SrClients.Count >= 256 Then
+                If _SrClients.Count >= HardwareShared.MaxClients Then
                     result.Result = HardwareReturnCodeEnum.TooManyClients
                     ___BRDebug.ExitMethod2(DebugMode.Trace, result.Result.ToString)
                     Return result
@@ -67,7 +67,7 @@ Partial Public NotInheritable Class HardwareServer
                 Dim lAllClients = _Clients.ToList()
                 lAllClients.AddRange(_SrClients)
                 Dim lClientIDs = (From c In lAllClients Select c.ClientHandle).OrderBy(Function(xx) xx).ToList
-                For clientId As Integer = 1 To 256
+                For clientId As Integer = 1 To HardwareShared.MaxClients
                     valueExists = False
                     If lClientIDs.Contains(CUInt(clientId)) Then
                         valueExists = True
@@ -77,7 +77,7 @@ Partial Public NotInheritable Class HardwareServer
                         Exit For
                     End If
                 Next
-                If newClientId = 666666 Then
+                If newClientId = HardwareShared.InvalidClientHandle Then
                     result.Result = HardwareReturnCodeEnum.TooManyClients
                     ___BRDebug.ExitMethod2(DebugMode.Trace, "Too many clients")
                     Return result

@@ -51,8 +51,8 @@ Public NotInheritable Class HardwareShared
     Public Const HTTPClientHandleStub As UInteger = 123456
 
     ''' <summary>
-    ''' Sizes the DaqNaviDevices control arrays (indexes 0 to 999) and caps how many DAQ boards are
-    ''' listed. The loops there hard-code 999, so change them together.
+    ''' Sizes the DaqNaviDevices control arrays (indexes 0 to 999) and their loops, and caps how many
+    ''' DAQ boards are listed.
     ''' </summary>
     Public Const MaxDevices As Integer = 1000
     Public Const MaxBmcmDevices As Integer = 10 ' not used

@@ -213,7 +213,7 @@ Public Class ReceiveAEQVirtualGPO
 
         Dim msg As String = Encoding.ASCII.GetString(buffer)
 
-        If msg.StartsWith("AEQ_RUN:") Then
+        If msg.StartsWith(HardwareShared.AeqCommand) Then
 
             Dim lineNum As Byte
             ' Convert.ToBoolean(Byte) is True for any nonzero value, so action 2 also means on.
@@ -288,9 +288,9 @@ Public Class ReceiveAEQVirtualGPO
 
             ' An empty or unparseable bind address falls back to all interfaces.
             If IPAddress.TryParse(HardwareServer.UdpBindAddress, addy) Then
-                ep = New IPEndPoint(addy, 2001)
+                ep = New IPEndPoint(addy, HardwareShared.DefaultAeqPort)
             Else
-                ep = New IPEndPoint(IPAddress.Any, 2001)
+                ep = New IPEndPoint(IPAddress.Any, HardwareShared.DefaultAeqPort)
             End If
 
             ' Bind to the local port

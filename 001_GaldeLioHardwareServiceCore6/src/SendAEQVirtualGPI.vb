@@ -189,7 +189,7 @@ Public Class SendAEQVirtualGPI
 
         Dim cmd As List(Of Byte)
 
-        cmd = Encoding.ASCII.GetBytes("AEQ_RUN:").ToList()
+        cmd = Encoding.ASCII.GetBytes(HardwareShared.AeqCommand).ToList()
         ' The line number must fit in one byte. The lines created here are 1 to 255.
         cmd.Add(lineNumber)
         ' CInt(True) is -1 in VB, so Math.Abs gives 1. False gives 0.
@@ -255,7 +255,7 @@ Public Class SendAEQVirtualGPI
                 If Not _isConnected Then
 
                     ' Connect the UDP client to the configured address
-                    _udpClient.Connect(IPAddress, 2001)
+                    _udpClient.Connect(IPAddress, HardwareShared.DefaultAeqPort)
                     ' Ready follows the connect state and is cleared again on any Connect failure.
                     SetIsReady(True)
                     _isConnected = True

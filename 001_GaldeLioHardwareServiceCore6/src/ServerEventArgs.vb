@@ -14,7 +14,7 @@ Public NotInheritable Class ServerInfo
     Public Property Address As String = ""
 
     <DataMember>
-    Public Property Port As Integer = 12542
+    Public Property Port As Integer = HardwareShared.DefaultPort
 
     <DataMember>
     Public Property Description As String = ""
@@ -44,7 +44,7 @@ Public NotInheritable Class ServerInfo
     ''' The ByRef arguments are only read, never assigned; iPort defaults to the same 12542 as
     ''' the property.
     ''' </summary>
-    Public Sub New(ByRef ID As Integer, ByRef sAddress As String, ByRef desc As String, Optional ByRef iPort As Integer = 12542)
+    Public Sub New(ByRef ID As Integer, ByRef sAddress As String, ByRef desc As String, Optional ByRef iPort As Integer = HardwareShared.DefaultPort)
         Reference = ID
         Address = sAddress
         Description = desc

@@ -252,7 +252,7 @@ Public Class XKeysApi
                 ' i counts every enumerated interface, skipped ones included. References can
                 ' therefore have gaps, such as 1000 then 1002, and they shift if enumeration order
                 ' changes.
-                newXKeyDevice.DeviceReference = 1000 + i
+                newXKeyDevice.DeviceReference = DeviceBase.DeviceBaseIndexXKeys + i
                 ' Every found device starts disabled, and nothing here enables it.
                 newXKeyDevice.Availability = DeviceBase.AvailabilityEnum.Disabled
                 newXKeyDevice.XKeysDeviceType = dev_type

@@ -244,7 +244,7 @@ Public Class XKeysDevice
         ' the one enumerated at this device's index (DeviceReference - 1000, as EnumerateDevices
         ' numbers them) when it matches, so two units of one model each get their own, else the first.
         Dim allDevices = PIEDevice.EnumeratePIE()
-        Dim devices = allDevices.Where(Function(d) d.Pid = Me.DeviceHandle AndAlso d.HidUsagePage = 12 AndAlso d.WriteLength = 36).OrderBy(Function(d) If(Array.IndexOf(allDevices, d) = DeviceReference - 1000, 0, 1)).ToList()
+        Dim devices = allDevices.Where(Function(d) d.Pid = Me.DeviceHandle AndAlso d.HidUsagePage = 12 AndAlso d.WriteLength = 36).OrderBy(Function(d) If(Array.IndexOf(allDevices, d) = DeviceReference - DeviceBaseIndexXKeys, 0, 1)).ToList()
 
         If devices.Count <> 0 Then
             _pieDevice = devices(0)

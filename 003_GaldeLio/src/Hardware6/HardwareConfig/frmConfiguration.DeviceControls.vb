@@ -324,7 +324,7 @@ Partial Public Class frmConfiguration
     End Sub
 
     Private Sub grdMain_CellContentClick(sender As Object, e As DataGridViewCellEventArgs) Handles grdMain.CellContentClick
-        If e.ColumnIndex = 5 AndAlso e.RowIndex >= 0 Then
+        If e.ColumnIndex = ColumnVNDTime AndAlso e.RowIndex >= 0 Then
             Dim vnd As VirtualNetworkDevice = TryCast(mCurrentDevice, VirtualNetworkDevice)
             If vnd Is Nothing Then Exit Sub
 
@@ -374,7 +374,7 @@ Partial Public Class frmConfiguration
                     BeenEdited = True
                 End If
             End Using
-        ElseIf e.ColumnIndex = 9 AndAlso e.RowIndex >= 0 Then   ' Line Script
+        ElseIf e.ColumnIndex = ColumnScript AndAlso e.RowIndex >= 0 Then   ' Line Script
             If mCurrentDevice Is Nothing Then Exit Sub
 
             ' Lines is indexed directly by the 0-based grid row.
@@ -448,7 +448,7 @@ if (Context.State == HardwareLineStateEnum.Set)
                 If dlg.ShowDialog(Me) = DialogResult.OK Then
                     lLine.Script = dlg.Script
                     ' mark this line on the grid with signal of enabled/disattention
-                    grdMain.Rows(e.RowIndex).Cells(9).Style.BackColor = If(String.IsNullOrWhiteSpace(lLine.Script), Color.LightGray, Color.White)
+                    grdMain.Rows(e.RowIndex).Cells(ColumnScript).Style.BackColor = If(String.IsNullOrWhiteSpace(lLine.Script), Color.LightGray, Color.White)
                     BeenEdited = True
                 End If
             End Using
@@ -503,10 +503,10 @@ if (Context.State == HardwareLineStateEnum.Set)
     ''' Single mode does the reverse, so only one way of matching can be edited at a time.
     ''' </summary>
     Private Sub ShowTextMatchModeColumns(ByVal isAdvanced As Boolean)
-        grdMain.Columns(7).Visible = isAdvanced 'On Cue Time Expression
-        grdMain.Columns(8).Visible = isAdvanced 'Off Cue Time Expression
-        grdMain.Columns(6).Visible = isAdvanced 'String Match
-        grdMain.Columns(5).Visible = isAdvanced 'Line Control
+        grdMain.Columns(ColumnVNDOn).Visible = isAdvanced 'On Cue Time Expression
+        grdMain.Columns(ColumnVNDOff).Visible = isAdvanced 'Off Cue Time Expression
+        grdMain.Columns(ColumnVNDTimeInfo).Visible = isAdvanced 'String Match
+        grdMain.Columns(ColumnVNDTime).Visible = isAdvanced 'Line Control
 
         SetAdvancedMatchLineColours()
 
@@ -533,10 +533,10 @@ if (Context.State == HardwareLineStateEnum.Set)
         If vnd Is Nothing OrElse vnd.StringMatchMode = VirtualNetworkDevice.StringMatchEnum.Single Then
             For r = 0 To mCurrentDevice.Lines.Count - 1
                 ' FromArgb with alpha 255 keeps the colour fully opaque.
-                grdMain.Rows(r).Cells(7).Style.BackColor = Color.FromArgb(255, Color.White)
-                grdMain.Rows(r).Cells(8).Style.BackColor = Color.FromArgb(255, Color.White)
-                grdMain.Rows(r).Cells(6).Style.BackColor = Color.FromArgb(255, Color.White)
-                grdMain.Rows(r).Cells(4).Style.BackColor = Color.FromArgb(255, Color.White)
+                grdMain.Rows(r).Cells(ColumnVNDOn).Style.BackColor = Color.FromArgb(255, Color.White)
+                grdMain.Rows(r).Cells(ColumnVNDOff).Style.BackColor = Color.FromArgb(255, Color.White)
+                grdMain.Rows(r).Cells(ColumnVNDTimeInfo).Style.BackColor = Color.FromArgb(255, Color.White)
+                grdMain.Rows(r).Cells(ColumnDescription).Style.BackColor = Color.FromArgb(255, Color.White)
             Next
             Exit Sub
         End If
@@ -545,17 +545,17 @@ if (Context.State == HardwareLineStateEnum.Set)
             Dim lineId As Integer = row + 1
             Dim vndCmd As VNDLineCommand = vnd.LineCommands.Where(Function(cmd) cmd.LineNumber = lineId).FirstOrDefault()
             If vndCmd Is Nothing OrElse vndCmd.TimeType = VNDLineCommand.LineTimeEnum.Never Then
-                grdMain.Rows(row).Cells(1).Style.BackColor = Color.FromArgb(255, Color.FromArgb(255, 224, 224, 224))
-                grdMain.Rows(row).Cells(7).Style.BackColor = Color.FromArgb(255, Color.FromArgb(255, 224, 224, 224))
-                grdMain.Rows(row).Cells(8).Style.BackColor = Color.FromArgb(255, Color.FromArgb(255, 224, 224, 224))
-                grdMain.Rows(row).Cells(6).Style.BackColor = Color.FromArgb(255, Color.FromArgb(255, 224, 224, 224))
-                grdMain.Rows(row).Cells(4).Style.BackColor = Color.FromArgb(255, Color.FromArgb(255, 224, 224, 224))
+                grdMain.Rows(row).Cells(ColumnType).Style.BackColor = Color.FromArgb(255, Color.FromArgb(255, 224, 224, 224))
+                grdMain.Rows(row).Cells(ColumnVNDOn).Style.BackColor = Color.FromArgb(255, Color.FromArgb(255, 224, 224, 224))
+                grdMain.Rows(row).Cells(ColumnVNDOff).Style.BackColor = Color.FromArgb(255, Color.FromArgb(255, 224, 224, 224))
+                grdMain.Rows(row).Cells(ColumnVNDTimeInfo).Style.BackColor = Color.FromArgb(255, Color.FromArgb(255, 224, 224, 224))
+                grdMain.Rows(row).Cells(ColumnDescription).Style.BackColor = Color.FromArgb(255, Color.FromArgb(255, 224, 224, 224))
             Else
-                grdMain.Rows(row).Cells(1).Style.BackColor = Color.FromArgb(255, Color.White)
-                grdMain.Rows(row).Cells(7).Style.BackColor = Color.FromArgb(255, Color.White)
-                grdMain.Rows(row).Cells(8).Style.BackColor = Color.FromArgb(255, Color.White)
-                grdMain.Rows(row).Cells(6).Style.BackColor = Color.FromArgb(255, Color.White)
-                grdMain.Rows(row).Cells(4).Style.BackColor = Color.FromArgb(255, Color.White)
+                grdMain.Rows(row).Cells(ColumnType).Style.BackColor = Color.FromArgb(255, Color.White)
+                grdMain.Rows(row).Cells(ColumnVNDOn).Style.BackColor = Color.FromArgb(255, Color.White)
+                grdMain.Rows(row).Cells(ColumnVNDOff).Style.BackColor = Color.FromArgb(255, Color.White)
+                grdMain.Rows(row).Cells(ColumnVNDTimeInfo).Style.BackColor = Color.FromArgb(255, Color.White)
+                grdMain.Rows(row).Cells(ColumnDescription).Style.BackColor = Color.FromArgb(255, Color.White)
             End If
         Next
     End Sub

@@ -197,7 +197,7 @@ Partial Public Class frmConfiguration
         For Each oCell As DataGridViewCell In grdMain.SelectedCells
             ' Column 4 holds the line description, the same cell ApplyChangesToCurrent reads. The
             ' suffix is 1-based, so row 0 gets " 1".
-            If oCell.ColumnIndex = 4 Then
+            If oCell.ColumnIndex = ColumnDescription Then
                 oCell.Value &= " " & (oCell.RowIndex + 1)
                 bEdited = True
             End If
@@ -245,9 +245,9 @@ Partial Public Class frmConfiguration
                 ' Grid rows map to Lines by index. Cell 3 = "Y" means active low, cell 2's back
                 ' colour is stored as an ARGB integer, and cell 4 is the description.
                 Dim li As Line = mCurrentDevice.Lines(i)
-                li.ActiveLow = (CStr(grdMain.Rows(i).Cells(3).Value & "") = "Y")
-                li.Color = grdMain.Rows(i).Cells(2).Style.BackColor.ToArgb()
-                li.Description = CStr(grdMain.Rows(i).Cells(4).Value & "")
+                li.ActiveLow = (CStr(grdMain.Rows(i).Cells(ColumnActiveLow).Value & "") = "Y")
+                li.Color = grdMain.Rows(i).Cells(ColumnColor).Style.BackColor.ToArgb()
+                li.Description = CStr(grdMain.Rows(i).Cells(ColumnDescription).Value & "")
             Next
 
             '--- Check that we have actually made changes ---
@@ -583,10 +583,10 @@ Partial Public Class frmConfiguration
                         newCellColor = Color.LightGray
                 End Select
                 If Not newCellColor.Equals(Color.Empty) Then
-                    grdMain.Rows(oEvent.DeviceLineIndex).Cells(0).Style.BackColor = newCellColor
+                    grdMain.Rows(oEvent.DeviceLineIndex).Cells(ColumnLine).Style.BackColor = newCellColor
                     ' The selection colour is set too, so a selected cell still shows the live
                     ' state.
-                    grdMain.Rows(oEvent.DeviceLineIndex).Cells(0).Style.SelectionBackColor = newCellColor
+                    grdMain.Rows(oEvent.DeviceLineIndex).Cells(ColumnLine).Style.SelectionBackColor = newCellColor
                 End If
             End If
         Next

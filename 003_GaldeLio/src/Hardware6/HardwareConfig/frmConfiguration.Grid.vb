@@ -206,7 +206,7 @@ Partial Public Class frmConfiguration
 
         If e.RowIndex > -1 Then
             Select Case e.ColumnIndex
-                Case 2 ' the colour column
+                Case ColumnColor ' the colour column
                     col = GetColour(grdMain.Rows(e.RowIndex).Cells(e.ColumnIndex).Style.SelectionBackColor)
                     ' The colour is written back only if one was picked and it differs from the
                     ' current one. Reopening the picker and keeping the same colour does not mark
@@ -218,9 +218,9 @@ Partial Public Class frmConfiguration
                     End If
                 ' This is left empty on purpose. A single click on Active Low changes nothing, and
                 ' the flag toggles only on double-click, drag release or the keyboard.
-                Case 3 ' the Active Low column, protect from left clicks
+                Case ColumnActiveLow ' the Active Low column, protect from left clicks
 
-                Case 4 'the description
+                Case ColumnDescription 'the description
                     ShowEditControl(True, False)
             End Select
         End If
@@ -231,7 +231,7 @@ Partial Public Class frmConfiguration
 
         If e.Button <> MouseButtons.Left Then Exit Sub
 
-        If e.ColumnIndex = 3 Then ' toggle the checkbox
+        If e.ColumnIndex = ColumnActiveLow Then ' toggle the checkbox
             If e.RowIndex > -1 Then
                 Dim oCell As DataGridViewCell
                 oCell = grdMain.Rows(e.RowIndex).Cells(e.ColumnIndex)
@@ -246,7 +246,7 @@ Partial Public Class frmConfiguration
                     BeenEdited = True
                 End If
             End If
-        ElseIf e.ColumnIndex = 7 Then ' single line text advanced
+        ElseIf e.ColumnIndex = ColumnVNDOn Then ' single line text advanced
 
             If e.RowIndex < 0 Then Exit Sub
 
@@ -276,7 +276,7 @@ Partial Public Class frmConfiguration
 
             End Using
 
-        ElseIf e.ColumnIndex = 8 Then ' single line text advanced
+        ElseIf e.ColumnIndex = ColumnVNDOff Then ' single line text advanced
 
             If e.RowIndex < 0 Then Exit Sub
 
@@ -347,19 +347,19 @@ Partial Public Class frmConfiguration
 
         If e.RowIndex > -1 Then
             Select Case e.ColumnIndex
-                Case 3 'Active Low
+                Case ColumnActiveLow 'Active Low
                     ' All rows in the range get the opposite of the press row's value. For
                     ' example, a press row of "Y" clears rows 3 to 6. The loop counts up, so
                     ' releasing above the press row changes nothing.
                     If mSelectionStartRow < 0 Then Exit Select
-                    Dim SetChecked As Boolean = grdMain.Rows(mSelectionStartRow).Cells(3).Value & "" = "Y"
+                    Dim SetChecked As Boolean = grdMain.Rows(mSelectionStartRow).Cells(ColumnActiveLow).Value & "" = "Y"
 
                     For i As Integer = mSelectionStartRow To e.RowIndex
-                        grdMain.Rows(i).Cells(3).Value = IIf(Not SetChecked, "Y", "")
+                        grdMain.Rows(i).Cells(ColumnActiveLow).Value = IIf(Not SetChecked, "Y", "")
                     Next
                     BeenEdited = True
 
-                Case 4 ' the Description
+                Case ColumnDescription ' the Description
                     ShowEditControl(True, False)
             End Select
         End If
@@ -375,7 +375,7 @@ Partial Public Class frmConfiguration
         txtEdit.Visible = False
 
         Select Case e.ColumnIndex
-            Case 2
+            Case ColumnColor
                 If e.Button <> MouseButtons.Left Then Exit Sub
                 ' DefaultButton2 makes No the default, so pressing Enter does not recolour every
                 ' line.
@@ -387,28 +387,28 @@ Partial Public Class frmConfiguration
                     If Not col.Equals(System.Drawing.Color.Empty) Then
                         Dim i As Integer
                         For i = 0 To grdMain.Rows.Count - 1
-                            grdMain.Rows(i).Cells(2).Style.BackColor = col
-                            grdMain.Rows(i).Cells(2).Style.SelectionBackColor = col
+                            grdMain.Rows(i).Cells(ColumnColor).Style.BackColor = col
+                            grdMain.Rows(i).Cells(ColumnColor).Style.SelectionBackColor = col
                         Next
                         BeenEdited = True
                     End If
                 End If
-            Case 3
+            Case ColumnActiveLow
                 If MsgBox("Do you want to invert Active Low for all lines on this device ?", MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, My.Application.Info.Title) = MsgBoxResult.Yes _
                     AndAlso e.Button = MouseButtons.Left Then
                     ' Each line is inverted individually rather than all set to one value, so
                     ' mixed settings stay mixed but flipped.
                     For i As Integer = 0 To grdMain.Rows.Count - 1
-                        If grdMain.Rows(i).Cells(3).Value = "Y" Then
-                            grdMain.Rows(i).Cells(3).Value = ""
+                        If grdMain.Rows(i).Cells(ColumnActiveLow).Value = "Y" Then
+                            grdMain.Rows(i).Cells(ColumnActiveLow).Value = ""
                         Else
-                            grdMain.Rows(i).Cells(3).Value = "Y"
+                            grdMain.Rows(i).Cells(ColumnActiveLow).Value = "Y"
                         End If
                         BeenEdited = True
                     Next i
                     ' Like the colour column, allow the ActiveLow column to be inverted.
                 End If
-            Case 4 'description
+            Case ColumnDescription 'description
                 If e.Button = MouseButtons.Right Then
                     Dim pos As System.Drawing.Point
                     Dim rect As System.Drawing.Rectangle
@@ -428,7 +428,7 @@ Partial Public Class frmConfiguration
         If grdMain.SelectedCells.Count > 0 Then
             For Each oCell As DataGridViewCell In grdMain.SelectedCells
                 Select Case oCell.ColumnIndex
-                    Case 3 ' toggle the checkbox
+                    Case ColumnActiveLow ' toggle the checkbox
                         Select Case e.KeyCode
                             Case Keys.Back
                                 oCell.Value = ""
@@ -441,12 +441,12 @@ Partial Public Class frmConfiguration
                                     oCell.Value = "Y"
                                 End If
                         End Select
-                    Case 4 'description
+                    Case ColumnDescription 'description
                         If e.KeyCode = Keys.F2 Then
                             ShowEditControl(True, False)
                         End If
                 End Select
-                If oCell.ColumnIndex = 3 AndAlso (e.KeyCode = Keys.Back OrElse e.KeyCode = Keys.Space) Then BeenEdited = True
+                If oCell.ColumnIndex = ColumnActiveLow AndAlso (e.KeyCode = Keys.Back OrElse e.KeyCode = Keys.Space) Then BeenEdited = True
             Next
         End If
 
@@ -460,7 +460,7 @@ Partial Public Class frmConfiguration
 
         If txtEdit.Visible Then
             Try
-                Dim lRect As System.Drawing.Rectangle = grdMain.GetCellDisplayRectangle(4, mSelectionStartRow, True)
+                Dim lRect As System.Drawing.Rectangle = grdMain.GetCellDisplayRectangle(ColumnDescription, mSelectionStartRow, True)
                 txtEdit.Width = lRect.Width
             Catch lEx As Exception
                 ' do nothing... caused by the column being out of view of the grid
@@ -473,7 +473,7 @@ Partial Public Class frmConfiguration
         Dim leType As HardwareLineTypeEnum
 
         'change from input to output on line click
-        If e.ColumnIndex = 1 Then
+        If e.ColumnIndex = ColumnType Then
             With mCurrentDevice
                 ' Only XKeys GPIO devices allow line direction to be changed. Double-clicking
                 ' the Type column does nothing for other devices.
@@ -490,7 +490,7 @@ Partial Public Class frmConfiguration
         End If
 
 
-        If e.ColumnIndex = 1 Then 'working with the Type column
+        If e.ColumnIndex = ColumnType Then 'working with the Type column
             With mCurrentDevice
                 For Each loLine As Line In .Lines
                     If loLine.LineIndex = liLineNo Then
@@ -552,19 +552,19 @@ Partial Public Class frmConfiguration
                     ' If several commands share a line index, only the first one is shown.
                     Dim lLineCommand As VNDLineCommand = (From lC In lVNDDevice.LineCommands Where lC.LineNumber = lLineIndex + 1).Take(1).FirstOrDefault
                     If lLineCommand Is Nothing Then
-                        .Cells(7).Value = ""
-                        .Cells(8).Value = ""
-                        .Cells(6).Value = ""
+                        .Cells(ColumnVNDOn).Value = ""
+                        .Cells(ColumnVNDOff).Value = ""
+                        .Cells(ColumnVNDTimeInfo).Value = ""
                     Else
-                        .Cells(7).Value = lLineCommand.OnCommand
-                        .Cells(8).Value = lLineCommand.OffCommand
+                        .Cells(ColumnVNDOn).Value = lLineCommand.OnCommand
+                        .Cells(ColumnVNDOff).Value = lLineCommand.OffCommand
                         ' Choose counts from 1, so +1 maps time type 0 to "Never", 1 to "Always"
                         ' and 2 to "Specific". Any other value makes Choose return Nothing, which
                         ' leaves the cell blank.
-                        .Cells(6).Value = Choose(Val(lLineCommand.TimeType) + 1, "Never", "Always", "Specific")
+                        .Cells(ColumnVNDTimeInfo).Value = Choose(Val(lLineCommand.TimeType) + 1, "Never", "Always", "Specific")
                     End If
                     ' The Times link is shown on every row, including rows without a line command.
-                    .Cells(5).Value = "Edit..."
+                    .Cells(ColumnVNDTime).Value = "Edit..."
                 End With
             Next
         End With

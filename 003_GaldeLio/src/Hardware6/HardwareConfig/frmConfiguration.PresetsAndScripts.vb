@@ -355,8 +355,8 @@ Partial Public Class frmConfiguration
             Else
                 clrNew = SystemColors.Control
             End If
-            grdMain.Rows(objEvent.DeviceLineIndex - 1).Cells(0).Style.BackColor = clrNew
-            grdMain.Rows(objEvent.DeviceLineIndex - 1).Cells(0).Style.SelectionBackColor = clrNew
+            grdMain.Rows(objEvent.DeviceLineIndex - 1).Cells(ColumnLine).Style.BackColor = clrNew
+            grdMain.Rows(objEvent.DeviceLineIndex - 1).Cells(ColumnLine).Style.SelectionBackColor = clrNew
         Next
     End Sub
 

@@ -38,33 +38,33 @@ Namespace Hardware6.HardwareConfig
 
                     ' INPUT lines...
                     For i As Integer = 0 To device.InputLineCount - 1
-                        .Rows(i).Cells(0).Value = (i + 1).ToString
-                        .Rows(i).Cells(1).Value = GetLineTypeDescription(device.Lines(i).LineType)
-                        .Rows(i).Cells(9).Value = "Edit..."
-                        .Rows(i).Cells(9).Style.BackColor = If(String.IsNullOrWhiteSpace(device.Lines(i).Script), Color.LightGray, Color.White)
+                        .Rows(i).Cells(ColumnLine).Value = (i + 1).ToString
+                        .Rows(i).Cells(ColumnType).Value = GetLineTypeDescription(device.Lines(i).LineType)
+                        .Rows(i).Cells(ColumnScript).Value = "Edit..."
+                        .Rows(i).Cells(ColumnScript).Style.BackColor = If(String.IsNullOrWhiteSpace(device.Lines(i).Script), Color.LightGray, Color.White)
                     Next i
                     ' ...extra INPUT lines
                     For i As Integer = device.InputLineCount To device.InputLineCount + device.ExtraInputLineCount - 1
-                        .Rows(i).Cells(0).Value = (i + 1).ToString
-                        .Rows(i).Cells(1).Value = GetLineTypeDescription(device.Lines(i).LineType)
-                        .Rows(i).Cells(9).Value = "Edit..."
-                        .Rows(i).Cells(9).Style.BackColor = If(String.IsNullOrWhiteSpace(device.Lines(i).Script), Color.LightGray, Color.White)
+                        .Rows(i).Cells(ColumnLine).Value = (i + 1).ToString
+                        .Rows(i).Cells(ColumnType).Value = GetLineTypeDescription(device.Lines(i).LineType)
+                        .Rows(i).Cells(ColumnScript).Value = "Edit..."
+                        .Rows(i).Cells(ColumnScript).Style.BackColor = If(String.IsNullOrWhiteSpace(device.Lines(i).Script), Color.LightGray, Color.White)
                     Next i
 
                     ' OUTPUT lines...
                     For i As Integer = device.InputLineCount + device.ExtraInputLineCount To device.InputLineCount + device.ExtraInputLineCount + device.OutputLineCount - 1
-                        .Rows(i).Cells(0).Value = (i + 1).ToString
-                        .Rows(i).Cells(1).Value = GetLineTypeDescription(device.Lines(i).LineType)
-                        .Rows(i).Cells(9).Value = "Edit..."
-                        .Rows(i).Cells(9).Style.BackColor = If(String.IsNullOrWhiteSpace(device.Lines(i).Script), Color.LightGray, Color.White)
+                        .Rows(i).Cells(ColumnLine).Value = (i + 1).ToString
+                        .Rows(i).Cells(ColumnType).Value = GetLineTypeDescription(device.Lines(i).LineType)
+                        .Rows(i).Cells(ColumnScript).Value = "Edit..."
+                        .Rows(i).Cells(ColumnScript).Style.BackColor = If(String.IsNullOrWhiteSpace(device.Lines(i).Script), Color.LightGray, Color.White)
                     Next i
                     ' ...extra OUTPUT lines
                     For i As Integer = device.InputLineCount + device.ExtraInputLineCount + device.OutputLineCount To device.Lines.Count - 1
                         With .Rows(i)
-                            .Cells(0).Value = (i + 1).ToString
-                            .Cells(1).Value = GetLineTypeDescription(device.Lines(i).LineType)
-                            .Cells(9).Value = "Edit..."
-                            .Cells(9).Style.BackColor = If(String.IsNullOrWhiteSpace(device.Lines(i).Script), Color.LightGray, Color.White)
+                            .Cells(ColumnLine).Value = (i + 1).ToString
+                            .Cells(ColumnType).Value = GetLineTypeDescription(device.Lines(i).LineType)
+                            .Cells(ColumnScript).Value = "Edit..."
+                            .Cells(ColumnScript).Style.BackColor = If(String.IsNullOrWhiteSpace(device.Lines(i).Script), Color.LightGray, Color.White)
                         End With
                     Next i
 
@@ -72,16 +72,16 @@ Namespace Hardware6.HardwareConfig
                     ' active-low flag, whichever group the line belongs to.
                     For i As Integer = 0 To device.Lines.Count - 1
                         With .Rows(i)
-                            .Cells(4).Value = If(device.Lines(i).Description, "")
+                            .Cells(ColumnDescription).Value = If(device.Lines(i).Description, "")
                             ' FromArgb(255, colour) replaces whatever alpha the stored Integer
                             ' holds, so the swatch is always opaque.
-                            .Cells(2).Style.BackColor = Color.FromArgb(255, Color.FromArgb(device.Lines(i).Color))
+                            .Cells(ColumnColor).Style.BackColor = Color.FromArgb(255, Color.FromArgb(device.Lines(i).Color))
                             ' The selection colour is set to the same value so that selecting the
                             ' row does not hide the swatch.
-                            .Cells(2).Style.SelectionBackColor = Color.FromArgb(255, Color.FromArgb(device.Lines(i).Color))
+                            .Cells(ColumnColor).Style.SelectionBackColor = Color.FromArgb(255, Color.FromArgb(device.Lines(i).Color))
                             ' Column 3 shows "Y" for an active-low line and is blank otherwise. It
                             ' is hidden for virtual network devices, as set below.
-                            .Cells(3).Value = IIf(device.Lines(i).ActiveLow, "Y", "")
+                            .Cells(ColumnActiveLow).Value = IIf(device.Lines(i).ActiveLow, "Y", "")
                         End With
 
                         SetAdvancedMatchLineColours()
@@ -92,7 +92,7 @@ Namespace Hardware6.HardwareConfig
 
                 End With
 
-                grdMain.Columns(3).Visible = (device.Type) <> HardwareDeviceTypeEnum.VirtualNetwork
+                grdMain.Columns(ColumnActiveLow).Visible = (device.Type) <> HardwareDeviceTypeEnum.VirtualNetwork
                 lblActiveLowDesc.Visible = (device.Type) <> HardwareDeviceTypeEnum.VirtualNetwork
 
                 ' Each panel is placed 8 pixels below the description box, and the grid label 12

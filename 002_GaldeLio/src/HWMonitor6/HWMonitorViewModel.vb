@@ -33,7 +33,7 @@ Public Class HWMonitorViewModel
 
     Private WithEvents _WCFClient As Connection
     Private _profileName As String = "Profile1"
-    Private _port As Integer = 12542
+    Private _port As Integer = HardwareShared.DefaultPort
     Private _hardwareConfig As HardwareConfiguration
     Private _RefreshHardwareCount As Long
     Private _serviceController As ServiceController
@@ -373,7 +373,7 @@ Public Class HWMonitorViewModel
                 ).FirstOrDefault
 
         If el Is Nothing Then
-            _port = 12542
+            _port = HardwareShared.DefaultPort
         Else
             ' Val reads only a leading number, and non-numeric text gives 0. For example, "12542x"
             ' gives 12542 and "abc" gives port 0.

@@ -68,7 +68,7 @@ Public Class HWConfigViewModel
     Private _ChannelFactory As DuplexChannelFactory(Of IHardwareServer)
     Private WithEvents _Connection As Connection
     Private _LastPingUtc As DateTime
-    Private _ServiceTcpPort As Integer = 12542
+    Private _ServiceTcpPort As Integer = HardwareShared.DefaultPort
 
 #Region "Binding Properties"
     Private _Configuration As HardwareConfiguration
@@ -899,7 +899,7 @@ Public Class HWConfigViewModel
                 If relevantDevices.Any Then
                     nextRelay.DeviceReference = relevantDevices.OrderByDescending(Function(dev) dev.DeviceReference).Select(Function(dev) dev.DeviceReference + 1).FirstOrDefault
                 Else
-                    nextRelay.DeviceReference = 500
+                    nextRelay.DeviceReference = DeviceBase.DeviceBaseIndexKMTronic
                 End If
                 nextRelay.Description = "KMTronic Relay Device " & ToInvariantString(relevantDevices.Count + 1)
                 tmp = nextRelay
@@ -913,7 +913,7 @@ Public Class HWConfigViewModel
                 If relevantDevices.Any Then
                     nextRs232.DeviceReference = relevantDevices.OrderByDescending(Function(dev) dev.DeviceReference).Select(Function(dev) dev.DeviceReference).FirstOrDefault + 1
                 Else
-                    nextRs232.DeviceReference = 400
+                    nextRs232.DeviceReference = DeviceBase.DeviceBaseIndexRS232
                 End If
                 nextRs232.Description = "Serial Port Device " & ToInvariantString(relevantDevices.Count + 1)
                 tmp = nextRs232
@@ -936,7 +936,7 @@ Public Class HWConfigViewModel
                 If relevantDevices.Any Then
                     nextVnd.DeviceReference = relevantDevices.OrderByDescending(Function(dev) dev.DeviceReference).Select(Function(dev) dev.DeviceReference).FirstOrDefault + 1
                 Else
-                    nextVnd.DeviceReference = 300
+                    nextVnd.DeviceReference = DeviceBase.DeviceBaseIndexVirtualNetwork
                 End If
                 nextVnd.Description = "Virtual Network Device " & ToInvariantString(relevantDevices.Count + 1)
                 nextVnd.TcpListenEnabled = True
@@ -952,7 +952,7 @@ Public Class HWConfigViewModel
                     Exit Sub
                 Else
                     Dim nextVnd As New ReceiveAEQVirtualGPO()
-                    nextVnd.DeviceReference = 800
+                    nextVnd.DeviceReference = DeviceBase.DeviceBaseIndexAeqGpo
                     nextVnd.Description = "Receive From AEQ Virtual GPO " & ToInvariantString(relevantDevices.Count + 1)
                     tmp = nextVnd
                 End If
@@ -966,7 +966,7 @@ Public Class HWConfigViewModel
                 If relevantDevices.Any Then
                     nextVnd.DeviceReference = relevantDevices.OrderByDescending(Function(dev) dev.DeviceReference).Select(Function(dev) dev.DeviceReference).FirstOrDefault + 1
                 Else
-                    nextVnd.DeviceReference = 900
+                    nextVnd.DeviceReference = DeviceBase.DeviceBaseIndexAeqGpi
                 End If
                 nextVnd.Description = "Send To AEQ Virtual GPI " & ToInvariantString(relevantDevices.Count + 1)
                 tmp = nextVnd
@@ -977,9 +977,9 @@ Public Class HWConfigViewModel
         If tmp IsNot Nothing Then
             tmp.Availability = DeviceBase.AvailabilityEnum.Enabled
             _Configuration.Devices.Add(tmp)
-            Dim laptop = New HWDeviceViewModel(tmp, _mainWindow, True)
-            obj.DeviceTreeNodes.Add(laptop)
-            SelectedNode = laptop
+            Dim newDeviceVm = New HWDeviceViewModel(tmp, _mainWindow, True)
+            obj.DeviceTreeNodes.Add(newDeviceVm)
+            SelectedNode = newDeviceVm
         End If
 
     End Sub
@@ -1378,7 +1378,7 @@ Public Class HWConfigViewModel
     Private Sub DisplayOpenApiRestInfo()
         Try
             ' Failures to open the page are ignored.
-            Process.Start(modHardware.GetServiceAddressv6("127.0.0.1", 9180, False) & "/swagger/ui/index")
+            Process.Start(modHardware.GetServiceAddressv6("127.0.0.1", HardwareShared.DefaultHttpPort, False) & "/swagger/ui/index")
         Catch ex As Exception
 
         End Try
@@ -1773,20 +1773,20 @@ Public Class HWConfigViewModel
         Next
         tmp.DeviceHandle = maxHandle + 1
 
-        Dim nextDevicePort = 499
+        Dim highestReference = DeviceBase.DeviceBaseIndexKMTronic - 1
         For Each existing In _Configuration.Devices.Where(Function(device) device IsNot Nothing AndAlso
                                                             device.Type = DeviceBase.HardwareDeviceTypeEnum.KMTronic)
-            If existing.DeviceReference > nextDevicePort Then
-                nextDevicePort = existing.DeviceReference
+            If existing.DeviceReference > highestReference Then
+                highestReference = existing.DeviceReference
             End If
 
             Dim dev = CType(existing, KMTronicDevice)
         Next
 
         Dim rnewDevice = CType(tmp, KMTronicDevice)
-        rnewDevice.DeviceReference = nextDevicePort + 1
+        rnewDevice.DeviceReference = highestReference + 1
 
-        devPrefix &= CStr(rnewDevice.DeviceReference - 500 + 1)
+        devPrefix &= CStr(rnewDevice.DeviceReference - DeviceBase.DeviceBaseIndexKMTronic + 1)
         tmp.Description = devPrefix
         tmp.Modified = True
         tmp.Availability = DeviceBase.AvailabilityEnum.Enabled
@@ -1814,20 +1814,20 @@ Public Class HWConfigViewModel
         Next
         tmp.DeviceHandle = maxHandle + 1
 
-        Dim nextDevicePort = 399
+        Dim highestReference = DeviceBase.DeviceBaseIndexRS232 - 1
         For Each existing In _Configuration.Devices.Where(Function(device) device IsNot Nothing AndAlso
                                                             device.Type = DeviceBase.HardwareDeviceTypeEnum.RS232)
-            If existing.DeviceReference > nextDevicePort Then
-                nextDevicePort = existing.DeviceReference
+            If existing.DeviceReference > highestReference Then
+                highestReference = existing.DeviceReference
             End If
 
             Dim dev = CType(existing, RS232Device)
         Next
 
         Dim rnewDevice = CType(tmp, RS232Device)
-        rnewDevice.DeviceReference = nextDevicePort + 1
+        rnewDevice.DeviceReference = highestReference + 1
 
-        devPrefix &= CStr(rnewDevice.DeviceReference - 400 + 1)
+        devPrefix &= CStr(rnewDevice.DeviceReference - DeviceBase.DeviceBaseIndexRS232 + 1)
         tmp.Description = devPrefix
         tmp.Modified = True
         tmp.Availability = DeviceBase.AvailabilityEnum.Enabled
@@ -1858,10 +1858,10 @@ Public Class HWConfigViewModel
 
         Dim nextTcpListenPort = 9999
         Dim nextUdpListenPort = 19999
-        Dim nextDevicePort = 299
+        Dim highestReference = DeviceBase.DeviceBaseIndexVirtualNetwork - 1
         For Each Device In _Configuration.Devices
             If Device.Type = DeviceBase.HardwareDeviceTypeEnum.VirtualNetwork Then
-                If Device.DeviceReference > nextDevicePort Then nextDevicePort = Device.DeviceReference
+                If Device.DeviceReference > highestReference Then highestReference = Device.DeviceReference
 
                 Dim dev = CType(Device, VirtualNetworkDevice)
                 If dev.TcpListenEnabled AndAlso dev.TcpListenPort > nextTcpListenPort Then nextTcpListenPort = dev.TcpListenPort
@@ -1873,9 +1873,9 @@ Public Class HWConfigViewModel
         rnewDevice.TcpListenEnabled = True
         rnewDevice.TcpListenPort = nextTcpListenPort + 1
 
-        rnewDevice.DeviceReference = nextDevicePort + 1
+        rnewDevice.DeviceReference = highestReference + 1
 
-        devPrefix &= CStr(rnewDevice.DeviceReference - 300 + 1)
+        devPrefix &= CStr(rnewDevice.DeviceReference - DeviceBase.DeviceBaseIndexVirtualNetwork + 1)
         tmp.Description = devPrefix
         tmp.Modified = True
         tmp.Availability = DeviceBase.AvailabilityEnum.Enabled
@@ -1897,7 +1897,7 @@ Public Class HWConfigViewModel
             Return Nothing
         End If
 
-        tmp.DeviceReference = 800
+        tmp.DeviceReference = DeviceBase.DeviceBaseIndexAeqGpo
         tmp.Description = "Receive From AEQ Virtual GPO 1"
 
         tmp.Modified = True
@@ -1915,7 +1915,7 @@ Public Class HWConfigViewModel
         ' As in AddNewDevice: the reference is one above the highest AEQ send reference, or 900
         ' for the first, and the name number is the count plus one.
         Dim existingVnds = aeqGpiDevices.Count
-        Dim proposedReference = If(existingVnds = 0, 900, aeqGpiDevices.Max(Function(d) d.DeviceReference) + 1)
+        Dim proposedReference = If(existingVnds = 0, DeviceBase.DeviceBaseIndexAeqGpi, aeqGpiDevices.Max(Function(d) d.DeviceReference) + 1)
 
         tmp.DeviceReference = proposedReference
         tmp.Description = "Send To AEQ Virtual GPI " & ToInvariantString(existingVnds + 1)

@@ -106,7 +106,7 @@ Public Class MonacoEditorWindow
     ''' </summary>
     Private _script As String = DEFAULT_DEVICE_SCRIPT
     ''' <summary>
-    ''' Path to the compiled Monoco library.
+    ''' Path to the compiled Monaco library.
     ''' </summary>
     Private _monacoLibPath As String
 

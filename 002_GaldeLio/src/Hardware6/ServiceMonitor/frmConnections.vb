@@ -152,9 +152,9 @@ Public Class frmConnections
             'Show selection
             pnlInactive.Visible = False
             pnlActive.Visible = True
-            Dim jj As Boolean = evList IsNot Nothing
+            Dim hasEvents As Boolean = evList IsNot Nothing
             For Each lbl As Label In pnlActive.Controls.OfType(Of Label)
-                lbl.Visible = jj
+                lbl.Visible = hasEvents
             Next
 
         End If

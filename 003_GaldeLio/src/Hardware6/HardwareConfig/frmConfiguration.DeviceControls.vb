@@ -338,15 +338,15 @@ Partial Public Class frmConfiguration
                 lineCmd.LineNumber = e.RowIndex + 1
 
                 ' Matched by LineNumber. If several commands share a line, the first one is used.
-                Dim lineCommandCopy As VNDLineCommand = vnd.LineCommands.Where(Function(line) line.LineNumber = e.RowIndex + 1).FirstOrDefault
+                Dim storedCommand As VNDLineCommand = vnd.LineCommands.Where(Function(line) line.LineNumber = e.RowIndex + 1).FirstOrDefault
 
-                If lineCommandCopy IsNot Nothing Then
-                    lineCmd.TimeType = lineCommandCopy.TimeType
-                    lineCmd.OffCommand = lineCommandCopy.OffCommand
-                    lineCmd.OnCommand = lineCommandCopy.OnCommand
+                If storedCommand IsNot Nothing Then
+                    lineCmd.TimeType = storedCommand.TimeType
+                    lineCmd.OffCommand = storedCommand.OffCommand
+                    lineCmd.OnCommand = storedCommand.OnCommand
                     ' Each time is copied into a new VNDLineTime, so edits in the dialog cannot
                     ' reach the stored times before OK.
-                    For Each li In lineCommandCopy.Times
+                    For Each li In storedCommand.Times
                         lineCmd.Times.Add(New VNDLineTime With
                             {
                                 .DayOfWeek = li.DayOfWeek,
@@ -357,12 +357,12 @@ Partial Public Class frmConfiguration
                 End If
 
                 If dlg.ShowDialog(Me) = DialogResult.OK Then
-                    If lineCommandCopy IsNot Nothing Then
-                        lineCommandCopy.TimeType = lineCmd.TimeType
-                        lineCommandCopy.OffCommand = lineCmd.OffCommand
-                        lineCommandCopy.OnCommand = lineCmd.OnCommand
+                    If storedCommand IsNot Nothing Then
+                        storedCommand.TimeType = lineCmd.TimeType
+                        storedCommand.OffCommand = lineCmd.OffCommand
+                        storedCommand.OnCommand = lineCmd.OnCommand
                         ' The stored command takes over the dialog's Times list as a whole.
-                        lineCommandCopy.Times = lineCmd.Times
+                        storedCommand.Times = lineCmd.Times
                     Else
                         ' A new command is only added to the device when the dialog returns OK.
                         vnd.LineCommands.Add(lineCmd) ' no original exists.

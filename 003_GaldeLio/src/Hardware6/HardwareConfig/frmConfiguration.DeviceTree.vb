@@ -61,16 +61,16 @@ Partial Public Class frmConfiguration
                             Exit For
                         End If
                     Case HardwareDeviceTypeEnum.KMTronic
-                        Dim amcsDev As KMTronicDevice = CType(aResult, KMTronicDevice)
-                        If amcsDev.DeviceHandle = realDevice.DeviceHandle Then
-                            configDevice = amcsDev
+                        Dim aKmDev As KMTronicDevice = CType(aResult, KMTronicDevice)
+                        If aKmDev.DeviceHandle = realDevice.DeviceHandle Then
+                            configDevice = aKmDev
                             Exit For
                         End If
                     Case HardwareDeviceTypeEnum.AeqSendGpi
-                        Dim aOSCDev As SendAEQVirtualGPI = CType(aResult, SendAEQVirtualGPI)
+                        Dim aAeqSendDev As SendAEQVirtualGPI = CType(aResult, SendAEQVirtualGPI)
                         Dim realSendVirtualGPIDevice As SendAEQVirtualGPI = CType(realDevice, SendAEQVirtualGPI)
-                        If aOSCDev.IPAddress = realSendVirtualGPIDevice.IPAddress Then
-                            configDevice = aOSCDev
+                        If aAeqSendDev.IPAddress = realSendVirtualGPIDevice.IPAddress Then
+                            configDevice = aAeqSendDev
                             Exit For
                         End If
                     Case HardwareDeviceTypeEnum.XKeys
@@ -293,7 +293,7 @@ Partial Public Class frmConfiguration
         ' mCurrentConfig.Devices.
         mCurrentConfig.Devices.Add(newDevice)
         anodeDev = tvwHardware.Nodes(0).Nodes("AeqGpoRoot")
-        addedNode = anodeDev.Nodes.Add("", newDevice.Description, 9, 9)
+        addedNode = anodeDev.Nodes.Add("", newDevice.Description, Icon_AeqGpo, Icon_AeqGpo)
         ' Tag must be set before selecting, since GetConfigDevice reads the device from the
         ' selected node's Tag.
         addedNode.Tag = newDevice
@@ -319,7 +319,7 @@ Partial Public Class frmConfiguration
         newDevice.Modified = True
         mCurrentConfig.Devices.Add(newDevice)
         anodeDev = tvwHardware.Nodes(0).Nodes("AeqGpiRoot")
-        addedNode = anodeDev.Nodes.Add("", newDevice.Description, 9, 9)
+        addedNode = anodeDev.Nodes.Add("", newDevice.Description, Icon_AeqGpi, Icon_AeqGpi)
         addedNode.Tag = newDevice
         anodeDev.Expand()
         tvwHardware.SelectedNode = addedNode
@@ -329,7 +329,7 @@ Partial Public Class frmConfiguration
 
     Private Sub mnuAddNetworkDevice_Click(sender As Object, e As EventArgs) Handles mnuAddNetworkDevice.Click
         Dim newDevice As DeviceBase
-        Dim aBMCDev As VirtualNetworkDevice
+        Dim aVnd As VirtualNetworkDevice
         Dim descrip As String = "Virtual Network Device "
 
         Dim addedNode As TreeNode
@@ -352,44 +352,44 @@ Partial Public Class frmConfiguration
         ' with reference 300.
         Dim lastTcpPort As Integer = 9999
         Dim lastUdpPort As Integer = 19999
-        Dim lastDeviceReference As Integer = 299
+        Dim lastDeviceReference As Integer = DeviceBase.DeviceBaseIndexVirtualNetwork - 1
         For Each aDevBase As DeviceBase In mCurrentConfig.Devices
             If aDevBase.Type = HardwareDeviceTypeEnum.VirtualNetwork Then
                 If aDevBase.DeviceReference > lastDeviceReference Then
                     lastDeviceReference = aDevBase.DeviceReference
                 End If
-                aBMCDev = CType(aDevBase, VirtualNetworkDevice)
+                aVnd = CType(aDevBase, VirtualNetworkDevice)
                 ' Only listeners that are enabled count towards the highest port in use, e.g.
                 ' enabled ports 10000 and 10005 give 10006.
-                If aBMCDev.TcpListenEnabled Then
-                    If aBMCDev.TcpListenPort > lastTcpPort Then
-                        lastTcpPort = aBMCDev.TcpListenPort
+                If aVnd.TcpListenEnabled Then
+                    If aVnd.TcpListenPort > lastTcpPort Then
+                        lastTcpPort = aVnd.TcpListenPort
                     End If
                 End If
-                If aBMCDev.UdpListenEnabled Then
-                    If aBMCDev.UdpListenPort > lastUdpPort Then
-                        lastUdpPort = aBMCDev.UdpListenPort
+                If aVnd.UdpListenEnabled Then
+                    If aVnd.UdpListenPort > lastUdpPort Then
+                        lastUdpPort = aVnd.UdpListenPort
                     End If
                 End If
             End If
         Next aDevBase
 
-        aBMCDev = CType(newDevice, VirtualNetworkDevice)
-        aBMCDev.TcpListenEnabled = True
+        aVnd = CType(newDevice, VirtualNetworkDevice)
+        aVnd.TcpListenEnabled = True
         ' New network devices listen on TCP by default. UDP listening stays off, so lastUdpPort is
         ' not applied here.
-        aBMCDev.TcpListenPort = lastTcpPort + 1
+        aVnd.TcpListenPort = lastTcpPort + 1
         newDevice.DeviceReference = lastDeviceReference + 1
 
         ' The display number counts from 1 within the 300 range, e.g. reference 302 gives "Virtual
         ' Network Device 3".
-        descrip = descrip & (newDevice.DeviceReference - 300 + 1)
+        descrip = descrip & (newDevice.DeviceReference - DeviceBase.DeviceBaseIndexVirtualNetwork + 1)
         newDevice.Description = descrip
 
         newDevice.Modified = True
         mCurrentConfig.Devices.Add(newDevice)
         anodeDev = tvwHardware.Nodes(0).Nodes("NetworkRoot")
-        addedNode = anodeDev.Nodes.Add("", newDevice.Description, 4, 4)
+        addedNode = anodeDev.Nodes.Add("", newDevice.Description, Icon_Network, Icon_Network)
         addedNode.Tag = newDevice
         anodeDev.Expand()
         tvwHardware.SelectedNode = addedNode
@@ -419,17 +419,15 @@ Partial Public Class frmConfiguration
         newDevice.DeviceHandle = lastDeviceHandle + 1
 
         ' Serial references start at 400, one above this floor.
-        Dim lastDeviceReference As Integer = 399
+        Dim lastDeviceReference As Integer = DeviceBase.DeviceBaseIndexRS232 - 1
         For Each aDevBase As DeviceBase In (From device As DeviceBase In mCurrentConfig.Devices Where (device IsNot Nothing) AndAlso device.Type = HardwareDeviceTypeEnum.RS232)
             If aDevBase.DeviceReference > lastDeviceReference Then
                 lastDeviceReference = aDevBase.DeviceReference
             End If
-            Dim aRS232Dev As RS232Device = CType(aDevBase, RS232Device)
         Next aDevBase
-        Dim rs232Dev As RS232Device = CType(newDevice, RS232Device)
         newDevice.DeviceReference = lastDeviceReference + 1
         ' Reference 400 is shown as "Serial Port Device 1".
-        descrip = descrip & (newDevice.DeviceReference - 400 + 1)
+        descrip = descrip & (newDevice.DeviceReference - DeviceBase.DeviceBaseIndexRS232 + 1)
         newDevice.Description = descrip
         newDevice.Modified = True
         mCurrentConfig.Devices.Add(newDevice)
@@ -464,17 +462,15 @@ Partial Public Class frmConfiguration
         newDevice.DeviceHandle = lastDeviceHandle + 1
 
         ' KMTronic references start at 500, one above this floor.
-        Dim lastDeviceReference As Integer = 499
+        Dim lastDeviceReference As Integer = DeviceBase.DeviceBaseIndexKMTronic - 1
         For Each aDevBase As DeviceBase In (From device As DeviceBase In mCurrentConfig.Devices Where (device IsNot Nothing) AndAlso device.Type = HardwareDeviceTypeEnum.KMTronic)
             If aDevBase.DeviceReference > lastDeviceReference Then
                 lastDeviceReference = aDevBase.DeviceReference
             End If
-            Dim aRS232Dev As KMTronicDevice = CType(aDevBase, KMTronicDevice)
         Next aDevBase
-        Dim rs232Dev As KMTronicDevice = CType(newDevice, KMTronicDevice)
         newDevice.DeviceReference = lastDeviceReference + 1
         ' Reference 500 is shown as "KMTronic Relay Device 1".
-        descrip = descrip & (newDevice.DeviceReference - 500 + 1)
+        descrip = descrip & (newDevice.DeviceReference - DeviceBase.DeviceBaseIndexKMTronic + 1)
         newDevice.Description = descrip
         newDevice.Modified = True
         mCurrentConfig.Devices.Add(newDevice)

@@ -10,7 +10,7 @@ Partial Public Class frmConfiguration
     Inherits System.Windows.Forms.Form
 
     Private Const Icon_XKeys As Integer = 10
-    Private mServicePort As Integer = 12542
+    Private mServicePort As Integer = HardwareShared.DefaultPort
 
     Private Sub frmMain_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 

@@ -505,12 +505,12 @@ Namespace Hardware6.HardwareConfig
             Dim iconDAQ As TreeNode
             Dim iconBMCM As TreeNode
             Dim iconKMTronic As TreeNode
-            Dim iconSerial As TreeNode
+            Dim iconJoystick As TreeNode
             Dim iconNetwork As TreeNode
             Dim iconAeqGpo As TreeNode
             Dim iconAeqGpi As TreeNode
             Dim iconDaqNavi As TreeNode
-            Dim iconTextClipboard As TreeNode
+            Dim iconSerial As TreeNode
             Dim newDeviceNode As TreeNode
 
             Dim iconXKeys As TreeNode
@@ -539,24 +539,24 @@ Namespace Hardware6.HardwareConfig
             End Try
 
             ' Add root hardware device list item...
-            iconGroupChan = tvwHardware.Nodes.Add("Root", "Hardware Devices", 2, 2)
+            iconGroupChan = tvwHardware.Nodes.Add("Root", "Hardware Devices", Icon_Folder, Icon_Folder)
 
             ' sort by type...
             With iconGroupChan.Nodes
 
                 ' All group nodes are added in a fixed order, whether or not any device of their
                 ' type exists. They all use image 2.
-                iconDaqNavi = .Add("DAQRoot", "Advantech DAQNavi Devices", 2, 2)
-                iconBMCM = .Add("BMCMRoot", "BMCM USB-PIO Devices", 2, 2)
-                iconSerial = .Add("JoyRoot", "Joystick Devices", 2, 2)
-                iconKMTronic = .Add("KMTronicRoot", "KMTronic Relay Devices", 2, 2)
-                iconTextClipboard = .Add("SerialRoot", "Serial Port Devices", 2, 2)
+                iconDaqNavi = .Add("DAQRoot", "Advantech DAQNavi Devices", Icon_Folder, Icon_Folder)
+                iconBMCM = .Add("BMCMRoot", "BMCM USB-PIO Devices", Icon_Folder, Icon_Folder)
+                iconJoystick = .Add("JoyRoot", "Joystick Devices", Icon_Folder, Icon_Folder)
+                iconKMTronic = .Add("KMTronicRoot", "KMTronic Relay Devices", Icon_Folder, Icon_Folder)
+                iconSerial = .Add("SerialRoot", "Serial Port Devices", Icon_Folder, Icon_Folder)
 
-                iconNetwork = .Add("NetworkRoot", "Virtual Network Devices", 2, 2)
+                iconNetwork = .Add("NetworkRoot", "Virtual Network Devices", Icon_Folder, Icon_Folder)
 
-                iconAeqGpo = .Add("AeqGpoRoot", "Receive From AEQ Virtual GPO", 2, 2)
-                iconAeqGpi = .Add("AeqGpiRoot", "Send To AEQ Virtual GPI", 2, 2)
-                iconXKeys = .Add("XKeysRoot", "X-Keys Devices", 2, 2)
+                iconAeqGpo = .Add("AeqGpoRoot", "Receive From AEQ Virtual GPO", Icon_Folder, Icon_Folder)
+                iconAeqGpi = .Add("AeqGpiRoot", "Send To AEQ Virtual GPI", Icon_Folder, Icon_Folder)
+                iconXKeys = .Add("XKeysRoot", "X-Keys Devices", Icon_Folder, Icon_Folder)
 
             End With
 
@@ -572,35 +572,35 @@ Namespace Hardware6.HardwareConfig
                 Select Case dev.Type
 
                     Case HardwareDeviceTypeEnum.AdvantechDAQNavi
-                        deviceIconKey = 0
+                        deviceIconKey = Icon_HardwareCard
                         devTree = iconDaqNavi
 
                     Case HardwareDeviceTypeEnum.Joystick
-                        deviceIconKey = 1
-                        devTree = iconSerial
+                        deviceIconKey = Icon_Joystick
+                        devTree = iconJoystick
 
                     Case HardwareDeviceTypeEnum.VirtualNetwork
-                        deviceIconKey = 4
+                        deviceIconKey = Icon_Network
                         devTree = iconNetwork
 
                     Case HardwareDeviceTypeEnum.RS232
-                        deviceIconKey = 5
-                        devTree = iconTextClipboard
+                        deviceIconKey = Icon_RS232
+                        devTree = iconSerial
 
                     Case HardwareDeviceTypeEnum.BmcmUsbPio
-                        deviceIconKey = 6
+                        deviceIconKey = Icon_BMCMUSBPIO
                         devTree = iconBMCM
 
                     Case HardwareDeviceTypeEnum.KMTronic
-                        deviceIconKey = 7
+                        deviceIconKey = Icon_KMTronic
                         devTree = iconKMTronic
 
                     Case HardwareDeviceTypeEnum.AeqSendGpi
-                        deviceIconKey = 9
+                        deviceIconKey = Icon_AeqGpi
                         devTree = iconAeqGpi
 
                     Case HardwareDeviceTypeEnum.AeqReceiveGpo
-                        deviceIconKey = 9
+                        deviceIconKey = Icon_AeqGpo
                         devTree = iconAeqGpo
 
                     Case HardwareDeviceTypeEnum.XKeys
@@ -632,7 +632,7 @@ Namespace Hardware6.HardwareConfig
 
             If iconGroupChan.Nodes.Count = 0 Then
                 ' No devices...
-                iconGroupChan.Nodes.Add("NoDevices", "No compatible devices found.", 3, 3).ForeColor = Color.Gray
+                iconGroupChan.Nodes.Add("NoDevices", "No compatible devices found.", Icon_Exclamation, Icon_Exclamation).ForeColor = Color.Gray
             End If
 
             iconGroupChan.ExpandAll()

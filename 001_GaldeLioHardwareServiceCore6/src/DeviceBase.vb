@@ -666,7 +666,7 @@ Public Class JoystickDevice
                             ' ActiveLow flips the raw reading, so an ActiveLow line is Set while
                             ' its button is released.
                             If .ActiveLow Then isOn = Not isOn
-                            newState = CType(IIf(isOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear), HardwareLineStateEnum)
+                            newState = If(isOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)
                             ' Join in with the other joystick lines
                             If ChangeLineState(thisLine, isOn, newState, HWStateChange.LineStateChangeSourceEnum.Device, Nothing, Nothing, True) Then events.Value.Add(New HardwareEvent(Me, thisLine, Me.ServerInfo))
                         End With
@@ -710,7 +710,7 @@ Public Class JoystickDevice
                             Case 26 ' POV not in use (virtual)
                         End Select
                         If .ActiveLow Then isOn = Not isOn
-                        newState = CType(IIf(isOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear), HardwareLineStateEnum)
+                        newState = If(isOn, HardwareLineStateEnum.Set, HardwareLineStateEnum.Clear)
                         ' Join in with the other joystick lines
                         If ChangeLineState(thisLine, isOn, newState, HWStateChange.LineStateChangeSourceEnum.Device, Nothing, Nothing, True) Then events.Value.Add(New HardwareEvent(Me, thisLine, Me.ServerInfo))
                     End With

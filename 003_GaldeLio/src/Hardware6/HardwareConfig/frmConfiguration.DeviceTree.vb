@@ -98,7 +98,7 @@ Partial Public Class frmConfiguration
         ' Sent from HandleCreated because the message needs a native handle, and Windows Forms
         ' raises this event again whenever the tree's handle is recreated, so the setting is
         ' reapplied each time.
-        NativeMethods.SendMessage(CInt(tvwHardware.Handle), &H112C, 4, 4)
+        NativeMethods.SendMessage(tvwHardware.Handle, &H112C, 4, 4)
     End Sub
 
     Private Sub txtUDPPort_GotFocus(sender As Object, e As EventArgs) Handles txtListenUDPPort.GotFocus

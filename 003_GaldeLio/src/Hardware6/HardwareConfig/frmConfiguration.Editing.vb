@@ -576,7 +576,7 @@ Partial Public Class frmConfiguration
                 '--- Our device changed, show this ---
                 Dim newCellColor As Color = Color.Empty
                 ' Only Set and Clear change the colour. Other states leave the cell as it was.
-                Select Case CType(oEvent.NewState, HardwareLineStateEnum)
+                Select Case oEvent.NewState
                     Case HardwareLineStateEnum.Set
                         newCellColor = Color.Green
                     Case HardwareLineStateEnum.Clear

@@ -266,7 +266,7 @@ Partial Public Class frmConfiguration
     ''' </summary>
     Public Function PreFilterMessage(ByRef m As System.Windows.Forms.Message) As Boolean Implements System.Windows.Forms.IMessageFilter.PreFilterMessage
         If mMouseOverGrid AndAlso (m.Msg = WM_MOUSEWHEEL) Then
-            NativeMethods.SendMessage(grdMain.Handle, WM_MOUSEWHEEL, CInt(m.WParam.ToInt32), CInt(m.LParam.ToInt32))
+            NativeMethods.SendMessage(grdMain.Handle, WM_MOUSEWHEEL, m.WParam.ToInt32, m.LParam.ToInt32)
             Return True
         End If
     End Function

@@ -435,7 +435,7 @@ Namespace Hardware6.HardwareConfig
                 ' 0 passes this check, and so does 65535.
                 If (mServicePort < 0) Or (mServicePort > 65535) Then
 
-                    MsgBox("The TCP port number with which to connect to the GaldeLio Hardware Service v6 could not be used as it is outside the valid range of " & CObj(0) & " to " & CObj(65535) & ".", vbExclamation, My.Application.Info.Title)
+                    MsgBox("The TCP port number with which to connect to the GaldeLio Hardware Service v6 could not be used as it is outside the valid range of " & 0 & " to " & 65535 & ".", vbExclamation, My.Application.Info.Title)
                     mServicePort = 0
                     Return False
 

@@ -117,16 +117,16 @@ Public Class VNDLineCommandWindow
 
     Private Sub EncodeText()
         ' Setting Owner lets CenterOwner place the child over this dialog.
-        Dim command As New VNDLineCommandWindow() With {.Owner = Me}
+        Dim encodeWindow As New VNDLineCommandWindow() With {.Owner = Me}
 
-        command.Title = My.Resources.HWConfigResources.InsertEncodedTextText
-        command.PlainText = PlainText
-        command.AllowInsertEncoded = True
+        encodeWindow.Title = My.Resources.HWConfigResources.InsertEncodedTextText
+        encodeWindow.PlainText = PlainText
+        encodeWindow.AllowInsertEncoded = True
 
         ' ShowDialog returns Boolean?, and a Nothing result is treated as False here.
-        If command.ShowDialog Then
+        If encodeWindow.ShowDialog Then
 
-            Dim encText As String = command.EncodedText
+            Dim encText As String = encodeWindow.EncodedText
             ' Each "+" is turned back into a space before the encoded text is stored
             ' in PlainText. A literal plus arrives as "%2B" and is not affected.
             encText = encText.Replace("+", " ")

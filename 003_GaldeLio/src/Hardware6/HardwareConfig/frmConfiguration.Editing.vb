@@ -15,14 +15,14 @@ Partial Public Class frmConfiguration
     Private Sub SetTreeNodeText(Node As TreeNode)
         ' Nodes whose Tag is not a DeviceBase keep their text and colour.
         If TypeOf Node.Tag Is DeviceBase Then
-            Dim OnAirDevice As DeviceBase = CType(Node.Tag, DeviceBase)
-            Dim Text As String = OnAirDevice.Description
-            Select Case OnAirDevice.Type
+            Dim nodeDevice As DeviceBase = CType(Node.Tag, DeviceBase)
+            Dim Text As String = nodeDevice.Description
+            Select Case nodeDevice.Type
                 Case HardwareDeviceTypeEnum.RS232
-                    Text &= " (" & CType(OnAirDevice, RS232Device).PortName & ")"
+                    Text &= " (" & CType(nodeDevice, RS232Device).PortName & ")"
 
                 Case HardwareDeviceTypeEnum.KMTronic
-                    Dim KMDevice = DirectCast(OnAirDevice, KMTronicDevice)
+                    Dim KMDevice = DirectCast(nodeDevice, KMTronicDevice)
                     If KMDevice.KMTronicDeviceType = KMTronicDevice.DeviceTypeEnum.LAN Then
                         Text &= " (UDP: " & KMDevice.LanIPAddress & ")"
                     Else
@@ -30,17 +30,17 @@ Partial Public Class frmConfiguration
                     End If
 
                 Case HardwareDeviceTypeEnum.BmcmUsbPio
-                    Text &= " (ID: " & OnAirDevice.DeviceHandle & ")"
+                    Text &= " (ID: " & nodeDevice.DeviceHandle & ")"
 
                 Case HardwareDeviceTypeEnum.AeqSendGpi
-                    Text &= " (" & CType(OnAirDevice, SendAEQVirtualGPI).IPAddress & ")"
+                    Text &= " (" & CType(nodeDevice, SendAEQVirtualGPI).IPAddress & ")"
 
             End Select
 
             Node.Text = Text
             ' Text is set before the availability suffix, so a Broken device reads as its
             ' description, the port or address, then " (Missing)".
-            Select Case OnAirDevice.Availability
+            Select Case nodeDevice.Availability
                 Case DeviceBase.AvailabilityEnum.Disabled
                     Node.ForeColor = Color.Gray
 
@@ -317,12 +317,12 @@ Partial Public Class frmConfiguration
 
                 ' Only other virtual network devices are compared. This device is excluded by
                 ' DeviceReference.
-                Dim usingPort = From f In mCurrentConfig.Devices
+                Dim otherVnds = From f In mCurrentConfig.Devices
                                 Where f.DeviceReference <> dev.DeviceReference AndAlso f.Type = HardwareDeviceTypeEnum.VirtualNetwork
-                If usingPort.Count <> 0 Then
+                If otherVnds.Count <> 0 Then
                     ' Each match is cast to VirtualNetworkDevice, so the Type value must agree
                     ' with the object's class.
-                    For Each vdevice As VirtualNetworkDevice In usingPort
+                    For Each vdevice As VirtualNetworkDevice In otherVnds
                         If vdevice.TcpListenEnabled AndAlso vdevice.TcpListenPort = Val(txtListenTCPPort.Text) Then
                             ShowError(String.Format("TCP port {0} is already in use by device '{1}'.", Val(txtListenTCPPort.Text), vdevice.Description), Nothing)
                             Return False

@@ -239,7 +239,7 @@ Namespace Hardware6.HardwareConfig
                         ShowTextMatchModeColumns(False)
 
                     Case HardwareDeviceTypeEnum.AeqSendGpi
-                        Dim aeqGpo As SendAEQVirtualGPI
+                        Dim aeqSend As SendAEQVirtualGPI
 
                         tabConfigHidden.Controls.Remove(pnlAeqGpo)
                         fraConfig.Controls.Add(pnlAeqGpo)
@@ -249,8 +249,8 @@ Namespace Hardware6.HardwareConfig
                         lblLineConfig.Top = pnlAeqGpo.Top + pnlAeqGpo.Height + 12
                         pnlAeqGpo.Visible = True
 
-                        aeqGpo = TryCast(device, SendAEQVirtualGPI)
-                        txtAeqGpoIpAddress.Text = aeqGpo.IPAddress
+                        aeqSend = TryCast(device, SendAEQVirtualGPI)
+                        txtAeqGpoIpAddress.Text = aeqSend.IPAddress
                         ShowTextMatchModeColumns(False)
 
                     ' The panels go back to the form itself and are hidden there. pnlBrSwitcher is
@@ -501,8 +501,7 @@ Namespace Hardware6.HardwareConfig
 
             ___BRDebug.EnterMethod()
 
-            Dim iconGroupChan As TreeNode
-            Dim iconDAQ As TreeNode
+            Dim rootNode As TreeNode
             Dim iconBMCM As TreeNode
             Dim iconKMTronic As TreeNode
             Dim iconJoystick As TreeNode
@@ -539,10 +538,10 @@ Namespace Hardware6.HardwareConfig
             End Try
 
             ' Add root hardware device list item...
-            iconGroupChan = tvwHardware.Nodes.Add("Root", "Hardware Devices", Icon_Folder, Icon_Folder)
+            rootNode = tvwHardware.Nodes.Add("Root", "Hardware Devices", Icon_Folder, Icon_Folder)
 
             ' sort by type...
-            With iconGroupChan.Nodes
+            With rootNode.Nodes
 
                 ' All group nodes are added in a fixed order, whether or not any device of their
                 ' type exists. They all use image 2.
@@ -630,17 +629,17 @@ Namespace Hardware6.HardwareConfig
 
             Next dev
 
-            If iconGroupChan.Nodes.Count = 0 Then
+            If rootNode.Nodes.Count = 0 Then
                 ' No devices...
-                iconGroupChan.Nodes.Add("NoDevices", "No compatible devices found.", Icon_Exclamation, Icon_Exclamation).ForeColor = Color.Gray
+                rootNode.Nodes.Add("NoDevices", "No compatible devices found.", Icon_Exclamation, Icon_Exclamation).ForeColor = Color.Gray
             End If
 
-            iconGroupChan.ExpandAll()
-            tvwHardware.SelectedNode = iconGroupChan
+            rootNode.ExpandAll()
+            tvwHardware.SelectedNode = rootNode
             tvwHardware.Focus()
             ' The root node has no Tag, so this shows no device, hides the device frame and shows
             ' the global and startup script groups.
-            tvwHardware_AfterSelect(Me, New TreeViewEventArgs(iconGroupChan, TreeViewAction.ByMouse))
+            tvwHardware_AfterSelect(Me, New TreeViewEventArgs(rootNode, TreeViewAction.ByMouse))
 
             cmdRefresh.Enabled = True
             lblQuerying.Visible = False

@@ -432,6 +432,7 @@ Partial Public Class frmConfiguration
                         Select Case e.KeyCode
                             Case Keys.Back
                                 oCell.Value = ""
+                                BeenEdited = True
 
                             Case Keys.Space
                                 'toggle according to value field
@@ -440,13 +441,13 @@ Partial Public Class frmConfiguration
                                 Else
                                     oCell.Value = "Y"
                                 End If
+                                BeenEdited = True
                         End Select
                     Case ColumnDescription 'description
                         If e.KeyCode = Keys.F2 Then
                             ShowEditControl(True, False)
                         End If
                 End Select
-                If oCell.ColumnIndex = ColumnActiveLow AndAlso (e.KeyCode = Keys.Back OrElse e.KeyCode = Keys.Space) Then BeenEdited = True
             Next
         End If
 

@@ -230,7 +230,7 @@ Public Class ServiceLogWindow
                     ' Tag is an Object holding the enum value set in the XAML.
                     If (TryCast(_SelectedNode, Telerik.Windows.Controls.RadTreeViewItem)).Tag = NodeTypeEnum.ServiceLog Then
                         ' This uses the list built at the last refresh and does not query again.
-                        Events = If(ServiceEvents IsNot Nothing, ServiceEvents.Events(), Nothing)
+                        Events = ServiceEvents?.Events()
                         NewType = NodeTypeEnum.ServiceLog
                     Else
                         Events = Nothing

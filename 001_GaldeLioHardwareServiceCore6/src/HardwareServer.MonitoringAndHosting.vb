@@ -43,10 +43,12 @@ Partial Public NotInheritable Class HardwareServer
     Private _WebAppHostv6 As IDisposable
 
     ''' <summary>
-    ''' Returns the states of all lines on enabled devices that are not in the default state
+    ''' Returns the states of all lines on enabled devices that are not in the default state, or
+    ''' none when the password is not the admin one
     ''' </summary>
     Public Function GetAllLineStates(Password As String) As List(Of CurrentLineState) Implements IHardwareServer.GetAllLineStates
         Dim lineStates As New List(Of CurrentLineState)
+        If Password <> HardwareShared.AdminPassword Then Return lineStates
         Dim devices As IEnumerable(Of DeviceBase) = Me._Config.Devices.Where(Function(dev) dev IsNot Nothing AndAlso dev.Availability = DeviceBase.AvailabilityEnum.Enabled)
         If devices IsNot Nothing AndAlso devices.Count <> 0 Then
             For Each theDevice As DeviceBase In devices

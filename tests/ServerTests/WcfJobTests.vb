@@ -107,6 +107,7 @@ Public Class WcfJobTests
             Assert.Equal(HardwareReturnCodeEnum.OK, c.SetHardwareLine(301, 3, HardwareLineStateEnum.Flash, TimeSpan.Zero))
             Dim states = c.GetAllLineStates(HardwareShared.AdminPassword)
             Assert.Equal({1, 2, 3}, states.Select(Function(s) s.LineIndex).OrderBy(Function(i) i))
+            Assert.Empty(c.GetAllLineStates("wrong"))
 
             ' The pulse ends by itself; the flash keeps going and its line goes on and off.
             Assert.True(TestServer.WaitFor(Function() c.GetLineState(301, 2) = HardwareLineStateEnum.Clear))

@@ -375,7 +375,7 @@ Partial Public NotInheritable Class HardwareServer
                     s &= "<td>Configuration Editor</td>"
                     s &= "<td>127.0.0.1</td>"
                 Else
-                    s &= "<td>" & evt.Client.TheirConnectionReference & "</td>"
+                    s &= "<td>" & WebUtility.HtmlEncode(evt.Client.TheirConnectionReference) & "</td>"
                     Dim a = evt.Client.IPEndpoint.Address.MapToIPv4
                     Dim l As String
                     If IPAddress.IsLoopback(a) Then
@@ -385,7 +385,7 @@ Partial Public NotInheritable Class HardwareServer
                     End If
                     s &= "<td>" & l & "</td>"
                 End If
-                s &= "<td>" & evt.EventText & "</td>"
+                s &= "<td>" & WebUtility.HtmlEncode(evt.EventText) & "</td>"
                 s &= "</tr>"
             Next
             s &= "</table>"
@@ -401,7 +401,7 @@ Partial Public NotInheritable Class HardwareServer
                 s &= "<table cellpadding='0' cellspacing='0' style='width:100%;background-color: lightgray;height:28px;margin:5px;border:0px'>"
                 s &= "<tr style='background-color: #eeeeee'>"
                 s &= $"<td style='width:24px;text-align:center'><img src='{IMAGE_PLUS_BASE64}' onclick=""javascript:ToggleElementExpanded(this, 'clientDiv" & pcount & "');""></img></td>"
-                s &= "<td>" & cci.TheirConnectionReference & "</td></tr></table>"
+                s &= "<td>" & WebUtility.HtmlEncode(cci.TheirConnectionReference) & "</td></tr></table>"
                 s &= "<div id='clientDiv" & pcount & "' style='width:80%;display:none;margin:20px'>"
                 s &= "<table cellpadding='0' cellspacing='0' style='width:100%;'>"
                 s &= "<th align='left' style='height:20px'>Timestamp</th>"
@@ -409,7 +409,7 @@ Partial Public NotInheritable Class HardwareServer
                 For Each evt In cci.LogEvents.OrderByDescending(Function(v) v.Timestamp)
                     s &= "<tr style='height:18px'>"
                     s &= "<td>" & evt.Timestamp.ToString & "</td>"
-                    s &= "<td>" & evt.EventText & "</td>"
+                    s &= "<td>" & WebUtility.HtmlEncode(evt.EventText) & "</td>"
                     s &= "</tr>"
                 Next
                 If cci.LogEvents.Count = 0 Then

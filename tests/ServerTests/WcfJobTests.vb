@@ -184,6 +184,8 @@ Public Class WcfJobTests
             Assert.Contains(state.ServerEvents, Function(l) l.EventText = "admin client: Registered")
             Assert.Contains(state.Clients.Single().LogEvents, Function(l) l.EventText.StartsWith("Changed Line 'L1'"))
             Assert.Empty(c.AdminQueryStateObject("wrong").Clients)
+            ts.Connect("<b>bold</b>")
+            Assert.Contains("<td>&lt;b&gt;bold&lt;/b&gt;</td>", c.AdminQueryState(HardwareShared.AdminPassword))
             Assert.Equal(GetType(HardwareServer).Assembly.GetName().Version, c.GetVersion())
 
             Dim terminating As New Threading.ManualResetEventSlim()

@@ -408,7 +408,7 @@ Partial Public NotInheritable Class HardwareServer
                 Return HardwareReturnCodeEnum.NotSubscribed
             End If
 
-            Dim anyOtherSubscribers = (From c In _Clients Where c.SubscribesToDevice(ServiceDeviceNumber) = True And c.ClientHandle <> ClientHandle).FirstOrDefault
+            Dim anyOtherSubscribers = (From c In _Clients Where c.SubscribesToDevice(ServiceDeviceNumber) = True).FirstOrDefault
 
             If anyOtherSubscribers Is Nothing Then
                 If dev IsNot Nothing Then

@@ -520,6 +520,8 @@ Imports System.Text
                         Me._UdpClient.Send(stateString, stateString.Length, Me.mLanRemoteEndPoint)
                     Catch ex As Exception
                         Me.Logger?.Error(ex, "Failed to write LAN outputs: {Exception}")
+                        ' The last state is kept, so the next call sends again.
+                        Exit Sub
                     End Try
 
                 Case DeviceTypeEnum.USB
@@ -532,6 +534,7 @@ Imports System.Text
                         Me._SerialPort.Write(usbState, 0, usbState.Length)
                     Catch ex As Exception
                         Me.Logger?.Error(ex, "Failed to write USB outputs: {Exception}")
+                        Exit Sub
                     End Try
             End Select
 

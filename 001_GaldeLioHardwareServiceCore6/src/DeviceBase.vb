@@ -583,7 +583,9 @@ Public Class JoystickDevice
         ' verified against my joystick.
         '
         _joyInfo.dwSize = 64UI
-        _joyInfo.dwFlags = 1216UI
+        ' 1243 asks for the buttons, the POV, centred axes and the X, Y, R and U axes that
+        ' ReadInputs reads.
+        _joyInfo.dwFlags = 1243UI
 
         ' dwSize and dwFlags are set once and reused by every joyGetPosEx call in ReadInputs, so
         ' Open must run before the first read.

@@ -44,7 +44,9 @@ uint32_t joyGetPosEx(uint32_t id, JOYINFOEX *ji)
     uint32_t ret = check(id);
     if (ret != JOYERR_NOERROR) return ret;
     if (ji->dwSize < sizeof(JOYINFOEX)) return JOYERR_PARMS;
-    ji->dwXpos = x; ji->dwYpos = y; ji->dwZpos = 0; ji->dwRpos = r; ji->dwUpos = u; ji->dwVpos = 0;
+    /* As winmm does, only the axes dwFlags asks for (JOY_RETURNX 1, Y 2, R 8, U 0x10) are filled. */
+    ji->dwXpos = ji->dwFlags & 1 ? x : 0; ji->dwYpos = ji->dwFlags & 2 ? y : 0; ji->dwZpos = 0;
+    ji->dwRpos = ji->dwFlags & 8 ? r : 0; ji->dwUpos = ji->dwFlags & 0x10 ? u : 0; ji->dwVpos = 0;
     ji->dwButtons = buttons;
     ji->dwButtonNumber = 0;
     for (uint32_t b = buttons; b; b >>= 1) ji->dwButtonNumber += b & 1;

@@ -163,11 +163,28 @@ Public Class ConfigurationDialogTests
             SelectDevice(f, "VND")
             Find(Of TextBox)(f, "txtDeviceDesc").Text = "Studio VND"
             RenameLine(f, 0, "Mic Live")
+            ' Appending indices with no description cell selected keeps the form marked edited.
+            Grid(f).ClearSelection()
+            Member(Of ToolStripMenuItem)(f, "mnuAppendLineIndices").PerformClick()
+            Assert.True(f.BeenEdited)
             Find(Of TextBox)(f, "txtLineOnExpression").Text = "GO {0}"
             Answering(Sub(d) Press(d, "OK"), Sub() Run(f, "grdMain_CellContentClick", Grid(f), New DataGridViewCellEventArgs(5, 0)))
             Find(Of CheckBox)(f, "chkEnabled").Checked = False
             Find(Of CheckBox)(f, "chkEnabled").Checked = True
             Assert.Equal({"Studio VND", "Mic Live", "GO {0}"}, {Find(Of TextBox)(f, "txtDeviceDesc").Text, Grid(f).Rows(0).Cells(4).Value, Find(Of TextBox)(f, "txtLineOnExpression").Text})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SavesAKMTronicBoardSwitchedToUdpWithItsSourcePortLeftBlank()
+        Using ts As New TestServer(DeviceXml(6, 500, "Relays")), f = Open(ts)
+            SelectDevice(f, "Relays")
+            Find(Of RadioButton)(f, "optKMUDP").PerformClick()
+            Find(Of TextBox)(f, "txtKMUDPaddress").Text = "127.0.0.1"
+            Find(Of TextBox)(f, "txtKMUDPSourcePort").Text = ""
+            Answering(Sub(d) Press(d, "Yes"), Sub() Find(Of Button)(f, "cmdOK").PerformClick())
+            Dim saved = DirectCast(ts.Connect().QueryHardware3().Devices.Single(Function(d) d.DeviceReference = 500), KMTronicDevice)
+            Assert.Equal((KMTronicDevice.DeviceTypeEnum.LAN, 0), (saved.KMTronicDeviceType, saved.LanUdpSourcePort))
         End Using
     End Sub
 

@@ -202,7 +202,7 @@ Partial Public Class frmConfiguration
                 bEdited = True
             End If
         Next
-        BeenEdited = bEdited
+        If bEdited Then BeenEdited = True
     End Sub
 
     Private Sub tvwHardware_BeforeSelect(sender As Object, e As System.Windows.Forms.TreeViewCancelEventArgs) Handles tvwHardware.BeforeSelect
@@ -458,11 +458,12 @@ Partial Public Class frmConfiguration
                 End If
 
                 ' Serial and UDP fields are both written whatever the mode, so the settings for
-                ' the unused mode are kept too.
+                ' the unused mode are kept too. The ports are read with Val, as checked above, so
+                ' a blank box gives 0.
                 ThisDevice.PortName = cboKMTronicSerialPort.Text
                 ThisDevice.LanIPAddress = txtKMUDPaddress.Text
-                ThisDevice.LanUdpDestinationPort = CInt(txtKMUDPDestinationPort.Text)
-                ThisDevice.LanUdpSourcePort = CInt(txtKMUDPSourcePort.Text)
+                ThisDevice.LanUdpDestinationPort = CInt(Val(txtKMUDPDestinationPort.Text))
+                ThisDevice.LanUdpSourcePort = CInt(Val(txtKMUDPSourcePort.Text))
                 ThisDevice.KMTronicDeviceType = If(optKMUDP.Checked, KMTronicDevice.DeviceTypeEnum.LAN, KMTronicDevice.DeviceTypeEnum.USB)
             End If
 

@@ -1457,8 +1457,9 @@ Public Class HWConfigViewModel
 
         Dim type = CurrentDevice.Device.GetType
 
-        ' Exceptions in the load, including a wrong device type, are discarded without a message.
-        ' BeenEdited is set only when the whole preset has been read.
+        ' An exception in the load, including a wrong device type, puts the device back as it was,
+        ' in the configuration too, and is shown. BeenEdited is set only when the whole preset has
+        ' been read.
         Try
             Dim doc = XDocument.Load(FileName)
 
@@ -1513,6 +1514,10 @@ Public Class HWConfigViewModel
             ' Update control status
             BeenEdited = True
         Catch ex As Exception
+            Dim restored = CType(Newtonsoft.Json.JsonConvert.DeserializeObject(dataString, type), DeviceBase)
+            _Configuration.Devices(_Configuration.Devices.IndexOf(CurrentDevice.Device)) = restored
+            CurrentDevice.Device = restored
+            ReportError(My.Resources.HWConfigResources.ErrLoadingThePresetFileText, ex, False)
         End Try
     End Sub
 #End Region

@@ -397,6 +397,12 @@ Namespace My.Resources
             End Get
         End Property
         
+        Public Shared ReadOnly Property ErrLoadingThePresetFileText() As String
+            Get
+                Return ResourceManager.GetString("ErrLoadingThePresetFileText", resourceCulture)
+            End Get
+        End Property
+        
         Public Shared ReadOnly Property ErrNoPatchLineToItselfText() As String
             Get
                 Return ResourceManager.GetString("ErrNoPatchLineToItselfText", resourceCulture)

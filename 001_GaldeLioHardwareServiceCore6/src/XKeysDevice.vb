@@ -126,7 +126,8 @@ Public Class XKeysDevice
                     retryCounter += 1
                 End While
 
-                _lastOutputs(l.LineIndex) = isOn
+                ' Only a write the unit took is recorded, so a failed one is sent again next time.
+                If retVal = 0 Then _lastOutputs(l.LineIndex) = isOn
             End If
 
 

@@ -106,6 +106,9 @@ Public Class LocalDeviceTests
             Finally
                 unit.Busy = False
             End Try
+            ' The next write of the unit sends the output it missed while busy.
+            Assert.Equal(HardwareReturnCodeEnum.OK, c.SetHardwareLine(1000, 7, HardwareLineStateEnum.Set, TimeSpan.Zero))
+            Assert.True(TestServer.WaitFor(Function() XKeysOutput(unit, 2) = 1))
         End Using
     End Sub
 
